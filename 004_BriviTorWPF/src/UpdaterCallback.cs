@@ -1,0 +1,7 @@
+namespace BriviTor_WPF
+{
+    public interface UpdaterCallback
+    {
+        void finishedCheckingForUpdate(bool shouldCloseWindow);
+    }
+}

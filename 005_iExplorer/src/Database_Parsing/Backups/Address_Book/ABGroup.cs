@@ -1,0 +1,24 @@
+using System;
+using System.Collections.Generic;
+
+namespace iExplorer.Database_Parsing.Backups.Address_Book
+{
+    internal class ABGroup
+    {
+        public UInt32 ID;
+        public Boolean isMaster;
+        public String _name;
+        /// <summary>
+        /// Read-only, but backed by the public _name field, which callers set directly.
+        /// </summary>
+        public String Name
+        {
+            get
+            {
+                return _name;
+            }
+        }
+
+        public List<ABPerson> members = new List<ABPerson>();
+    }
+}

@@ -1,0 +1,6 @@
+namespace iExplorer.Database_Parsing.Backups.SMS
+{
+    public partial class MessagesDBReaderLegacy : IMessagesDBReader
+    {
+    }
+}

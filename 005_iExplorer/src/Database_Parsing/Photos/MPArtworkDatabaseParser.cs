@@ -1,0 +1,9 @@
+namespace iExplorer.Database_Parsing.Photos
+{
+    public class MPArtworkDatabaseParser
+    {
+        public MPArtworkDatabaseParser()
+        {
+        }
+    }
+}

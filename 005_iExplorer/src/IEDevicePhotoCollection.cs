@@ -1,0 +1,82 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace iExplorer
+{
+  public sealed class IEDevicePhotoCollection
+  {
+    /// <summary>
+    /// Both lists start null until a caller assigns them.
+    /// </summary>
+    private List<MPPhotoImageInfo> _allPhotoImageInfos;
+    private List<MPPhotoAlbum> _allPhotoAlbums;
+
+    public List<MPPhotoImageInfo> AllPhotoImageInfos
+    {
+      get
+      {
+        return this._allPhotoImageInfos;
+      }
+      set
+      {
+        this._allPhotoImageInfos = value;
+      }
+    }
+
+    public List<MPPhotoAlbum> AllPhotoAlbums
+    {
+      get
+      {
+        return this._allPhotoAlbums;
+      }
+      set
+      {
+        this._allPhotoAlbums = value;
+      }
+    }
+
+    /// <summary>
+    /// Requires AllPhotoAlbums to be set, since a null list throws at the foreach. Albums of other
+    /// types stay at the front in their current order, followed by Regular, Event and Face albums.
+    /// Each of those groups is sorted by MPPhotoAlbum's default comparison.
+    /// </summary>
+    public void SortPhotoAlbums()
+    {
+      List<MPPhotoAlbum> mpPhotoAlbumList1 = new List<MPPhotoAlbum>();
+      List<MPPhotoAlbum> mpPhotoAlbumList2 = new List<MPPhotoAlbum>();
+      List<MPPhotoAlbum> mpPhotoAlbumList3 = new List<MPPhotoAlbum>();
+      foreach (MPPhotoAlbum allPhotoAlbum in this._allPhotoAlbums)
+      {
+        if (allPhotoAlbum.albumType == MPPhotoAlbumType.Regular)
+          mpPhotoAlbumList1.Add(allPhotoAlbum);
+        else if (allPhotoAlbum.albumType == MPPhotoAlbumType.Event)
+          mpPhotoAlbumList2.Add(allPhotoAlbum);
+        else if (allPhotoAlbum.albumType == MPPhotoAlbumType.Face)
+          mpPhotoAlbumList3.Add(allPhotoAlbum);
+      }
+      // Each album is removed before its group is appended, so it appears only once in the result.
+      foreach (MPPhotoAlbum mpPhotoAlbum in mpPhotoAlbumList1)
+      {
+        if (this._allPhotoAlbums.Contains(mpPhotoAlbum))
+          this._allPhotoAlbums.Remove(mpPhotoAlbum);
+      }
+      foreach (MPPhotoAlbum mpPhotoAlbum in mpPhotoAlbumList2)
+      {
+        if (this._allPhotoAlbums.Contains(mpPhotoAlbum))
+          this._allPhotoAlbums.Remove(mpPhotoAlbum);
+      }
+      foreach (MPPhotoAlbum mpPhotoAlbum in mpPhotoAlbumList3)
+      {
+        if (this._allPhotoAlbums.Contains(mpPhotoAlbum))
+          this._allPhotoAlbums.Remove(mpPhotoAlbum);
+      }
+      mpPhotoAlbumList1.Sort();
+      mpPhotoAlbumList2.Sort();
+      mpPhotoAlbumList3.Sort();
+      this._allPhotoAlbums.AddRange((IEnumerable<MPPhotoAlbum>) mpPhotoAlbumList1);
+      this._allPhotoAlbums.AddRange((IEnumerable<MPPhotoAlbum>) mpPhotoAlbumList2);
+      this._allPhotoAlbums.AddRange((IEnumerable<MPPhotoAlbum>) mpPhotoAlbumList3);
+    }
+  }
+}

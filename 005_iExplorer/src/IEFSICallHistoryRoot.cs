@@ -1,0 +1,52 @@
+using System.Linq;
+using System.Windows.Controls;
+
+using Selmelin;
+
+using LOG = iExplorer.IEDebugLog;
+using iExplorer.Database_Parsing.Backups.Call_History;
+
+namespace iExplorer
+{
+	/// <summary>
+	/// Call history node under a backup; the database is built from the owning backup root.
+	/// </summary>
+	internal class IEFSICallHistoryRoot : IEFileSystemItem
+	{
+		public readonly IECallHistoryDatabase CallHistoryDatabase;
+
+		public IEFSICallHistoryRoot(IEBackupFSI parentBackupFSI)
+			: base(parentBackupFSI, FSItemType.CallHistoryRoot, null, "Call History", true)
+		{
+			this.ClearChildren_ThreadSafe();
+
+			this.CallHistoryDatabase = new IECallHistoryDatabase(this.BackupRootFSI);
+		}
+
+
+
+		//
+		// properties overriden from IEFileSystemItem
+		//
+		public override IECenterAreaViewMode CenterAreaViewMode
+		{
+			get { return IECenterAreaViewMode.CallHistory; }
+		}
+		
+		internal override IENavbarIconType NavbarIcon
+		{
+			get { return IENavbarIconType.CallHistory; }
+		}
+
+		public override bool IsReadOnly()
+		{
+			return true;
+		}
+
+        public override ContextMenu ContextMenu
+        {
+            get { return null; }
+        }
+	}
+
+}

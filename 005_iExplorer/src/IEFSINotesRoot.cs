@@ -1,0 +1,31 @@
+using System.Windows.Controls;
+using iExplorer.Database_Parsing.Backups.Notes;
+
+namespace iExplorer
+{
+    /// <summary>
+    /// Root node for a backup's Notes. It has no tree children, and the notes database is built
+    /// from the owning backup.
+    /// </summary>
+    class IEFSINotesRoot : IEFileSystemItem
+    {
+        public readonly IENotesDatabase NotesDatabase;
+        
+        public IEFSINotesRoot(IEBackupFSI parentBackupFSI)
+            : base(parentBackupFSI, FSItemType.NotesRoot, null, "Notes", readOnly:true)
+        {
+            // Its contents appear in the Notes center view, not as tree children.
+            ClearChildren_ThreadSafe();
+            NotesDatabase = new IENotesDatabase(BackupRootFSI);
+        }
+        
+        override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.Notes; } }
+        override internal IENavbarIconType NavbarIcon { get { return IENavbarIconType.Notes; } }
+        
+        override public bool IsReadOnly() { return true; }
+        
+        override public ContextMenu ContextMenu {
+            get { return null; }
+        }
+    }
+}

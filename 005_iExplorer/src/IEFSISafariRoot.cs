@@ -1,0 +1,31 @@
+using System.Windows.Controls;
+using iExplorer.Database_Parsing.Backups.Safari;
+
+namespace iExplorer
+{
+    /// <summary>
+    /// Root node for a backup's Safari data. It has no tree children, and the database is built
+    /// from the owning backup.
+    /// </summary>
+    class IEFSISafariRoot : IEFileSystemItem
+    {
+        public readonly IESafariDatabase safariDatabase;
+        
+        public IEFSISafariRoot(IEBackupFSI parentBackup)
+            : base(parentBackup, FSItemType.SafariRoot, null, "Safari", readOnly:true)
+        {
+            // The Safari view draws from safariDatabase, not from tree children.
+            ClearChildren_ThreadSafe();
+            safariDatabase = new IESafariDatabase(BackupRootFSI);
+        }
+
+        override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.Safari; } }
+        override internal IENavbarIconType NavbarIcon { get { return IENavbarIconType.Safari; } }
+
+        override public bool IsReadOnly() { return true; }
+        
+        override public ContextMenu ContextMenu {
+            get { return null; }
+        }
+    }
+}

@@ -1,0 +1,30 @@
+using System.Windows.Controls;
+using iExplorer.Database_Parsing.Backups.Voicemail;
+
+namespace iExplorer
+{
+    /// <summary>
+    /// Root node for a backup's Voicemail. It has no tree children.
+    /// </summary>
+    class IEFSIVoicemailRoot : IEFileSystemItem
+    {
+        public readonly IEVoicemailDatabase voicemailDatabase;
+        
+        public IEFSIVoicemailRoot(IEBackupFSI parentBackupFSI)
+            : base(parentBackupFSI, FSItemType.VoicemailRoot, null, "Voicemail", readOnly:true)
+        {
+            ClearChildren_ThreadSafe();
+            // Unlike the other roots, this passes the parent backup node itself rather than
+            // BackupRootFSI.
+            voicemailDatabase = new IEVoicemailDatabase(parentBackupFSI);
+        }
+        override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.Voicemail; } }
+        override internal IENavbarIconType NavbarIcon { get { return IENavbarIconType.VoiceMail; } }
+
+        override public bool IsReadOnly() { return true; }
+        
+        override public ContextMenu ContextMenu {
+            get { return null; }
+        }
+    }
+}
