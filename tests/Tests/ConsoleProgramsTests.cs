@@ -66,7 +66,7 @@ namespace Tests
             string installer = Path.Combine(commonApp, "QuickTimeInstaller.exe");
             string log = Path.Combine(Path.GetTempPath(), "msiexec-" + System.Guid.NewGuid() + ".log");
             Environment.SetEnvironmentVariable("MSIEXEC_LOG", log);
-            Environment.SetEnvironmentVariable("PATH", Path.Combine(RepoRoot(), "stubs", "bin") + Path.PathSeparator + Environment.GetEnvironmentVariable("PATH"));
+            Environment.SetEnvironmentVariable("PATH", Path.Combine(RepoRoot(), "stubs", "windows") + Path.PathSeparator + Environment.GetEnvironmentVariable("PATH"));
 
             if (File.Exists(installer))
                 File.Delete(installer);
