@@ -61,6 +61,13 @@ namespace TorriVo
             // -1 is the console output level used when none is given.
             LogViewer.consoleOutputLevel = -1;
         }
+        //--------------------------------------------------------------------------
+        /// <summary>A dialog filled from the exception, to be shown by the caller. Takes an Object, as
+        /// UnhandledExceptionEventArgs.ExceptionObject is, so that a Visual Basic handler's call is not ambiguous.</summary>
+        public CrashReporter(Object exception) : this()
+        {
+            spawnCrashDialog((Exception)exception);
+        }
         #endregion
 
         #region Spawn Methods
