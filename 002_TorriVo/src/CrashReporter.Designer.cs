@@ -341,8 +341,8 @@ namespace TorriVo
 
         #region GetTickCount
         //--------------------------------------------------------------------------
-        [System.Runtime.InteropServices.DllImport("kernel32.dll", EntryPoint = "GetTickCount")]
-        extern internal static UInt32 GetTickCount();
+        // The same 32-bit counter as kernel32's GetTickCount, which Mono does not have.
+        internal static UInt32 GetTickCount() { return unchecked((UInt32)Environment.TickCount); }
         #endregion
 
 

@@ -25,7 +25,8 @@ namespace TorriVo
         private static String upgradeURLStr;
 
 
-        private readonly String BugReportURI = "http://www.crashreports.example/crashreportform.php";
+        /// <summary>Where Send uploads the report; a caller may point it at another report server.</summary>
+        public static String BugReportURI = "http://www.crashreports.example/crashreportform.php";
         private readonly String ErrorDirectory = String.Format("{0}\\Errors", Environment.CurrentDirectory);
         private String strErrorLog = "";
         private static CrashReporter sharedInstanceObject = null;
