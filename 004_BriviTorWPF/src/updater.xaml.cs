@@ -18,6 +18,8 @@ namespace BriviTor_WPF
         public Updater(BitmapImage icon)
         {
             InitializeComponent();
+            // The box shows the remembered choice; it starts unchecked in the XAML.
+            cb_CheckForUpdates.IsChecked = BriviTor_WPF.Properties.Settings.Default.checkForUpdatesOnStart;
 
             programIcon = icon;
             Icon = programIcon;

@@ -181,6 +181,8 @@ namespace BriviTor {
         public Updater()
         {
             InitializeComponent();
+            // The box shows the remembered choice, not the designer's default.
+            CheckBox1.Checked = Properties.Settings.Default.checkForUpdatesOnStart;
         }
 
         [DebuggerNonUserCode()]

@@ -109,7 +109,9 @@ namespace Dialogs.Tests
             updater.CheckBox1.Checked = false;
 
             Settings.Default.Reload();
-            Assert.False(Updater.New().shouldCheckForUpdatesOnStart());
+            var next = Updater.New();
+            Assert.False(next.shouldCheckForUpdatesOnStart());
+            Assert.False(next.CheckBox1.Checked);
         }
 
         [Fact]
