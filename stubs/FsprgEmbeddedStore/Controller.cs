@@ -64,12 +64,9 @@ namespace FsprgEmbeddedStore
             }
         }
 
-        public StoreParameters Parameters { get; private set; }
-
         /// <summary>Shows the store page for the parameters in the web view.</summary>
         public void LoadWithParameters(StoreParameters parameters)
         {
-            Parameters = parameters;
             _storeUrl = parameters.ToURL;
             _webView?.Navigate(_storeUrl);
         }
