@@ -31,8 +31,8 @@ namespace Delay
             _endAction = endAction;
         }
 
-        /// <summary>The effect the drop target chose; None until the drag ends.</summary>
-        public DragDropEffects PerformedDropEffect { get; private set; } = DragDropEffects.None;
+        /// <summary>The effect the drop target chose; null until the drag ends.</summary>
+        public DragDropEffects? PerformedDropEffect { get; private set; }
 
         /// <summary>A file or folder offered to the drop target; a file's bytes come from StreamContents or StreamInterface.</summary>
         public class FileDescriptor
@@ -59,15 +59,17 @@ namespace Delay
         public static DragDropEffects DoDragDrop(DependencyObject dragSource, VirtualFileDataObject dataObject, DragDropEffects allowedEffects)
         {
             dataObject._startAction?.Invoke(dataObject);
+            DragDropEffects performed = DragDropEffects.None;
             try
             {
-                dataObject.PerformedDropEffect = DragDrop.DoDragDrop(dragSource, dataObject, allowedEffects);
+                performed = DragDrop.DoDragDrop(dragSource, dataObject, allowedEffects);
             }
             finally
             {
+                dataObject.PerformedDropEffect = performed;
                 dataObject._endAction?.Invoke(dataObject);
             }
-            return dataObject.PerformedDropEffect;
+            return performed;
         }
 
         private static MemoryStream ReadContents(FileDescriptor file)
