@@ -55,21 +55,13 @@ namespace Infragistics.Controls.Schedules
         public string OwningResourceId => DefaultMapping.ReadString(DataItem, nameof(OwningResourceId));
         public string Name => DefaultMapping.ReadString(DataItem, nameof(Name));
 
-        private bool? _isVisible = true;
-
-        /// <summary>Read through to the data item's IsVisible where it has one, so toggling the item shows here.</summary>
+        /// <summary>Read through to the data item's IsVisible, so toggling the item shows here; shown where the item has none.</summary>
         public bool? IsVisible
         {
             get
             {
                 var prop = DataItem?.GetType().GetProperty(nameof(IsVisible));
-                return prop != null ? (bool?)prop.GetValue(DataItem, null) : _isVisible;
-            }
-            set
-            {
-                var prop = DataItem?.GetType().GetProperty(nameof(IsVisible));
-                if (prop != null && prop.CanWrite) prop.SetValue(DataItem, prop.PropertyType == typeof(bool) ? (object)(value == true) : value, null);
-                else _isVisible = value;
+                return prop != null ? (bool?)prop.GetValue(DataItem, null) : true;
             }
         }
     }
