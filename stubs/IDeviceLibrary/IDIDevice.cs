@@ -389,7 +389,8 @@ namespace IDeviceLibrary
                 done += read;
                 progressDelegate?.UpdateFileTransferProgress(length > 0 ? 100.0 * done / length : 100.0);
             }
-            progressDelegate?.UpdateFileTransferProgress(100.0);
+            if (done == 0)
+                progressDelegate?.UpdateFileTransferProgress(100.0);
             return true;
         }
 
