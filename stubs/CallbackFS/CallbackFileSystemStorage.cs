@@ -67,15 +67,16 @@ namespace CallbackFS
         /// <summary>Mounted storages by mounting point (e.g. "E:"), where a user of this machine reaches a mounted disk.</summary>
         public static IReadOnlyDictionary<string, CallbackFileSystem> MountedStorages => mounted;
 
-        public static string RegistrationKey { get; private set; }
+        static string registrationKey;
 
-        public static void SetRegistrationKey(string key) { RegistrationKey = key; }
+        /// <summary>The component's licence key; the stand-in keeps it and asks nothing of it.</summary>
+        public static void SetRegistrationKey(string key) { registrationKey = key; }
 
         readonly List<string> mountingPoints = new List<string>();
         bool storageCreated, mediaMounted;
 
         public int ThreadPoolSize { get; set; } = 1;
-        public ushort SectorSize { get; set; } = 512;
+        public ushort SectorSize { get; } = 512;
 
         public CbFsMountEvent OnMount;
         public CbFsUnmountEvent OnUnmount;

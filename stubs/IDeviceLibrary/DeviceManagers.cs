@@ -36,7 +36,7 @@ namespace IDeviceLibrary
 
     public class DeviceArgs : EventArgs
     {
-        public DeviceArgs(MobileDevice mobileDev) { MobileDev = mobileDev; }
+        internal DeviceArgs(MobileDevice mobileDev) { MobileDev = mobileDev; }
         public MobileDevice MobileDev { get; }
     }
 

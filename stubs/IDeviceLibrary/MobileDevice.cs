@@ -12,7 +12,7 @@ namespace IDeviceLibrary
     {
         public readonly AFCService ServiceAFC;
 
-        public MobileDevice(IDIDeviceDelegate deviceDelegate) : base(deviceDelegate)
+        internal MobileDevice(IDIDeviceDelegate deviceDelegate) : base(deviceDelegate)
         {
             ServiceAFC = new AFCService(this, "com.apple.afc");
         }
