@@ -22,7 +22,7 @@ namespace iExplorer
     /// <summary>
     /// Base class of every item shown in the file system views
     /// </summary>
-    internal abstract partial class IEFileSystemItem : INotifyPropertyChanged
+    internal abstract partial class FileSystemItem : INotifyPropertyChanged
     {
         #region Fields
         internal readonly FSItemType FSIType;
@@ -68,7 +68,7 @@ namespace iExplorer
         /// <summary>
         /// Initializes a new instance of the IEFileSystemItem class.
         /// </summary>
-        public IEFileSystemItem(IEFileSystemItem parentFSI, FSItemType fsiType, string relativePath, string displayName, bool isDirectory)
+        public FileSystemItem(IEFileSystemItem parentFSI, FSItemType fsiType, string relativePath, string displayName, bool isDirectory)
         {
             FSIType = fsiType;
             ParentNode = parentFSI;
@@ -117,7 +117,7 @@ namespace iExplorer
         /// <summary>
         /// Initializes a new instance of the IEFileSystemItem class.
         /// </summary>
-        public IEFileSystemItem(IEFileSystemItem parentFSI, FSItemType fsiType, bool addToHash = true)
+        public FileSystemItem(IEFileSystemItem parentFSI, FSItemType fsiType, bool addToHash = true)
         {
             FSIType = fsiType;
             ParentNode = parentFSI;

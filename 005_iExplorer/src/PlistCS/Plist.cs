@@ -1,0 +1,79 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Text;
+using System.Xml.Serialization;
+
+namespace iExplorer.PlistCS
+{
+    /// <summary>
+    /// Reads a property list (XML or binary) into plain values: a dict becomes
+    /// Dictionary&lt;string, object&gt;, an array List&lt;object&gt;, then string, long, double,
+    /// bool, DateTime (UTC) and byte[]. Built on the tree's own readers: BinaryPlist turns a binary
+    /// plist into XML, and the plist.xsd classes (plist, dict, array) deserialize the XML.
+    /// </summary>
+    public static class Plist
+    {
+        public static object readPlist(string path) => readPlist(File.ReadAllBytes(path));
+
+        public static object readPlist(Stream stream)
+        {
+            using (var ms = new MemoryStream())
+            {
+                stream.CopyTo(ms);
+                return readPlist(ms.ToArray());
+            }
+        }
+
+        public static object readPlist(byte[] data)
+        {
+            if (data.Length >= 6 && Encoding.ASCII.GetString(data, 0, 6) == "bplist")
+                BinaryPlist.bplist2xml(data, data.Length, out data, false);
+
+            plist root;
+            using (var reader = new StreamReader(new MemoryStream(data), Encoding.UTF8))
+                root = (plist)new XmlSerializer(typeof(plist)).Deserialize(reader);
+
+            return Convert(root.Item, root.ItemElementName.ToString());
+        }
+
+        static object Convert(object item, string elementName)
+        {
+            switch (item)
+            {
+                case dict d:
+                    var rtn = new Dictionary<string, object>();
+                    for (var i = 0; i < (d.key?.Length ?? 0); i++)
+                        rtn[d.key[i]] = Convert(d.Items[i], d.ItemsElementName[i].ToString());
+                    return rtn;
+                case array a:
+                    var list = new List<object>();
+                    for (var i = 0; i < (a.Items?.Length ?? 0); i++)
+                        list.Add(Convert(a.Items[i], a.ItemsElementName[i].ToString()));
+                    return list;
+                case real r:
+                    return double.Parse(string.Concat(r.Text ?? new string[0]).Trim(), CultureInfo.InvariantCulture);
+                case pboolean b:
+                    return b.Value;
+            }
+
+            var text = item as string;
+            switch (elementName)
+            {
+                case "integer":
+                    return long.Parse(text.Trim(), CultureInfo.InvariantCulture);
+                case "true":
+                    return true;
+                case "false":
+                    return false;
+                case "data":
+                    return System.Convert.FromBase64String(string.Concat((text ?? "").Split((char[])null, StringSplitOptions.RemoveEmptyEntries)));
+                case "date":
+                    return DateTime.Parse(text.Trim(), CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);
+                default:
+                    return text ?? "";
+            }
+        }
+    }
+}
