@@ -25,7 +25,8 @@ namespace TorriVo
         private static String upgradeURLStr;
 
 
-        private readonly String BugReportURI = "http://www.crashreports.example/crashreportform.php";
+        /// <summary>Where Send uploads the report; a caller may point it at another report server.</summary>
+        public static String BugReportURI = "http://www.crashreports.example/crashreportform.php";
         private readonly String ErrorDirectory = String.Format("{0}\\Errors", Environment.CurrentDirectory);
         private String strErrorLog = "";
         private static CrashReporter sharedInstanceObject = null;
@@ -60,6 +61,13 @@ namespace TorriVo
             InitializeComponent();
             // -1 is the console output level used when none is given.
             LogViewer.consoleOutputLevel = -1;
+        }
+        //--------------------------------------------------------------------------
+        /// <summary>A dialog filled from the exception, to be shown by the caller. Takes an Object, as
+        /// UnhandledExceptionEventArgs.ExceptionObject is, so that a Visual Basic handler's call is not ambiguous.</summary>
+        public CrashReporter(Object exception) : this()
+        {
+            spawnCrashDialog((Exception)exception);
         }
         #endregion
 
