@@ -6,7 +6,7 @@ using System.Data.SQLite;
 using System.Linq;
 using System.Reflection;
 using System.Text.RegularExpressions;
-using iExplorer.File_System_Item.Photos.PhotosTables;
+using static iExplorer.File_System_Item.Photos.PhotosTables;
 using Odyssey;
 
 namespace iExplorer.Utilities

@@ -98,10 +98,10 @@ namespace iExplorer.File_System_Item.Photos {
       /// throwing.
       /// </summary>
       public Dictionary<string, object> CompoundSecondaryNames => ReverseLocationData?.ValueOrDefault("compoundSecondaryNames") as Dictionary<string, object>;
-      public List<string> CompoundSecondaryNames_SortedNames => (CompoundSecondaryNames?.ValueOrDefault("sortedNames") as List<object>)?.Cast<string>();
+      public List<string> CompoundSecondaryNames_SortedNames => (CompoundSecondaryNames?.ValueOrDefault("sortedNames") as List<object>)?.Cast<string>().ToList();
 
       public Dictionary<string, object> CompoundNames => ReverseLocationData?.ValueOrDefault("compoundNames") as Dictionary<string, object>;
-      public List<string> CompoundNames_SortedNames => (CompoundNames?.ValueOrDefault("sortedNames") as List<object>)?.Cast<string>();
+      public List<string> CompoundNames_SortedNames => (CompoundNames?.ValueOrDefault("sortedNames") as List<object>)?.Cast<string>().ToList();
       /// <summary>
       /// Must be a plain string in the plist. Any other type is treated as no suffix.
       /// </summary>

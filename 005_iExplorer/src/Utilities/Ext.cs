@@ -1,0 +1,100 @@
+using System;
+using System.Collections.Generic;
+using System.Data.SQLite;
+using System.IO;
+using System.Linq;
+using Humanizer;
+
+namespace iExplorer
+{
+    /// <summary>
+    /// The small helpers the program calls on collections, strings and values (some files import
+    /// it with "using static iExplorer.Ext").
+    /// </summary>
+    public static class Ext
+    {
+        public static bool In<T>(this T value, params T[] values) => values.Contains(value);
+
+        public static void ForEach<T>(this IEnumerable<T> items, Action<T> action)
+        {
+            foreach (var item in items) action(item);
+        }
+
+        /// <summary>
+        /// Drops the null and empty strings, e.g. before a Join.
+        /// </summary>
+        public static List<string> Compact(this IEnumerable<string> items) => items.Where(x => !string.IsNullOrEmpty(x)).ToList();
+
+        public static string Join(this IEnumerable<string> items, string separator) => string.Join(separator, items);
+
+        /// <summary>
+        /// The value under key, or the type's default when the key is missing or the dictionary null.
+        /// </summary>
+        public static TValue ValueOrDefault<TKey, TValue>(this IDictionary<TKey, TValue> dict, TKey key)
+            => dict != null && key != null && dict.TryGetValue(key, out var value) ? value : default(TValue);
+
+        /// <summary>
+        /// Removes the item at index and returns it; null (default) when the list is shorter.
+        /// </summary>
+        public static T PopAt<T>(this List<T> list, int index)
+        {
+            if (index >= list.Count) return default(T);
+            var item = list[index];
+            list.RemoveAt(index);
+            return item;
+        }
+
+        public static T Ref<T>(this WeakReference<T> reference) where T : class
+            => reference != null && reference.TryGetTarget(out var target) ? target : null;
+
+        public static string RemoveLeadingPathSeparator(this string path) => path?.TrimStart('/', '\\');
+
+        public static string PathCombine(this string path, string other) => Path.Combine(path, other);
+
+        /// <summary>
+        /// Joins two parts of a device path (or URL) with one slash.
+        /// </summary>
+        public static string UriCombine(this string path, string other) => path.TrimEnd('/') + "/" + other.TrimStart('/');
+
+        public static bool FileOrDirectoryExists(string path) => File.Exists(path) || Directory.Exists(path);
+
+        public static bool IsBetween<T>(this T value, T low, T high) where T : IComparable<T>
+            => value.CompareTo(low) >= 0 && value.CompareTo(high) <= 0;
+
+        /// <summary>
+        /// The last length characters (the whole string when it is shorter).
+        /// </summary>
+        public static string Right(this string value, int length) => value.Length <= length ? value : value.Substring(value.Length - length);
+
+        public static string RemoveInvalidFilenameChars(this string fileName) => Utilities.MPUtilities.RemoveInvalidFilenameChars(fileName);
+
+        public static string SanitizeFilename(this string fileName) => Utilities.MPUtilities.RemoveInvalidFilenameChars(fileName);
+
+        /// <summary>
+        /// "3 items", "1 item"; with no count (or zero) the bare word in the plural: "items".
+        /// </summary>
+        public static string ToQuantityNumericOrNone(this string word, int? count)
+            => (count ?? 0) == 0 ? word.Pluralize(false) : word.ToQuantity(count.Value);
+
+        /// <summary>
+        /// The column's value converted to the property type it is read into; null for NULL.
+        /// </summary>
+        public static object ValueForColumn(this SQLiteDataReader reader, int index, Type type)
+        {
+            var value = reader.GetValue(index);
+            if (value == null || value is DBNull) return null;
+            var target = Nullable.GetUnderlyingType(type) ?? type;
+            return target.IsInstanceOfType(value) ? value : Convert.ChangeType(value, target);
+        }
+    }
+
+    /// <summary>
+    /// An error whose message is meant for the user, shown as is by the views.
+    /// </summary>
+    public class IEException : Exception
+    {
+        public IEException(string message) : base(message) { }
+
+        public IEException(string message, Exception innerException) : base(message, innerException) { }
+    }
+}
