@@ -13,11 +13,9 @@ using Humanizer;
 using Humanizer.Bytes;
 using iExplorer.Backup_Management;
 using iExplorer.Backup_Management.Encryption;
-using iExplorer.iOS_Filesystem;
 using iExplorer.Lib;
 using iExplorer.PlistCS;
 using iExplorer.Tasks;
-using iExplorer.UserControls;
 using iExplorer.Utilities;
 
 namespace iExplorer

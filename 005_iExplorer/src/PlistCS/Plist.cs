@@ -46,6 +46,10 @@ namespace iExplorer.PlistCS
                     var rtn = new Dictionary<string, object>();
                     for (var i = 0; i < (d.key?.Length ?? 0); i++)
                         rtn[d.key[i]] = Convert(d.Items[i], d.ItemsElementName[i].ToString());
+                    // BinaryPlist writes a keyed archive's UID as a dict with the one key CF$UID;
+                    // it is read as the ulong index it stands for.
+                    if (rtn.Count == 1 && rtn.ValueOrDefault("CF$UID") is long uid)
+                        return (ulong)uid;
                     return rtn;
                 case array a:
                     var list = new List<object>();

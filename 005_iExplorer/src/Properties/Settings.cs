@@ -360,5 +360,19 @@ namespace iExplorer.Properties
             get { return ((global::System.Collections.Specialized.StringCollection)(this["LocalBookmarks"])); }
             set { this["LocalBookmarks"] = value; }
         }
+        [global::System.Configuration.UserScopedSettingAttribute()]
+        public global::System.Collections.Specialized.StringCollection DeviceBackupSearchPaths
+        {
+            get { return ((global::System.Collections.Specialized.StringCollection)(this["DeviceBackupSearchPaths"])); }
+            set { this["DeviceBackupSearchPaths"] = value; }
+        }
+
+        [global::System.Configuration.UserScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("")]
+        public string CreateNewBackupRootDirectory
+        {
+            get { return ((string)(this["CreateNewBackupRootDirectory"])); }
+            set { this["CreateNewBackupRootDirectory"] = value; }
+        }
     }
 }

@@ -8,7 +8,7 @@ using System.Text;
 
 namespace iExplorer.Backup_Management.Encryption
 {
-    internal class BackupDecryptor
+    public partial class BackupDecryptor
     {
         /// <summary>
         /// Tags that belong to a class entry. WRAP is listed here too, but the first WRAP in the
