@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Text;
+using System.Xml;
 using System.Xml.Serialization;
 
 namespace iExplorer.PlistCS
@@ -32,7 +33,9 @@ namespace iExplorer.PlistCS
                 BinaryPlist.bplist2xml(data, data.Length, out data, false);
 
             plist root;
-            using (var reader = new StreamReader(new MemoryStream(data), Encoding.UTF8))
+            // The DOCTYPE's DTD is not fetched.
+            var settings = new XmlReaderSettings { DtdProcessing = DtdProcessing.Ignore, XmlResolver = null };
+            using (var reader = XmlReader.Create(new MemoryStream(data), settings))
                 root = (plist)new XmlSerializer(typeof(plist)).Deserialize(reader);
 
             return Convert(root.Item, root.ItemElementName.ToString());
