@@ -11,7 +11,7 @@ namespace RFC3394
 
         /// <summary>
         /// Unwraps wrappedKey (n+1 blocks of 8 bytes) with the key-encryption key kek; throws a
-        /// CryptographicException when the integrity check fails (a wrong key).
+        /// CryptographicException "Integrity check failed." for a wrong key.
         /// </summary>
         public static byte[] UnwrapKey(byte[] kek, byte[] wrappedKey)
         {
@@ -49,7 +49,7 @@ namespace RFC3394
             }
 
             for (var k = 0; k < 8; k++)
-                if (a[k] != DefaultIV[k]) throw new CryptographicException("The key could not be unwrapped (integrity check failed).");
+                if (a[k] != DefaultIV[k]) throw new CryptographicException("Integrity check failed.");
             return r;
         }
     }

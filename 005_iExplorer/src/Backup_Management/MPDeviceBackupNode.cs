@@ -102,7 +102,7 @@ namespace iExplorer.Backup_Management
         }
 
         public long fileSize =>
-        FileRecord?.FileLength ?? (long? )fileProperties.ValueOrDefault( "Size" ) ?? 0;
+        FileRecord?.FileLength ?? ( fileProperties.ValueOrDefault( "Size" ) as IConvertible )?.ToInt64( null ) ?? 0;
 
         public byte[] fileEncryptionKey
         {

@@ -42,10 +42,10 @@ namespace iExplorer.Lib {
 		}
 
 		/// <summary>
-		/// Numbers stored inline are unboxed here, so the boxed type must match exactly or an
-		/// InvalidCastException is thrown.
+		/// Integers stored inline are unboxed here, so the boxed type must match exactly or an
+		/// InvalidCastException is thrown. A real is read back as a double and converted.
 		/// </summary>
-		public float DecodeFloat(string key) => (float)Root[key];
+		public float DecodeFloat(string key) => Convert.ToSingle(Root[key]);
 
 		public int DecodeInt(string key) => (int)Root[key];
 

@@ -10,8 +10,9 @@ namespace iExplorer.PlistCS
 {
     /// <summary>
     /// Reads a property list (XML or binary) into plain values: a dict becomes
-    /// Dictionary&lt;string, object&gt;, an array List&lt;object&gt;, then string, long, double,
-    /// bool, DateTime (UTC) and byte[]. Built on the tree's own readers: BinaryPlist turns a binary
+    /// Dictionary&lt;string, object&gt;, an array List&lt;object&gt;, then string, int or long, double,
+    /// bool, DateTime (UTC) and byte[]; an integer is an int when it fits, else a long, and a
+    /// keyed archive's UID a ulong. Built on the tree's own readers: BinaryPlist turns a binary
     /// plist into XML, and the plist.xsd classes (plist, dict, array) deserialize the XML.
     /// </summary>
     public static class Plist
@@ -51,8 +52,8 @@ namespace iExplorer.PlistCS
                         rtn[d.key[i]] = Convert(d.Items[i], d.ItemsElementName[i].ToString());
                     // BinaryPlist writes a keyed archive's UID as a dict with the one key CF$UID;
                     // it is read as the ulong index it stands for.
-                    if (rtn.Count == 1 && rtn.ValueOrDefault("CF$UID") is long uid)
-                        return (ulong)uid;
+                    if (rtn.Count == 1 && rtn.ValueOrDefault("CF$UID") is IConvertible uid && !(uid is string))
+                        return (ulong)uid.ToInt64(null);
                     return rtn;
                 case array a:
                     var list = new List<object>();
@@ -69,7 +70,8 @@ namespace iExplorer.PlistCS
             switch (elementName)
             {
                 case "integer":
-                    return long.Parse(text.Trim(), CultureInfo.InvariantCulture);
+                    var value = long.Parse(text.Trim(), CultureInfo.InvariantCulture);
+                    return value >= int.MinValue && value <= int.MaxValue ? (object)(int)value : value;
                 case "true":
                     return true;
                 case "false":
