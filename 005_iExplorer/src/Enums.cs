@@ -42,18 +42,6 @@ namespace iExplorer
 
     public enum IEControlViewType { Explorer, MediaLibrary }
 
-    /// <summary>
-    /// The icon of an item in the navigation bar (the older IENavbarIconType is the same enum).
-    /// </summary>
-    public enum NavbarIconType
-    {
-        Unknown, Root, Folder, Home, Desktop, Documents, InternalDisk, RemovableDisk, AirDrop,
-        iPhone, iPad, iPod, iPodTouch, Apps, Media, Book, Bookmark, Add, Remove,
-        Backup, BackupRoot, BackupExplorer, iCloud, AddressBook, SMS, Safari, CallHistory, Calendar, Notes, VoiceMail,
-        VoiceMemo, Camera, Photo, PhotosRoot, PhotoStream, EventPhotoAlbum, FacePhotoAlbum, GenericPhotoAlbum, RecordedVideos,
-        MediaLibrary, Music, Movie, TvShow, Podcast, Audiobook, iTunesU, Ringtone, Purchased, Playlist, SmartPlaylist
-    }
-
     public enum IEOverViewButtonType
     {
         Root, MediaFolder, Apps, Documents, AwesomeFilesDocs, Bookmarks, MountDevice, Music, AutoTransfer, PhotosAndVideo,
@@ -142,4 +130,19 @@ namespace iExplorer
     public enum NoteExportType { Txt, Pdf }
 
     public enum SafariExportType { Csv, Txt, Html }
+}
+
+namespace iExplorer.Controls
+{
+    /// <summary>
+    /// The icon of an item in the navigation bar (the older IENavbarIconType is the same enum).
+    /// </summary>
+    public enum NavbarIconType
+    {
+        Unknown, Root, Folder, Home, Desktop, Documents, InternalDisk, RemovableDisk, AirDrop,
+        iPhone, iPad, iPod, iPodTouch, Apps, Media, Book, Bookmark, Add, Remove,
+        Backup, BackupRoot, BackupExplorer, iCloud, AddressBook, SMS, Safari, CallHistory, Calendar, Notes, VoiceMail,
+        VoiceMemo, Camera, Photo, PhotosRoot, PhotoStream, EventPhotoAlbum, FacePhotoAlbum, GenericPhotoAlbum, RecordedVideos,
+        MediaLibrary, Music, Movie, TvShow, Podcast, Audiobook, iTunesU, Ringtone, Purchased, Playlist, SmartPlaylist
+    }
 }

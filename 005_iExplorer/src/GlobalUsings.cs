@@ -1,3 +1,4 @@
-// Names of the older generation that stand for the same types as the newer ones.
-global using IEFileSystemItem = iExplorer.FileSystemItem;
-global using IENavbarIconType = iExplorer.NavbarIconType;
+// The navigation icons live in iExplorer.Controls; most files name them without importing it.
+global using iExplorer.Controls;
+// The older generation's name for the same enum.
+global using IENavbarIconType = iExplorer.Controls.NavbarIconType;

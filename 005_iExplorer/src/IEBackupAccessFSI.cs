@@ -1,7 +1,6 @@
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using iExplorer.Backup_Management;
-using iExplorer.Database_Parsing.Backups.Contacts;
 using iExplorer.Properties;
 using iExplorer.Utilities;
 

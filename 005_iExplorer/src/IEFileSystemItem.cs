@@ -1,3 +1,5 @@
+// The older generation's name for the base of all items (joined with FileSystemItem).
+global using IEFileSystemItem = iExplorer.FileSystemItem;
 using System;
 using System.Collections;
 using System.Collections.Generic;

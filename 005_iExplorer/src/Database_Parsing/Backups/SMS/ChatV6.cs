@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using iExplorer.Database_Parsing.Backups.SMSSource;
 using System.Collections;
 using System.Data;
 using System.Runtime.Caching;
