@@ -5,11 +5,8 @@ using System.Data.SQLite;
 using System.IO;
 using System.Windows;
 using iExplorer.Database_Parsing.Backups.Notes.Account;
-using iExplorer.Database_Parsing.Backups.Notes.Attachment;
-using iExplorer.Database_Parsing.Backups.Notes.Folder;
 using iExplorer.Database_Parsing.Backups.Notes.Notes;
 using iExplorer.Utilities;
-using IOS7BackupManager;
 
 namespace iExplorer.Database_Parsing.Backups.Notes.DB_Reader
 {
