@@ -761,7 +761,7 @@ namespace iExplorer
             return 0;
         }
 
-        public static int bplist2xml(byte[] ptr, int len, out byte[] xml, bool useOpenStepEpoch)
+        public static int bplist2xml(byte[] ptr, int len, out byte[] xml, bool debug = false)
         {
             BinaryPlist plist = new BinaryPlist();
 
@@ -773,7 +773,7 @@ namespace iExplorer
             return xml.Length;
         }
 
-        public static int bplist2xml(string filename, out byte[] xml, bool useOpenStepEpoch)
+        public static int bplist2xml(string filename, out byte[] xml, bool debug = false)
         {
             BinaryPlist plist = new BinaryPlist();
 

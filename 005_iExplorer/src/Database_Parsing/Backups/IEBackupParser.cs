@@ -11,7 +11,7 @@ namespace iExplorer.Database_Parsing.Backups
     /// Base class for backup database parsers. Parsing runs at most once per NotParsed state and
     /// only after the backup explorer has finished loading.
     /// </summary>
-    abstract class IEBackupParser
+    public abstract partial class IEBackupParser
     {
         public enum IEParsingStatus
         {

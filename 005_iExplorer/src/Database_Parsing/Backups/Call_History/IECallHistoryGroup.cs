@@ -71,7 +71,7 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 					return _groupName;
 				}
 
-				ABPerson abp = _backupRootFSI.fsi_AddressBook.AddressBookDatabase.abPersonWithPhoneNumber(_groupAddress);
+				ABPerson abp = _backupRootFSI.fsi_AddressBook.AddressBookDatabase.abPersonWithAddress(_groupAddress);
 				if (abp != null)
 				{
 					_groupName = abp.Name;
@@ -94,7 +94,7 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 			get
 			{
 				// Looked up on every read, with no caching.
-				ABPerson abperson = _backupRootFSI.fsi_AddressBook.AddressBookDatabase.abPersonWithPhoneNumber(_groupAddress);
+				ABPerson abperson = _backupRootFSI.fsi_AddressBook.AddressBookDatabase.abPersonWithAddress(_groupAddress);
 				if (abperson == null || abperson._image == null)
 				{
 					BitmapImage genericImage = new BitmapImage(new Uri("pack://application:,,,/Images/Address Book Icons/GenericUser.png"));

@@ -208,7 +208,7 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 				}
 
 				//Do a database lookup on the phone number, and return a contact name if we find one.
-				ABPerson abp = _backupRootFSI.fsi_AddressBook.AddressBookDatabase.abPersonWithPhoneNumber(_contactAddress);
+				ABPerson abp = _backupRootFSI.fsi_AddressBook.AddressBookDatabase.abPersonWithAddress(_contactAddress);
 				if (abp != null)
 				{
 					_contactName = abp.Name;

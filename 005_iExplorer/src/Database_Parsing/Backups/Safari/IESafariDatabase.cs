@@ -1,4 +1,3 @@
-using Plist;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -103,9 +102,9 @@ namespace iExplorer.Database_Parsing.Backups.Safari {
                     return null;
                 var root = doc.toDictionary();
 
-                var historyDates = ((Plist.array)root["WebHistoryDates"]).Items;
+                var historyDates = ((array)root["WebHistoryDates"]).Items;
 
-                foreach (Plist.dict item in historyDates) {
+                foreach (dict item in historyDates) {
                     int titleIndex = -1;
                     int urlIndex_alt = -1;
                     int lastVisitDateIndex = -1;
@@ -143,7 +142,7 @@ namespace iExplorer.Database_Parsing.Backups.Safari {
                     // The first redirect URL wins over the plain URL. Entries with neither are
                     // skipped.
                     if (redirectURLIndex >= 0) {
-                        var redirectURLs = (Plist.array)item.Items[redirectURLIndex];
+                        var redirectURLs = (array)item.Items[redirectURLIndex];
                         itemNode.url = redirectURLs.Items[0].ToString();
                     } else if (urlIndex_alt >= 0) {
                         itemNode.url = (string)item.Items[urlIndex_alt];
