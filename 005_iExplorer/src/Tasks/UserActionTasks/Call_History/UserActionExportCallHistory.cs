@@ -7,7 +7,6 @@ using System.Collections.Concurrent;
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
-using IExplorer.Utilities;
 using PhoneNumbers;
 using Task = System.Threading.Tasks.Task;
 
