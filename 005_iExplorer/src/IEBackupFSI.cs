@@ -13,7 +13,7 @@ using LOG = iExplorer.IEDebugLog;
 
 namespace iExplorer
 {
-	internal class IEBackupFSI : IEFileSystemItem
+	public class IEBackupFSI : IEFileSystemItem
 	{
 		/// <summary>
 		/// Child for Backup Explorer

@@ -11,7 +11,7 @@ namespace iExplorer
 	/// <summary>
 	/// Call history node under a backup; the database is built from the owning backup root.
 	/// </summary>
-	internal class IEFSICallHistoryRoot : IEFileSystemItem
+	public class IEFSICallHistoryRoot : IEFileSystemItem
 	{
 		public readonly IECallHistoryDatabase CallHistoryDatabase;
 

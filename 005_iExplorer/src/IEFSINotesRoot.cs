@@ -7,7 +7,7 @@ namespace iExplorer
     /// Root node for a backup's Notes. It has no tree children, and the notes database is built
     /// from the owning backup.
     /// </summary>
-    class IEFSINotesRoot : IEFileSystemItem
+    public class IEFSINotesRoot : IEFileSystemItem
     {
         public readonly IENotesDatabase NotesDatabase;
         

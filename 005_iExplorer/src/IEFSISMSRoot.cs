@@ -7,7 +7,7 @@ namespace iExplorer
     /// Root node for a backup's Messages, with the owner's number and name cached from the nearest
     /// backup root.
     /// </summary>
-    class IEFSISMSRoot : IEFileSystemItem
+    public class IEFSISMSRoot : IEFileSystemItem
     {
         public readonly IESMSDatabase smsDatabase;
         string _meNumber;

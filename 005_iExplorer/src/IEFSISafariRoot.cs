@@ -7,7 +7,7 @@ namespace iExplorer
     /// Root node for a backup's Safari data. It has no tree children, and the database is built
     /// from the owning backup.
     /// </summary>
-    class IEFSISafariRoot : IEFileSystemItem
+    public class IEFSISafariRoot : IEFileSystemItem
     {
         public readonly IESafariDatabase safariDatabase;
         

@@ -6,7 +6,7 @@ namespace iExplorer
     /// <summary>
     /// Root node for a backup's Voicemail. It has no tree children.
     /// </summary>
-    class IEFSIVoicemailRoot : IEFileSystemItem
+    public class IEFSIVoicemailRoot : IEFileSystemItem
     {
         public readonly IEVoicemailDatabase voicemailDatabase;
         

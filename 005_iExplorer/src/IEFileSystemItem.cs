@@ -24,7 +24,7 @@ namespace iExplorer
     /// <summary>
     /// Base class of every item shown in the file system views
     /// </summary>
-    internal abstract partial class FileSystemItem : INotifyPropertyChanged
+    public abstract partial class FileSystemItem : INotifyPropertyChanged
     {
         #region Fields
         internal readonly FSItemType FSIType;

@@ -5,7 +5,7 @@ namespace iExplorer
     /// <summary>
     /// A label and value pair for the details list; the value is either plain text or a Hyperlink.
     /// </summary>
-    internal class IEPreviewDetailsBindingItem
+    public class IEPreviewDetailsBindingItem
     {
         public IEPreviewDetailsBindingItem(string itemName, string itemValue)
         {

@@ -10,7 +10,7 @@ using System.Threading;
 
 namespace iExplorer
 {
-	enum IEPreviewType
+	public enum IEPreviewType
 	{
 		Audio,
 		Video,

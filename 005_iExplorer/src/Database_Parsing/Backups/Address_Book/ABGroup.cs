@@ -3,7 +3,7 @@ using System.Collections.Generic;
 
 namespace iExplorer.Database_Parsing.Backups.Address_Book
 {
-    internal class ABGroup
+    public class ABGroup
     {
         public UInt32 ID;
         public Boolean isMaster;

@@ -18,7 +18,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
     /// from its fields. Labels for multi-values are looked up in the parent database, so that
     /// database must be set before any label-dependent member runs.
     /// </summary>
-    class ABPerson
+    public class ABPerson
     {
         public String _firstName = "";
         public String _lastName = "";

@@ -6,7 +6,7 @@ using iExplorer.Utilities;
 namespace iExplorer.Database_Parsing.Backups.Call_History
 {
 	// Contains the list of all Call History objects (IECallHistoryItems and IECallHistoryGroups)
-	class IECallHistoryDatabase : IEBackupParser, IEBackupParserProtocol
+	public class IECallHistoryDatabase : IEBackupParser, IEBackupParserProtocol
 	{
 		#region Properties
 		private List<IECallHistoryGroup> _allCHGroups;

@@ -7,7 +7,7 @@ using iExplorer.Utilities;
 
 namespace iExplorer.Database_Parsing.Backups.Call_History
 {
-	class IECallHistoryGroup
+	public class IECallHistoryGroup
 	{
 		#region Properties
 

@@ -9,7 +9,7 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 	/// <summary>
 	/// IECallHistoryItem holds a single call event - sent or received.
 	/// </summary>
-	class IECallHistoryItem
+	public class IECallHistoryItem
 	{
 		#region Properties
 		private IECallHistoryItemType _callType = IECallHistoryItemType.Unknown;

@@ -11,7 +11,7 @@ using iExplorer.Utilities;
 namespace iExplorer.Database_Parsing.Backups.Notes
 {
     // Represents a note from a pre-iOS 9 note database
-    class LegacyNote : Note
+    public class LegacyNote : Note
     {
         #region Properties
 

@@ -7,7 +7,7 @@ using System.Windows.Markup;
 using iExplorer.Utilities;
 
 namespace iExplorer.Database_Parsing.Backups.Notes {
-    internal abstract class Note {
+    public abstract class Note {
 		public static readonly Size MaxImageSize = new Size(1000, 1000);
 
 		public string Title { get; set; }
