@@ -9,7 +9,7 @@ using System.Text;
 
 namespace iExplorer.Utilities
 {
-    internal class IEBackupUtilities
+    internal partial class IEBackupUtilities
     {
         public const string DEFAULT_CONTACT_NAME   = "[Unknown Contact]";
         public const string DEFAULT_SMS_MESSAGE_TEXT = "[Message Not Available]";
