@@ -124,8 +124,23 @@ namespace Ical.Net.DataTypes
     /// </summary>
     public class Trigger
     {
-        public CalDateTime DateTime { get; set; }
-        public TimeSpan? Duration { get; set; }
+        private CalDateTime _dateTime;
+        private TimeSpan? _duration;
+
+        /// <summary>
+        /// A trigger is a date or a duration: setting one clears the other.
+        /// </summary>
+        public CalDateTime DateTime
+        {
+            get => _dateTime;
+            set { _dateTime = value; if (value != null) _duration = null; }
+        }
+
+        public TimeSpan? Duration
+        {
+            get => _duration;
+            set { _duration = value; if (value != null) _dateTime = null; }
+        }
     }
 }
 

@@ -66,6 +66,12 @@ namespace iExplorer
         /// </summary>
         public static string Right(this string value, int length) => value.Length <= length ? value : value.Substring(value.Length - length);
 
+        /// <summary>
+        /// The date the text gives in exactly this format, or null when it does not.
+        /// </summary>
+        public static DateTime? ToDate(this string text, string format)
+            => DateTime.TryParseExact(text, format, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out var date) ? date : (DateTime?)null;
+
         public static string RemoveInvalidFilenameChars(this string fileName) => Utilities.MPUtilities.RemoveInvalidFilenameChars(fileName);
 
         public static string SanitizeFilename(this string fileName) => Utilities.MPUtilities.RemoveInvalidFilenameChars(fileName);

@@ -304,7 +304,8 @@ namespace iExplorer.Utilities
 
         public static int? SqlInt(object sqlValue)
         {
-            return Convert.IsDBNull(sqlValue) ? (int?) null : Convert.ToInt32(sqlValue);
+            // Rows read with RowToDictionaryDT carry NULL as a C# null, which is missing too.
+            return sqlValue == null || Convert.IsDBNull(sqlValue) ? (int?) null : Convert.ToInt32(sqlValue);
         }
 
         public static long? SqlLong(object sqlValue)
