@@ -27,23 +27,47 @@ namespace iExplorer.Tests
         public void WritePlist(string name, Dictionary<string, object> dict) => File.WriteAllBytes(Path.Combine(Location, name), BinaryPlist(dict));
 
         /// <summary>
-        /// A binary plist (bplist00) of one dict whose values are strings, booleans, integers or data.
+        /// A keyed archive's reference to an entry of its $objects.
         /// </summary>
-        public static byte[] BinaryPlist(Dictionary<string, object> dict)
+        public struct Uid
         {
-            var objects = new List<byte[]> { null };
-            foreach (var key in dict.Keys) objects.Add(Marker(0x50, key.Length).Concat(Encoding.ASCII.GetBytes(key)).ToArray());
-            foreach (var value in dict.Values)
+            public Uid(int index) => Index = index;
+            public int Index { get; }
+        }
+
+        /// <summary>
+        /// A binary plist (bplist00) of dicts, arrays, strings, booleans, integers, reals (float: 4
+        /// bytes, double: 8), data and UIDs, the way the device writes them.
+        /// </summary>
+        public static byte[] BinaryPlist(object root)
+        {
+            var objects = new List<byte[]>();
+            int Add(object value)
             {
+                var index = objects.Count;
+                objects.Add(null);
                 switch (value)
                 {
-                    case bool b: objects.Add(new[] { (byte)(b ? 0x09 : 0x08) }); break;
-                    case long l: objects.Add(new byte[] { 0x13 }.Concat(BitConverter.GetBytes(IPAddress.HostToNetworkOrder(l))).ToArray()); break;
-                    case byte[] d: objects.Add(Marker(0x40, d.Length).Concat(d).ToArray()); break;
-                    default: var s = (string)value; objects.Add(Marker(0x50, s.Length).Concat(Encoding.ASCII.GetBytes(s)).ToArray()); break;
+                    case Dictionary<string, object> dict:
+                        var refs = dict.Keys.Select(k => Add(k)).Concat(dict.Values.Select(v => Add(v))).ToList();
+                        objects[index] = Marker(0xD0, dict.Count).Concat(refs.Select(r => (byte)r)).ToArray();
+                        break;
+                    case List<object> list:
+                        var items = list.Select(v => Add(v)).ToList();
+                        objects[index] = Marker(0xA0, list.Count).Concat(items.Select(r => (byte)r)).ToArray();
+                        break;
+                    case bool b: objects[index] = new[] { (byte)(b ? 0x09 : 0x08) }; break;
+                    case int i: objects[index] = new byte[] { 0x12 }.Concat(BitConverter.GetBytes(IPAddress.HostToNetworkOrder(i))).ToArray(); break;
+                    case long l: objects[index] = new byte[] { 0x13 }.Concat(BitConverter.GetBytes(IPAddress.HostToNetworkOrder(l))).ToArray(); break;
+                    case float f: objects[index] = new byte[] { 0x22 }.Concat(Enumerable.Reverse(BitConverter.GetBytes(f))).ToArray(); break;
+                    case double d: objects[index] = new byte[] { 0x23 }.Concat(Enumerable.Reverse(BitConverter.GetBytes(d))).ToArray(); break;
+                    case byte[] data: objects[index] = Marker(0x40, data.Length).Concat(data).ToArray(); break;
+                    case Uid u: objects[index] = new byte[] { 0x80, (byte)u.Index }; break;
+                    default: var s = (string)value; objects[index] = Marker(0x50, s.Length).Concat(Encoding.ASCII.GetBytes(s)).ToArray(); break;
                 }
+                return index;
             }
-            objects[0] = Marker(0xD0, dict.Count).Concat(Enumerable.Range(1, dict.Count * 2).Select(i => (byte)i)).ToArray();
+            Add(root);
 
             var output = new List<byte>(Encoding.ASCII.GetBytes("bplist00"));
             var offsets = new List<int>();
