@@ -475,14 +475,14 @@ namespace iExplorer
                         float f;
                         Get(out f);
                         sacb("real");
-                        iacb(f.ToString());
+                        iacb(f.ToString("R", System.Globalization.CultureInfo.InvariantCulture));
                     }
                     else if (int_size == 8)
                     {
                         double d;
                         Get(out d);
                         sacb("real");
-                        iacb(d.ToString());
+                        iacb(d.ToString("R", System.Globalization.CultureInfo.InvariantCulture));
                     }
                     else
                     {

@@ -33,7 +33,12 @@ namespace iExplorer.Tests
                 { "$archiver", "NSKeyedArchiver" }, { "$version", 100000 }, { "$top", new Dictionary<string, object> { { "root", new Uid(1) } } }, { "$objects", objects }
             });
 
-            var transcript = Lib.KeyedUnarchiver.UnarchiveObject<VMVoicemailTranscript>(archive);
+            // Decoded under a culture that writes "0,875": plist reals are read the same everywhere.
+            var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            VMVoicemailTranscript transcript;
+            try { transcript = Lib.KeyedUnarchiver.UnarchiveObject<VMVoicemailTranscript>(archive); }
+            finally { System.Threading.Thread.CurrentThread.CurrentCulture = culture; }
 
             Assert.Equal("Call me back", transcript.TranscriptionString);
             var segment = Assert.Single(transcript.Segments);
