@@ -70,7 +70,10 @@ namespace iExplorer.PlistCS
             switch (elementName)
             {
                 case "integer":
-                    var value = long.Parse(text.Trim(), CultureInfo.InvariantCulture);
+                    // BinaryPlist prints an 8-byte integer unsigned; read back, it is the signed
+                    // value the plist holds (-1 rather than 18446744073709551615).
+                    var value = long.TryParse(text.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out var signed)
+                        ? signed : unchecked((long)ulong.Parse(text.Trim(), CultureInfo.InvariantCulture));
                     return value >= int.MinValue && value <= int.MaxValue ? (object)(int)value : value;
                 case "true":
                     return true;
