@@ -107,7 +107,9 @@ namespace iExplorer.Backup_Management.Encryption
 
         /// <summary>
         /// File attributes stored encrypted with the keybag's class key (first 4 bytes of the
-        /// data: the protection class, then the AES-CBC data) and the salt as IV.
+        /// data: the protection class, then the AES-CBC data) and the salt as IV. ManifestDBReader
+        /// reads the decrypted Manifest.db, whose file column is plain, and passes no salt, so
+        /// backups made by the device don't come here.
         /// </summary>
         public byte[] DecryptFileAttributes(byte[] data, byte[] salt)
         {
