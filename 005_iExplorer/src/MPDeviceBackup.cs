@@ -404,7 +404,7 @@ namespace iExplorer
                 if (IsEncrypted)
                 {
                     //While iOS4,5 etc e.g. iOS 5 (and 4.3 and above) provide encryption they do it through a different system, thus we can return false
-                    return Metadata?.BackupKeybag != null;
+                    return Metadata?.BackupKeybag == null;
                 }
 
                 return false;
