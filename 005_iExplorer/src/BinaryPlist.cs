@@ -475,14 +475,14 @@ namespace iExplorer
                         float f;
                         Get(out f);
                         sacb("real");
-                        iacb(f.ToString());
+                        iacb(f.ToString("R", System.Globalization.CultureInfo.InvariantCulture));
                     }
                     else if (int_size == 8)
                     {
                         double d;
                         Get(out d);
                         sacb("real");
-                        iacb(d.ToString());
+                        iacb(d.ToString("R", System.Globalization.CultureInfo.InvariantCulture));
                     }
                     else
                     {
@@ -761,7 +761,7 @@ namespace iExplorer
             return 0;
         }
 
-        public static int bplist2xml(byte[] ptr, int len, out byte[] xml, bool useOpenStepEpoch)
+        public static int bplist2xml(byte[] ptr, int len, out byte[] xml, bool debug = false)
         {
             BinaryPlist plist = new BinaryPlist();
 
@@ -773,7 +773,7 @@ namespace iExplorer
             return xml.Length;
         }
 
-        public static int bplist2xml(string filename, out byte[] xml, bool useOpenStepEpoch)
+        public static int bplist2xml(string filename, out byte[] xml, bool debug = false)
         {
             BinaryPlist plist = new BinaryPlist();
 

@@ -6,7 +6,7 @@ using System.Data.SQLite;
 using System.Linq;
 using System.Reflection;
 using System.Text.RegularExpressions;
-using iExplorer.File_System_Item.Photos.PhotosTables;
+using static iExplorer.File_System_Item.Photos.PhotosTables;
 using Odyssey;
 
 namespace iExplorer.Utilities
@@ -304,7 +304,8 @@ namespace iExplorer.Utilities
 
         public static int? SqlInt(object sqlValue)
         {
-            return Convert.IsDBNull(sqlValue) ? (int?) null : Convert.ToInt32(sqlValue);
+            // Rows read with RowToDictionaryDT carry NULL as a C# null, which is missing too.
+            return sqlValue == null || Convert.IsDBNull(sqlValue) ? (int?) null : Convert.ToInt32(sqlValue);
         }
 
         public static long? SqlLong(object sqlValue)

@@ -1,0 +1,4 @@
+// The navigation icons live in iExplorer.Controls; most files name them without importing it.
+global using iExplorer.Controls;
+// The older generation's name for the same enum.
+global using IENavbarIconType = iExplorer.Controls.NavbarIconType;
