@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using System.Windows;
 using System.Windows.Documents;
 using Humanizer;
-using iExplorer.Threading;
 
 namespace iExplorer
 {

@@ -6,7 +6,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Forms;
 using iExplorer.PlistCS;
-using iExplorer.Threading;
 using iExplorer.Utilities;
 using System.Timers;
 

@@ -1,4 +1,3 @@
-using iExplorer.Database_Parsing.MobileBackup;
 using iExplorer.File_System_Item.App_Access;
 using iExplorer.Tasks;
 using iExplorer.Utilities;

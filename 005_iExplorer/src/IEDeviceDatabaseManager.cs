@@ -3,15 +3,11 @@ using System.ComponentModel;
 using System.IO;
 using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
-using iExplorer.Annotations;
 using iExplorer.Database_Parsing.Media;
 using iExplorer.Database_Parsing.Photos;
-using iExplorer.Database_Parsing.Voicemails;
 using iExplorer.Properties;
-using iExplorer.Resources.Lang;
 using iExplorer.Tasks;
 using iExplorer.Utilities;
-using iExplorer.Views.SettingsView;
 using MahApps.Metro.IconPacks;
 using JetBrains.Annotations;
 

@@ -8,7 +8,6 @@ using System.Runtime.CompilerServices;
 using System.Windows;
 using System.Windows.Media.Imaging;
 using Humanizer;
-using iExplorer.Annotations;
 using iExplorer.Utilities;
 using JetBrains.Annotations;
 using Nito.AsyncEx;

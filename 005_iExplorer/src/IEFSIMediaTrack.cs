@@ -4,15 +4,8 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Media;
 using Humanizer;
-using iExplorer.Backup_Library;
-using iExplorer.Database_Parsing.Music;
 using iExplorer.File_System_Item;
 using iExplorer.File_System_Item.DragAndDrop;
-using iExplorer.UI;
-using iExplorer.UI.Control_Panel;
-using iExplorer.UI.Control_Panel.DeviceBackups;
-using iExplorer.UI.DetailsView;
-using iExplorer.UI.ToolbarView;
 using iExplorer.Utilities;
 using IDeviceLibrary;
 

@@ -4,7 +4,6 @@ using System.Drawing;
 using System.IO;
 using System.Windows.Media;
 using iExplorer.Database_Parsing.Photos;
-using iExplorer.Database_Parsing.Shared;
 using iExplorer.File_System_Item;
 using iExplorer.Tasks;
 using iExplorer.Utilities;

@@ -3,14 +3,9 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
 using System.Windows.Media;
-using iExplorer.Backup_Library;
-using iExplorer.Database_Parsing.Music;
 using iExplorer.Database_Parsing.Photos;
 using iExplorer.File_System_Item;
-using iExplorer.UI.DetailsView;
 using System.Drawing;
-using iExplorer.UI;
-using iExplorer.UI.Control_Panel.Photos;
 namespace iExplorer {
     /// <summary>
     /// A photo album backed by exactly one of two sources. Each constructor sets only one of them,

@@ -3,10 +3,8 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Threading;
-using iExplorer.Device_Calls;
 using iExplorer.File_System_Item.DragAndDrop;
 using iExplorer.File_System_Item.Photos.FSIs;
-using iExplorer.Misc;
 using iExplorer.Tasks;
 using iExplorer.Utilities;
 

@@ -1,4 +1,3 @@
-using iExplorer.Database_Parsing.PhotosDB;
 using iExplorer.Utilities;
 using iTunesLib;
 using PGK.Extensions;

@@ -6,7 +6,6 @@ using System.Xml.Serialization;
 using System.ComponentModel;
 using System.Windows.Controls;
 using iExplorer.Controls;
-using iExplorer.Managers;
 using iTunesLib;
 using MahApps.Metro.Controls.Dialogs;
 

@@ -1,4 +1,3 @@
-using iExplorer.Images;
 using System.Collections.Generic;
 using System.Drawing.Imaging;
 using System.Windows.Media;

@@ -1,4 +1,4 @@
-using PhotosTables;
+using static iExplorer.File_System_Item.Photos.PhotosTables;
 using Humanizer;
 using Humanizer.Bytes;
 using System;

@@ -1,8 +1,7 @@
 using iExplorer.File_System_Item.DragAndDrop;
-using iExplorer.File_System_Item.Photos.Tables;
 using iExplorer.Properties;
 using MahApps.Metro.IconPacks;
-using PhotosTables;
+using static iExplorer.File_System_Item.Photos.PhotosTables;
 using System;
 using System.Drawing;
 using System.IO;
