@@ -42,6 +42,9 @@ namespace iExplorer
 
     public enum IEControlViewType { Explorer, MediaLibrary }
 
+    /// <summary>How the preview pane shows a file (see MPUtilities.PreviewTypeWithFileName).</summary>
+    public enum IEPreviewType { None, Unknown, Audio, Video, Voicemail, Image, Default }
+
     public enum IEOverViewButtonType
     {
         Root, MediaFolder, Apps, Documents, AwesomeFilesDocs, Bookmarks, MountDevice, Music, AutoTransfer, PhotosAndVideo,

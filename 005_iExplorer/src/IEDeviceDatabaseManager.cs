@@ -140,7 +140,7 @@ namespace iExplorer
 	        if (file?.Result != null)
 	        {
 		        var parser = new MPITunesDBParser(DeviceRootFSI);
-		        parser.StartParser();
+		        parser.BeginParsing();
 
 		        return true;
 	        }

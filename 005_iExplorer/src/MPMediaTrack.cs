@@ -449,7 +449,7 @@ namespace iExplorer
                     int persidHigh = int.Parse(persistentTrackId.Substring(0, 8), NumberStyles.HexNumber);
                     int persidLow = int.Parse(persistentTrackId.Substring(8, 8), NumberStyles.HexNumber);
 
-                    iitTrack = iTunes.LibraryPlaylist.Tracks.ItemByPersistentID[persidHigh, persidLow];
+                    iitTrack = iTunes.LibraryPlaylist.Tracks.get_ItemByPersistentID(persidHigh, persidLow);
                 }
             }
 

@@ -298,7 +298,7 @@ namespace iExplorer
 					int zWidth = ParserUtilities.PolishRawSQLInt(SafeSQLOrdRead(sqlReader, ordZWidth));
 					string zDirectory = ParserUtilities.ConvertSQLToString(SafeSQLOrdRead(sqlReader, ordZDirectory));
 					string zFilename = ParserUtilities.ConvertSQLToString(SafeSQLOrdRead(sqlReader, ordZFilename));
-					string fullPhotoPath = ListExtension.UriCombine(zDirectory, zFilename);
+					string fullPhotoPath = Ext.UriCombine(zDirectory, zFilename);
 					string zTitle = ParserUtilities.ConvertSQLToString(SafeSQLOrdRead(sqlReader, ordZTitle));
 					DateTime zDateCreated = sqlReader.SafeGetDate(ordZDateCreated);
 					int zThumbnailIndex = ParserUtilities.PolishRawSQLInt(SafeSQLOrdRead(sqlReader, ordZThumbnailIndex));

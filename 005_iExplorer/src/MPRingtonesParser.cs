@@ -46,7 +46,7 @@ namespace iExplorer
             }
 
             byte[] output;
-            BinaryPlist.bplist2xml(localPlistPath, out output);
+            BinaryPlist.bplist2xml(localPlistPath, out output, false);
             var model = xdict.open(new StreamReader(new MemoryStream(output)));
 
             //model contains root dict with 1 file

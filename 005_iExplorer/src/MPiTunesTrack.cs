@@ -5,7 +5,7 @@ namespace iExplorer
     /// <summary>
     /// Plain holder for one library track or one ringtone or voice-memo file.
     /// </summary>
-    class MPiTunesTrack
+    public class MPiTunesTrack
     {
         string title;
         string artist;

@@ -56,7 +56,9 @@ namespace iExplorer
         /// </summary>
         public static string UriCombine(this string path, string other) => path.TrimEnd('/') + "/" + other.TrimStart('/');
 
-        public static bool FileOrDirectoryExists(string path) => File.Exists(path) || Directory.Exists(path);
+        public static string UriCombine(this string path, params string[] others) => others.Aggregate(path, UriCombine);
+
+        public static bool FileOrDirectoryExists(this string path) => File.Exists(path) || Directory.Exists(path);
 
         public static bool IsBetween<T>(this T value, T low, T high) where T : IComparable<T>
             => value.CompareTo(low) >= 0 && value.CompareTo(high) <= 0;
