@@ -13,6 +13,8 @@ namespace iExplorer
     // a book, which wraps a path
     public class IEBookFSI : FileSystemItem
     {
+        private IEDevicePathFSI _targetFSI;
+
         #region constructors
 
         /// <summary>

@@ -14,6 +14,7 @@ namespace iExplorer
     public partial class IEBooksAccessFSI : FileSystemItem
     {
         private bool _waitingOnPathFSIs;
+        private IEDevicePathFSI _booksRootFolder;
 
         public IEBooksAccessFSI(IEDeviceRootFSI parentFSI) :
             base(parentFSI, FSItemType.BooksAccess, "Books", "Books", true)

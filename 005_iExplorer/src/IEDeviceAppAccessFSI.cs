@@ -120,7 +120,7 @@ namespace iExplorer
 
         #region Awesome File Management
 
-        public IEDeviceAppDirectoryFSI AwesomeFilesRoot => Children.Cast<IEDeviceAppDirectoryFSI>().FirstOrDefault(x => x.Service.Name == "com.selmelin.AwesomeFiles");
+        public IEDeviceAppDirectoryFSI AwesomeFilesRoot => Children.Cast<IEDeviceAppDirectoryFSI>().FirstOrDefault(x => x.Service == "com.selmelin.AwesomeFiles");
 
         public IEDevicePathFSI FSIAwesomeFilesDocuments
         {

@@ -12,6 +12,8 @@ namespace iExplorer
     {
         public static IEDeviceManager SharedInstance { get; } = new IEDeviceManager();
 
+        private MobileDeviceManager deviceManager;
+
         public IEDeviceManager()
         {
             // If the listener cannot start, the error is shown and the manager lives on without

@@ -4,10 +4,12 @@ using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.IO;
+using System.Linq;
+using System.Threading;
 
 namespace iExplorer
 {
-    class IEDevicePathFSI : IEFileSystemItem, IComparable<IEDevicePathFSI>
+    public class IEDevicePathFSI : IEFileSystemItem, IComparable<IEDevicePathFSI>
     {
 
         IDeviceLibrary.IDPathInfo _idPathInfo;
@@ -23,6 +25,11 @@ namespace iExplorer
         {
             _idPathInfo = pathInfo;
         }
+        /// <summary>
+        /// The device file behind this node, for reading it as a stream.
+        /// </summary>
+        public IDeviceLibrary.DeviceFile DevFile => _idPathInfo as IDeviceLibrary.DeviceFile ?? ((IDeviceLibrary.MobileDevice)Device).ServiceWithName(Service).GetDeviceFile(FullPath);
+
         public IDeviceLibrary.IDIDevice Device
         {
             get { return _idPathInfo.Device; }
@@ -39,7 +46,7 @@ namespace iExplorer
         private void UpdatePathInfo(IDeviceLibrary.IDPathInfo newInfo)
         {
             _idPathInfo = newInfo;
-            if (_childrenAreLoaded == IEFSIChildrenLoadingStatus.Loaded)
+            if (ChildrenLoadingStatus == IEFSIChildrenLoadingStatus.Loaded)
             {
                 RefreshChildren();
             }
@@ -56,175 +63,51 @@ namespace iExplorer
             }
         }
 
-        public override void RefreshChildren()
+        /// <summary>
+        /// Lists the folder on the device again: children still there keep their nodes (and get
+        /// the device's new info), children gone are dropped and new ones are added. A file, or a
+        /// folder no longer on the device, has no children.
+        /// </summary>
+        internal override List<FileSystemItem> _RefreshChildren()
         {
-            // A refresh already in flight makes this call a no-op, so overlapping calls never run
-            // two scans at once; the status is set to Loading before the status block runs so a
-            // second caller sees it.
-            if (_childrenAreLoaded == IEFSIChildrenLoadingStatus.Loading) { return; }
-            _childrenAreLoaded = IEFSIChildrenLoadingStatus.Loading;
+            var result = new List<FileSystemItem>();
+            if (!_idPathInfo.IsDirectory) return result; // Not a directory, so has no children, ever.
 
-            string statusString = string.Format("Opening Directory {0}...", DisplayName);
+            // A fresh path info is built from the stored path and service instead of reusing the
+            // cached one, so the listing reflects the device now rather than when this node was
+            // created.
+            IDeviceLibrary.IDPathInfo newInfo = new IDeviceLibrary.IDPathInfo(_idPathInfo.Device, _idPathInfo.FullPath, _idPathInfo.Service);
+            if (!newInfo.Exists) return result;
 
-            Selmelin.MPStatusManager.SimpleStatusBlock(statusString, () =>
+            List<IDeviceLibrary.IDPathInfo> theChildren = newInfo.Children;
+            foreach (IEDevicePathFSI currentChild_DP in Children.OfType<IEDevicePathFSI>())
             {
-                try
+                // A child matches only when both the name and the file-or-folder kind agree; a
+                // file replaced by a folder of the same name is dropped and added again as a new
+                // node.
+                IDeviceLibrary.IDPathInfo matchingInfo = theChildren.FirstOrDefault(pathInfo => pathInfo.Filename == currentChild_DP.RelativePath && pathInfo.IsDirectory == currentChild_DP.IsDirectory);
+                if (matchingInfo == null) continue;
+
+                // When the device reports different info for a child that still exists, its
+                // locally cached copy is dropped so the next CachedFilePath read fetches the new
+                // bytes.
+                if (!currentChild_DP._idPathInfo.Equals(matchingInfo))
                 {
-                    if (_idPathInfo.IsDirectory)
-                    {
-                        // A fresh path info is built from the stored path and service instead of
-                        // reusing the cached one, so the listing reflects the device now rather
-                        // than when this node was created.
-                        IDeviceLibrary.IDPathInfo newInfo = new IDeviceLibrary.IDPathInfo(_idPathInfo.Device, _idPathInfo.FullPath, _idPathInfo.Service);
-
-                        if (newInfo.Exists)
-                        {
-                            List<IDeviceLibrary.IDPathInfo> theChildren = newInfo.Children;
-                            lock (_children) // These are needed to prevent deadlocks when deleting / updating stuff
-                            {
-                                List<IEFileSystemItem> childrenToRemove = new List<IEFileSystemItem>();
-
-                                // First, go through current children and either update or remove
-                                foreach (IEFileSystemItem currentChild in _children)
-                                {
-                                    // If this is a dummy child for some reason, remove it.
-                                    if (currentChild.FSIType == FSItemType.Dummy)
-                                    {
-                                        childrenToRemove.Add(currentChild);
-                                        continue;
-                                    }
-
-                                    if (currentChild.FSIType == FSItemType.DevicePath)
-                                    {
-                                        IEDevicePathFSI currentChild_DP = (IEDevicePathFSI)currentChild;
-                                        string relPath = currentChild_DP.RelativePath;
-                                        bool isDir = currentChild_DP.IsDirectory;
-                                        IDeviceLibrary.IDPathInfo matchingInfo = null;
-                                        foreach (IDeviceLibrary.IDPathInfo pathInfo in theChildren)
-                                        {
-                                            // A child matches only when both the name and the
-                                            // file-or-folder kind agree; a file replaced by a
-                                            // folder of the same name is removed and added again
-                                            // as a new node.
-                                            if ((pathInfo.Filename == relPath) && (isDir == pathInfo.IsDirectory))
-                                            {
-                                                matchingInfo = pathInfo;
-                                                break;
-                                            }
-                                        }
-                                        // this means the child exists on the device
-                                        if (matchingInfo != null)
-                                        {
-                                            // When the device reports different info for a child
-                                            // that still exists, its locally cached copy is
-                                            // dropped so the next CachedFilePath read fetches the
-                                            // new bytes.
-                                            if (!currentChild_DP._idPathInfo.Equals(matchingInfo))
-                                            {
-                                                currentChild_DP.DeleteCachedFile();
-                                            }
-                                            // UpdatePathInfo refreshes this child's own children
-                                            // only if they were already loaded, so unopened
-                                            // folders stay unloaded.
-                                            currentChild_DP.UpdatePathInfo(matchingInfo);
-                                        }
-                                        // this means it doesn't exist anymore
-                                        else
-                                        {
-                                            childrenToRemove.Add(currentChild);
-                                        }
-                                    }
-                                }
-
-
-
-                                // Now go through new device path children, and add if needed.
-                                List<IEDevicePathFSI> newlyAddedChildren = new List<IEDevicePathFSI>();
-
-                                // Reads newInfo.Children a second time rather than reusing
-                                // theChildren.
-                                foreach (IDeviceLibrary.IDPathInfo newChild in newInfo.Children)
-                                {
-                                    string relPath = newChild.Filename;
-                                    bool isDir = newChild.IsDirectory;
-                                    bool childExists = false;
-
-                                    // Look through each existing child
-                                    foreach (IEFileSystemItem currentChild in _children)
-                                    {
-                                        if (currentChild.FSIType == FSItemType.DevicePath)
-                                        {
-                                            IEDevicePathFSI currentChild_DP = (IEDevicePathFSI)currentChild;
-                                            // Check equality
-                                            if (currentChild_DP.RelativePath == relPath && currentChild_DP.IsDirectory == isDir)
-                                            {
-                                                childExists = true;
-
-                                                break;
-                                            }
-                                        }
-                                    }
-
-                                    // If it doesn't exist, add it.
-                                    if (!childExists)
-                                    {
-                                        IEDevicePathFSI dpfsi = new IEDevicePathFSI(this, newChild);
-                                        newlyAddedChildren.Add(dpfsi);
-                                    }
-                                }
-
-                                // Removals and additions are applied through the main window so
-                                // the bound collection changes where the UI expects; they are
-                                // gathered into lists first because _children cannot be changed
-                                // while it is being enumerated above.
-                                IEMainWindow.InvokeOnActiveOrNow(true, () =>
-                                {
-                                    // Now actually add to the UI
-                                    foreach (IEFileSystemItem child in childrenToRemove)
-                                        _children.Remove(child);
-
-                                    foreach (IEDevicePathFSI child in newlyAddedChildren)
-                                        _children.Add(child);
-                                });
-
-                            }
-                        }
-                        // Marked Loaded even when the directory no longer exists on the device, so
-                        // an empty result still counts as a finished load.
-                        _childrenAreLoaded = IEFSIChildrenLoadingStatus.Loaded;
-                    }
-                    else // Not a directory, so has no children, ever.
-                    {
-                        _childrenAreLoaded = IEFSIChildrenLoadingStatus.NotLoaded;
-                    }
-
-
-                    RefreshNavbarChildren();
-
+                    currentChild_DP.DeleteCachedFile();
                 }
-                catch (Exception e)
-                {
-                    Console.WriteLine("Couldn't load children.  " + e.ToString());
-                    RefreshNavbarChildren();
-                    // On failure the status goes back to NotLoaded so a later call can try again
-                    // rather than staying stuck at Loading.
-                    _childrenAreLoaded = IEFSIChildrenLoadingStatus.NotLoaded;
-                }
-
-            });
-
-            // Set when this method returns, which may be before the status block has finished its
-            // work.
-            _lastRefreshChildrenDate = DateTime.Now;
-
-        }
-
-        public override ObservableCollection<IEFileSystemItem> Children
-        {
-            get
-            {
-                return _children;
+                currentChild_DP.UpdatePathInfo(matchingInfo);
+                result.Add(currentChild_DP);
             }
+
+            // Now go through new device path children, and add if needed.
+            foreach (IDeviceLibrary.IDPathInfo newChild in theChildren)
+            {
+                if (!result.Any(c => c.RelativePath == newChild.Filename && c.IsDirectory == newChild.IsDirectory))
+                {
+                    result.Add(new IEDevicePathFSI(this, newChild));
+                }
+            }
+            return result;
         }
 
         /// <summary>
@@ -321,10 +204,9 @@ namespace iExplorer
                 }
                 else
                 {
-                    if (_childrenAreLoaded == IEFSIChildrenLoadingStatus.Loaded)
+                    if (ChildrenLoadingStatus == IEFSIChildrenLoadingStatus.Loaded)
                     {
                         UInt64 totalFileLength = _idPathInfo.FileLength;
-                        lock (_children)
                         {
                             foreach (IEFileSystemItem item in Children)
                             {
@@ -369,7 +251,7 @@ namespace iExplorer
         }
 
 
-        internal override bool AcceptsDrop
+        public override bool AcceptsDrop
         {
             get
             {
@@ -400,11 +282,11 @@ namespace iExplorer
             }
         }
 
-        internal override IETransferActionType GetTransferActionTypeWithFSI(IEFileSystemItem fsi, bool wantsCopy)
+        public override IETransferActionType GetTransferActionTypeWithFSI(IEFileSystemItem fsi, bool wantsCopy)
         {
             // Children are loaded first so the Contains check below sees the real contents of this
             // folder.
-            LoadChildrenIfNeeded();
+            LoadChildrenTask?.StartAndWait();
 
             // If the item to drop is already in us?  Do nothing!
             if (Children.Contains(fsi))
@@ -508,7 +390,7 @@ namespace iExplorer
             }
         }
 
-        internal override IENavbarIconType NavbarIcon
+        public override IENavbarIconType NavbarIcon
         {
             get
             {
@@ -523,22 +405,31 @@ namespace iExplorer
 
 
         // MARK: --- Drag And Drop ---
-        public override IEFileSystemItem CopyFileNodeIntoChildren(IEFileSystemItem sourceFSI, IETransferActionType transferActionType, bool incrementIfNeeded = false)
+        public override FileSystemItem CopyFileNodeIntoChildren(FileSystemItem sourceFSI, IETransferActionType transferActionType, CancellationToken cancelToken, FileExistsBehavior fileExistsBehavior = FileExistsBehavior.replace, string targetFilename = null)
         {
+            cancelToken.ThrowIfCancellationRequested();
 
             IEFileSystemItem retItem = null;
             // Reading CachedFilePath on the source may copy it to a local temp file first, so this
             // can be slow for device sources.
             string srcPath = sourceFSI.CachedFilePath;
-            string destPath = MPUtilities.CombineDevicePath(FullPath, sourceFSI.FileNameForDragging);
+            string destPath = MPUtilities.CombineDevicePath(FullPath, sourceFSI.FileNameForDragging ?? targetFilename);
 
             // Handle duplicate names ("file exists, overwrite?")
-            IEFileSystemItem existingItem = ChildWithDisplayName(sourceFSI.DisplayName);
+            IEFileSystemItem existingItem = Children.FirstOrDefault(x => x.DisplayName == (sourceFSI.FileNameForDragging ?? targetFilename));
             // The name clash is found by display name among loaded children, while the target path
             // is built from FileNameForDragging.
             if (existingItem != null)
             {
-                if (incrementIfNeeded)
+                if (fileExistsBehavior == FileExistsBehavior.skip)
+                {
+                    return existingItem;
+                }
+                if (fileExistsBehavior == FileExistsBehavior.abort)
+                {
+                    return null;
+                }
+                if (fileExistsBehavior == FileExistsBehavior.increment)
                 {
                     int increment = 1;
                     string fname = sourceFSI.FileNameForDragging;
@@ -554,18 +445,9 @@ namespace iExplorer
                 }
                 else
                 {
-                    System.Windows.Forms.DialogResult msgResult = System.Windows.Forms.MessageBox.Show("A file with the specified file name already exists in the target directory.  Would you like to overwrite it: \r\n\r\n" + destPath, "Overwrite Existing?", System.Windows.Forms.MessageBoxButtons.OKCancel);
-                    if (msgResult == System.Windows.Forms.DialogResult.OK)
-                    {
-                        // Removing the existing item deletes it on the device and lists the folder
-                        // again before the copy starts.
-                        RemoveChildNode(existingItem);
-                    }
-                    else
-                    {
-                        // Cancelling the overwrite returns null, the same result as a failed copy.
-                        return null;
-                    }
+                    // Replacing: removing the existing item deletes it on the device and lists the
+                    // folder again before the copy starts.
+                    RemoveChildNode(existingItem);
                 }
             }
 
@@ -577,7 +459,7 @@ namespace iExplorer
                 IDeviceLibrary.IDPathInfo navInfo = new IDeviceLibrary.IDPathInfo(Device, destPath, Service);
                 IEDevicePathFSI childPath = new IEDevicePathFSI(this, navInfo);
 
-                AddChildNode_ThreadSafe(childPath);
+                AddChildNode(childPath);
                 retItem = childPath;
             }
 
@@ -595,7 +477,7 @@ namespace iExplorer
             {
                 IDeviceLibrary.IDPathInfo navInfo = new IDeviceLibrary.IDPathInfo(Device, destPath, Service);
                 IEDevicePathFSI childPath = new IEDevicePathFSI(this, navInfo);
-                AddChildNode_ThreadSafe(childPath);
+                AddChildNode(childPath);
 
                 retVal = childPath;
             }
@@ -607,10 +489,7 @@ namespace iExplorer
 
         // MARK: --- Context Menu options ---
 
-        public override bool IsReadOnly()
-        {
-            return false;
-        }
+        public override bool IsReadOnly => false;
 
         public override void RemoveChildNode(IEFileSystemItem thisChild)
         {
@@ -636,7 +515,7 @@ namespace iExplorer
         /// </summary>
         public void RemoveChildNoDelete(IEDevicePathFSI child)
         {
-            _children.Remove(child);
+            Children = new System.Collections.Concurrent.ConcurrentBag<FileSystemItem>(Children.Where(x => x != child));
         }
 
         public IEDevicePathFSI CreatePaths(string path, bool isDirectory)
@@ -663,7 +542,7 @@ namespace iExplorer
 
             if (pathComps.Count == 0) { return null; }
             string name = pathComps[0];
-            IEDevicePathFSI child = GetChildWithPath(name) as IEDevicePathFSI;
+            IEDevicePathFSI child = ChildWithPath(name) as IEDevicePathFSI;
             if (child == null)
             {
                 // Every piece except the last is always made a folder; the last is a folder only
@@ -705,14 +584,12 @@ namespace iExplorer
 
         public override void AddChildNode(IEFileSystemItem thisChild)
         {
-            IEMainWindow.InvokeOnActiveOrNow(true, () =>
+            // Duplicates are skipped, so adding the same node twice keeps one copy.
+            if (!Children.Contains(thisChild))
             {
-                // Duplicates are skipped, so adding the same node twice keeps one copy.
-                if (!_children.Contains(thisChild))
-                {
-                    _children.Add(thisChild);
-                }
-            });
+                Children.Add(thisChild);
+                Children = new System.Collections.Concurrent.ConcurrentBag<FileSystemItem>(Children);
+            }
         }
 
         public void MoveToParent(IEDevicePathFSI parentNodeInSameService, string newName = null)
@@ -777,7 +654,7 @@ namespace iExplorer
             // Named oldParent, but this is the node at the new location's folder; oldPath is the
             // folder the item came from. Both are listed again so the item leaves one and shows in
             // the other.
-            IEFileSystemItem oldParent = DefaultTopMostNode().GetChildWithPath(Path.GetDirectoryName(newFullPath));
+            IEFileSystemItem oldParent = DefaultTopMostNode.ChildWithPath(Path.GetDirectoryName(newFullPath));
 
             oldParent.RefreshChildren();
             oldPath.RefreshChildren();
@@ -786,16 +663,13 @@ namespace iExplorer
             oldPath.IsSelectedInNavbar = true;
 
             // Returns the renamed node as found in the new folder after its refresh.
-            return oldParent.GetChildWithPath(Path.GetFileName(newFullPath));
+            return oldParent.ChildWithPath(Path.GetFileName(newFullPath));
         }
 
 
         // MARK: --- Context Menu ---
 
-        internal override bool IsTopMostType()
-        {
-            return _relativePath == "/";
-        }
+        public override bool IsTopMostType => _relativePath == "/";
 
 
         // MARK: --- Behavior properties ---
@@ -803,7 +677,7 @@ namespace iExplorer
         {
             get { return _relativePath != "/"; }
         }
-        internal override bool CanBeRemoved
+        public override bool CanBeRemoved
         {
             get { return true; }
         }
@@ -848,7 +722,7 @@ namespace iExplorer
                 }
             }
         }
-        public override List<IEFileSystemItem> MountedChildren
+        public override IEnumerable<FileSystemItem> MountedChildren
         {
             get
             {
@@ -858,51 +732,47 @@ namespace iExplorer
                 // Waits up to about 4 seconds, in half-second steps, for a load in progress; after
                 // that it returns whatever is loaded, which may be an empty list.
                 int maxWaitTime = 4;
-                if (_childrenAreLoaded == IEFSIChildrenLoadingStatus.Loading)
+                if (ChildrenLoadingStatus == IEFSIChildrenLoadingStatus.Loading)
                 {
-                    for (double waitTimeVal = 0; _childrenAreLoaded == IEFSIChildrenLoadingStatus.Loading && waitTimeVal < maxWaitTime; waitTimeVal += 0.5)
+                    for (double waitTimeVal = 0; ChildrenLoadingStatus == IEFSIChildrenLoadingStatus.Loading && waitTimeVal < maxWaitTime; waitTimeVal += 0.5)
                     {
                         System.Threading.Thread.Sleep(500);
                     }
                 }
 
                 List<IEFileSystemItem> rtn = new List<IEFileSystemItem>();
-                if (_childrenAreLoaded == IEFSIChildrenLoadingStatus.Loaded)
+                if (ChildrenLoadingStatus == IEFSIChildrenLoadingStatus.Loaded)
                 {
-                    // The copy is made through the main window so it does not read _children while
-                    // a refresh is changing it there.
-                    IEMainWindow.InvokeOnActiveOrNow(true, () =>
-                    {
-                        foreach (IEFileSystemItem child in _children)
-                        {
-                            rtn.Add(child);
-                        }
-                    });
+                    rtn.AddRange(Children);
                 }
                 return rtn;
             }
         }
 
-        public override byte[] ReadBytes(long dataOffset, int dataLength)
+        public override byte[] ReadBytes(long dataOffset, int dataLength) => ReadBytes(dataOffset, dataLength, false);
+
+        public override byte[] ReadBytes(long dataOffset, int dataLength, bool autoclose = true)
         {
             if (!IsDirectory)
             {
                 // The buffer is always dataLength long, even if the device returns fewer bytes
                 // near the end of the file. Folders return null.
                 byte[] bytes = new byte[dataLength];
-                Device.ReadBytesFromFile(FullPath, Service, dataOffset, dataLength, bytes, false);
+                Device.ReadBytesFromFile(FullPath, Service, dataOffset, dataLength, bytes, autoclose);
                 return bytes;
             }
             return null;
         }
 
-        public override int WriteBytes(long dataOffset, byte[] buffer)
+        public override int WriteBytes(long dataOffset, byte[] buffer) => WriteBytes(dataOffset, buffer, true);
+
+        public override int WriteBytes(long dataOffset, byte[] buffer, bool autoclose = true)
         {
             if (!IsDirectory)
             {
                 // The device result is cast to int as the count of bytes written; folders report
                 // 0.
-                return (int)Device.WriteBytesToFile(FullPath, Service, dataOffset, buffer.Length, buffer, true);
+                return (int)Device.WriteBytesToFile(FullPath, Service, dataOffset, buffer.Length, buffer, autoclose);
             }
             return 0;
         }

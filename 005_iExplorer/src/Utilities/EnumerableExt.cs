@@ -9,6 +9,9 @@ namespace iExplorer.Utilities
         /// Splits into consecutive chunks of size items, e.g. 5 items with size 2 give 2, 2 and 1;
         /// empty input yields nothing.
         /// </summary>
+        /// <summary>The items without repeats, in first-seen order.</summary>
+        public static IEnumerable<T> Uniq<T>(this IEnumerable<T> enumerable) => enumerable.Distinct();
+
         public static IEnumerable<IEnumerable<T>> Partition<T>(this IEnumerable<T> enumerable, int size)
         {
             int i = 0;

@@ -342,7 +342,7 @@ namespace iExplorer.Utilities
         /// versions, so calling this function to determine a db version if not there by default isn't
         /// such a good idea
         /// </summary>
-        public static bool TableContainsColumm(SQLiteConnection conn, string tableName, string colName)
+        public static bool TableContainsColumm(this SQLiteConnection conn, string tableName, string colName)
         {
             try
             {
@@ -363,7 +363,7 @@ namespace iExplorer.Utilities
             }
         }
 
-        public static List<T> ReadTableToList<T>(SQLiteConnection conn, string tableName = null,
+        public static List<T> ReadTableToList<T>(this SQLiteConnection conn, string tableName = null,
             string whereQuery = null, string fullQuery = null, string orderByQuery = null,
             bool? orderByAscendingQuery = null) where T : class, RawTable, new()
         {

@@ -14,7 +14,7 @@ namespace iExplorer.File_System_Item.App_Access
     /// <summary>
     /// File System Item representing access to an application on the device via a service. Cannot be renamed or deleted.
     /// </summary>
-    internal class IEDeviceAppDirectoryFSI : IEDevicePathFSI
+    public class IEDeviceAppDirectoryFSI : IEDevicePathFSI
     {
         private static BitmapImage FallbackIconImage;
 
@@ -42,6 +42,15 @@ namespace iExplorer.File_System_Item.App_Access
             AppAccessType accessType)
             : base(parentFSI, pathInfo, dispName) => AccessType = accessType;
 
+        /// <summary>
+        /// The app's values (name, user or system app, file sharing) as the device reports them.
+        /// </summary>
+        public IDeviceLibrary.DeviceAppData AppData { get; }
+
+        public IEDeviceAppDirectoryFSI(IEFileSystemItem parentFSI, IDeviceLibrary.IDPathInfo pathInfo, string dispName,
+            AppAccessType accessType, IDeviceLibrary.DeviceAppData appData)
+            : this(parentFSI, pathInfo, dispName, accessType) => AppData = appData;
+
 
         /// <summary>
         /// Returns path to the icon if we've already downloaded an icon.
@@ -63,11 +72,11 @@ namespace iExplorer.File_System_Item.App_Access
             _specialIconStatus = IESpecialIconStatus.Loaded;
         }
 
-        internal override bool IsTopMostType() => true;
+        public override bool IsTopMostType => true;
 
         public override bool CanBeRenamed => false;
 
-        internal override bool CanBeRemoved => false;
+        public override bool CanBeRemoved => false;
 
         public override IESpecialIconStatus SpecialIconStatus
         {
@@ -80,7 +89,7 @@ namespace iExplorer.File_System_Item.App_Access
         /// The entry is browsable only when some access is available. With AppAccessType.None it is
         /// treated as a file.
         /// </summary>
-        internal override bool IsDirectory => AccessType != AppAccessType.None;
+        public override bool IsDirectory => AccessType != AppAccessType.None;
 
         /// <summary>
         /// Gets the fallback icon, should this item fail to produce a more specific icon for some reason.

@@ -6,6 +6,8 @@ namespace iExplorer.File_System_Item.DragAndDrop
 {
 	public partial class DevicePathIStream : ReadableIStream
 	{
+		private IEDevicePathFSI Fsi { get; }
+
 		public DevicePathIStream(IEDevicePathFSI fsi)
 		{
 			this.Fsi = fsi;

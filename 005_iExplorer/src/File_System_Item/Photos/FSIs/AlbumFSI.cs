@@ -263,7 +263,7 @@ namespace iExplorer.File_System_Item.Photos.FSIs {
                 IEnumerable<FileSystemItem> items = null;
                 switch(this.AlbumType) {
                     case PhotoAlbumType.YearMomentList:
-                        var momentList = SQLiteHelper.ReadTableToList<PhotosTables.Moment>(conn: conn, table: null, where: $"ZYEARMOMENTLIST = {MomentListObj.Z_PK}");
+                        var momentList = SQLiteHelper.ReadTableToList<PhotosTables.Moment>(conn: conn, tableName: null, whereQuery: $"ZYEARMOMENTLIST = {MomentListObj.Z_PK}");
                         // Moments in one year can share a month-day label, so each later one has
                         // its counter raised until its label is unused. The loop ends only if
                         // MonthDayString changes as MonthDayStringIncrement grows.
@@ -276,10 +276,10 @@ namespace iExplorer.File_System_Item.Photos.FSIs {
                         items = momentList.Select(x => new AlbumFSI(this, x));
                         break;
                     case PhotoAlbumType.MegaMomentList:
-                        items = SQLiteHelper.ReadTableToList<PhotosTables.Moment>(conn: conn, table: null, where: $"ZMEGAMOMENTLIST = {MomentListObj.Z_PK}").Select(x => new AlbumFSI(this, x));
+                        items = SQLiteHelper.ReadTableToList<PhotosTables.Moment>(conn: conn, tableName: null, whereQuery: $"ZMEGAMOMENTLIST = {MomentListObj.Z_PK}").Select(x => new AlbumFSI(this, x));
                         break;
                     case PhotoAlbumType.Moment:
-                        items = SQLiteHelper.ReadTableToList<GenericAsset>(conn: conn, table: this.DBReader.AssetTableName, where: $"ZMOMENT = {this.MomentObj.Z_PK}")
+                        items = SQLiteHelper.ReadTableToList<GenericAsset>(conn: conn, tableName: this.DBReader.AssetTableName, whereQuery: $"ZMOMENT = {this.MomentObj.Z_PK}")
                             .Select(x => new AssetFSI(  parent: this,
                                                         asset: x,
                                                         cloudAsset: this.DBReader.CloudAssetsByMasterId?.ValueOrDefault(x.CloudMasterId)
@@ -306,8 +306,8 @@ namespace iExplorer.File_System_Item.Photos.FSIs {
                                                         ));
                         break;
                     case PhotoAlbumType.AssetKind:
-                        items = SQLiteHelper.ReadTableToList<GenericAsset>(conn: conn, table: this.DBReader.AssetTableName,
-                                where: AssetKindSqlWhereQuery(conn)
+                        items = SQLiteHelper.ReadTableToList<GenericAsset>(conn: conn, tableName: this.DBReader.AssetTableName,
+                                whereQuery: AssetKindSqlWhereQuery(conn)
                             ).Select(x => new AssetFSI( parent: this,
                                                         asset: x,
                                                         cloudAsset: this.DBReader.CloudAssetsByMasterId?.ValueOrDefault(x.CloudMasterId)

@@ -96,7 +96,7 @@ namespace iExplorer.File_System_Item.Photos.FSIs
 					case PhotosCategoryType.Moments:
 					{
 						albums = conn
-							.ReadTableToList<PhotosTables.MomentList>((string)null, "ZGRANULARITYLEVEL = 20", sortColumm: "ZREPRESENTATIVEDATE", sortDescending: false)
+							.ReadTableToList<PhotosTables.MomentList>((string)null, "ZGRANULARITYLEVEL = 20", orderByQuery: "ZREPRESENTATIVEDATE", orderByAscendingQuery: true)
 							.Select((Func<PhotosTables.MomentList, AlbumFSI>)(x => new AlbumFSI(this, x)));
 						break;
 					}
@@ -110,7 +110,7 @@ namespace iExplorer.File_System_Item.Photos.FSIs
 						// same ZPERSON make ToDictionary throw.
 						var facesById = conn.ReadTableToList<PhotosTables.DetectedFace>(null, null, FROM).ToDictionary(f => f.ZPERSON, f => f);
 						albums = conn
-							.ReadTableToList<PhotosTables.Person>(null, WHERE, sortDescending: true, sortColumm: "ZFACECOUNT")
+							.ReadTableToList<PhotosTables.Person>(null, WHERE, orderByAscendingQuery: false, orderByQuery: "ZFACECOUNT")
 							.Select((Func<PhotosTables.Person, AlbumFSI>)(x => new AlbumFSI(this, x, facesById.ValueOrDefault(x.Z_PK))));
 						break;
 					}
@@ -128,7 +128,7 @@ namespace iExplorer.File_System_Item.Photos.FSIs
 						// With no usable album lookup table the category gets no children.
 						if (genericQueryString == null) return null;
 
-						albums = conn.ReadTableToList<PhotosTables.GenericAlbum>(null, "ZKIND IN (2, 1505)", sortColumm: "ZTITLE", sortDescending: false)
+						albums = conn.ReadTableToList<PhotosTables.GenericAlbum>(null, "ZKIND IN (2, 1505)", orderByQuery: "ZTITLE", orderByAscendingQuery: true)
 							.Select((Func<PhotosTables.GenericAlbum, AlbumFSI>)(x => new AlbumFSI(this, x)));
 
 						// The lookup-table join is used only when the titled-kind query finds
