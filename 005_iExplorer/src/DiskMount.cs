@@ -350,7 +350,7 @@ namespace iExplorer
                     if (promptTask?.Result == Alert.Result.OtherButton)
                             AutoDiskMount.SetAutoMount(fsi, true);
 
-                    if (promptTask?.Result == Alert.Result.ConfimButton)
+                    if (promptTask?.Result == Alert.Result.ConfirmButton)
                             AutoDiskMount.SetAutoMount(fsi, false);
 
                     if (promptTask?.Result == Alert.Result.CancelButton)
@@ -538,7 +538,7 @@ namespace iExplorer
                             ShowCancelButton = true
                     }.ShowAsync();
 
-                    if (result != Alert.Result.ConfimButton) return false;
+                    if (result != Alert.Result.ConfirmButton) return false;
 
                     try
                     {

@@ -29,6 +29,8 @@ namespace iExplorer
             FailedToLoad
         }
 
+        public DatabaseStatus MediaLibraryDBStatus;     // ITUNESdb, MediaLibrary.sqlitedb
+
 		private IEDeviceRootFSI _dRootFSI;
         public IEDeviceRootFSI DeviceRootFSI
         {
@@ -140,7 +142,7 @@ namespace iExplorer
 	        if (file?.Result != null)
 	        {
 		        var parser = new MPITunesDBParser(DeviceRootFSI);
-		        parser.BeginParsing();
+		        parser.StartParser();
 
 		        return true;
 	        }

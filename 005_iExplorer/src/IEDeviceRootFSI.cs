@@ -206,7 +206,7 @@ namespace iExplorer
 			// Classic devices are browsed through the mounted drive. iOS devices use AFC rooted at
 			// "/", shown as "Media".
 			if (!IsIOSTypeDevice)
-				applications = new IELocalFSI(this, _driveInfo.RootDirectory.FullName);
+				applications = new IELocalFSI(this, _driveInfo.RootDirectory.FullName, true);
 			else
 				applications = new IEDevicePathFSI(this, Device.get_ServiceAFC().GetDeviceFile("/"), "Media");
 
@@ -311,7 +311,7 @@ namespace iExplorer
 
 					_fsiDocuments = FSIMedia.Children?.FirstOrDefault(x => x.DisplayName == "Documents") as IEDevicePathFSI;
 					if (_fsiDocuments == null)
-						_fsiDocuments = (IEDevicePathFSI)FSIMedia.AddNewFolderChild("Documents");
+						_fsiDocuments = (IEDevicePathFSI)FSIMedia.AddNewFolderChild("Documents", false);
 				}
 				catch (Exception e)
 				{
@@ -331,6 +331,7 @@ namespace iExplorer
 		/// Uses the device-reported free space first, then the drive's free space, then 0.
 		/// </summary>
 		public Humanizer.Bytes.ByteSize FreeCapacity => (Device?.getFreeDeviceCapacity() ?? _driveInfo?.TotalFreeSpace ?? 0).Bytes();
+		public Humanizer.Bytes.ByteSize TotalCapacity => (Device?.getTotalDeviceCapacity() ?? (ulong)(_driveInfo?.TotalSize ?? 0)).Bytes();
 		public Humanizer.Bytes.ByteSize UsedCapacity => TotalCapacity.Subtract(FreeCapacity);
 		/// <summary>
 		/// A fraction from 0 to 1. For example, 24 GB used of 32 GB gives 0.75.

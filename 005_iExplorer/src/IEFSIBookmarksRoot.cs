@@ -85,7 +85,7 @@ namespace iExplorer
 				ShowCancelButton = true
 			}.ShowAsync();
 
-			if (res == MessageDialogResult.Affirmative)
+			if (res == Alert.Result.ConfirmButton)
 			{
 				IEBookmarks.RestoreDefaultBookmarks();
 			}

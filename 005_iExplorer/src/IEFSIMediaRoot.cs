@@ -102,7 +102,7 @@ namespace iExplorer
 
             if (nextElement == null) return null;
 
-            return nextElement.ChildWithPath(split.RemoveIndex(0).Join('/'));
+            return nextElement.ChildWithPath(split.RemoveIndex(0).Join("/"));
         }
     }
 }

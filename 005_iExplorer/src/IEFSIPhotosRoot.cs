@@ -126,7 +126,7 @@ namespace iExplorer
             if (current == null)
                 return null;
 
-            return current.ChildWithPath(split.RemoveIndex(0).Join('/'));
+            return current.ChildWithPath(split.RemoveIndex(0).Join("/"));
         }
         public override bool HandlesContextMenu_ExportToDestination => true;
     }

@@ -299,7 +299,7 @@ namespace iExplorer.Tasks
         {
             // Destination is the library root plus the track's relative transfer path, passed
             // through Ext.IncrementFilePathIfNeeded.
-            var destPath = Ext.IncrementFilePathIfNeeded(Path.Combine(TargetRootDirectory, t.RelativeMediaTransferPath));
+            var destPath = MPUtilities.IncrementFilePathIfNeeded(Path.Combine(TargetRootDirectory, t.RelativeMediaTransferPath));
             var tsk = new Task(() => { t.CopyFileToPath(destPath, CancelToken); } );
             // Runs only on fault and marks the track as a failed copy, so later stages and the UI
             // can see why.
@@ -336,7 +336,7 @@ namespace iExplorer.Tasks
 
                 // The returned value always comes from the iTunes library path.
                 // MediaTransferDirectory is saved from it but not read back here.
-                var p = MPiTunesUtilities.ITunesMediaLibraryPath;
+                var p = MPiTunesUtilities.GetLocationOfITunesMediaLibraryDirectory();
 
                 if ( !string.IsNullOrEmpty(Settings.Default.MediaTransferDirectory) )
                 {
@@ -344,7 +344,7 @@ namespace iExplorer.Tasks
                     if ( p.ToUpper().EndsWith("XML") )
                     {
 
-                        p = MPiTunesUtilities.ITunesMediaLibraryPath;
+                        p = MPiTunesUtilities.GetLocationOfITunesMediaLibraryDirectory();
 
                         Settings.Default.MediaTransferDirectory = p;
                         Settings.Default.Save();
@@ -370,7 +370,7 @@ namespace iExplorer.Tasks
             // and returns null.
             if(!_itunesPlaylistLookup.ContainsKey(playlistName))
             {
-                var playlist = MPiTunesUtilities.ITunesApplication.LibrarySource.Playlists.ItemByName[playlistName];
+                var playlist = MPiTunesUtilities.ITunesApplication.LibrarySource.Playlists[playlistName];
                 if(playlist != null)
                 {
                     _itunesPlaylistLookup.Add(playlistName, playlist);

@@ -58,6 +58,35 @@ namespace iExplorer
 
         public static string UriCombine(this string path, params string[] others) => others.Aggregate(path, UriCombine);
 
+        public static string DirectoryPath(this string path) => Path.GetDirectoryName(path);
+
+        /// <summary>The text without any occurrence of value.</summary>
+        public static string Remove(this string text, string value) => text.Replace(value, "");
+
+        /// <summary>The items that are not null.</summary>
+        public static List<T> Compact<T>(this IEnumerable<T> items) where T : class => items.Where(x => x != null).ToList();
+
+        /// <summary>The list after removing item (the same list, for chaining).</summary>
+        public static List<T> RemoveObject<T>(this List<T> list, T item)
+        {
+            list.Remove(item);
+            return list;
+        }
+
+        /// <summary>The messages of the exceptions inside, innermost causes flattened.</summary>
+        public static List<string> Messages(this AggregateException exception) => exception.Flatten().InnerExceptions.Select(x => x.Message).ToList();
+
+        /// <summary>A copy of the list without the item at index.</summary>
+        public static List<T> RemoveIndex<T>(this List<T> list, int index)
+        {
+            var copy = new List<T>(list);
+            copy.RemoveAt(index);
+            return copy;
+        }
+
+        /// <summary>The items in reverse order, as a new list.</summary>
+        public static List<T> Reversed<T>(this IEnumerable<T> items) => items.Reverse().ToList();
+
         public static bool FileOrDirectoryExists(this string path) => File.Exists(path) || Directory.Exists(path);
 
         public static bool IsBetween<T>(this T value, T low, T high) where T : IComparable<T>

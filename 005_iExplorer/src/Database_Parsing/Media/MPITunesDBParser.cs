@@ -17,6 +17,11 @@ namespace iExplorer.Database_Parsing.Media
             _devRootFSI = devRootFSI;
         }
 
+        /// <summary>
+        /// Parses on the caller's thread; the caller runs the steps that follow a parse.
+        /// </summary>
+        public void StartParser() => ParserThreadStart();
+
         public void BeginParsing()
         {
             System.Threading.Thread tdb = new System.Threading.Thread(ParserThreadStart);
@@ -193,7 +198,7 @@ namespace iExplorer.Database_Parsing.Media
 
                 muslib.Add(fsiMediaTrack);
             }
-            _devRootFSI.FSIMediaLibrary.DeviceDatabaseManager.MediaCollection.AllMediaTracks = muslib;
+            _devRootFSI.FSIMediaLibrary.DeviceDatabaseManager.MediaCollection.MediaTracks = muslib;
         }
 
 
@@ -311,7 +316,7 @@ namespace iExplorer.Database_Parsing.Media
                 }
                 playListList.Add(playlist);
             }
-            _devRootFSI.FSIMediaLibrary.DeviceDatabaseManager.MediaCollection.AllMediaPlaylists = playListList;
+            _devRootFSI.FSIMediaLibrary.DeviceDatabaseManager.MediaCollection.MediaPlaylists = playListList;
         }
 
         void ReadMHBD()
@@ -386,8 +391,6 @@ namespace iExplorer.Database_Parsing.Media
                 _devRootFSI.FSIMediaLibrary.DeviceDatabaseManager.MediaLibraryDBStatus = IEDeviceDatabaseManager.DatabaseStatus.FailedToLoad;
                 Console.WriteLine("Error parsing iTunesDB database:  " + ex.ToString());
             }
-            // Runs on success and on failure, so waiters always get notified.
-            _devRootFSI.FSIMediaLibrary.DeviceDatabaseManager.MediaLibraryFinishedParsing();
         }
     }
 }

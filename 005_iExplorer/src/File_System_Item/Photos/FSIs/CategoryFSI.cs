@@ -81,9 +81,9 @@ namespace iExplorer.File_System_Item.Photos.FSIs
 
 		internal override List<FileSystemItem>? _RefreshChildren()
 		{
-			// Blocks until the database cache task finishes, skipping assets, so every query below
-			// runs only after that wait.
-			DBReader.CacheDatabaseTask.StartAndWait(cacheAssets: false);
+			// Blocks until the database cache task finishes, so every query below runs only after
+			// that wait.
+			DBReader.CacheDatabaseTask.StartAndWait();
 			using (var conn = new SQLiteConnection(SQLiteHelper.GetPooledROConnString(DBReader.DBPath)))
 			{
 				conn.Open();
