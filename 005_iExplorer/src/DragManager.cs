@@ -1,6 +1,7 @@
 using Delay;
 using Humanizer;
 using iExplorer.File_System_Item.DragAndDrop;
+using iExplorer.Utilities;
 using System;
 using System.Collections.Generic;
 using System.IO;

@@ -331,7 +331,7 @@ namespace iExplorer
 		/// Uses the device-reported free space first, then the drive's free space, then 0.
 		/// </summary>
 		public Humanizer.Bytes.ByteSize FreeCapacity => (Device?.getFreeDeviceCapacity() ?? _driveInfo?.TotalFreeSpace ?? 0).Bytes();
-		public Humanizer.Bytes.ByteSize TotalCapacity => (Device?.getTotalDeviceCapacity() ?? (ulong)(_driveInfo?.TotalSize ?? 0)).Bytes();
+		public Humanizer.Bytes.ByteSize TotalCapacity => ((double)(Device?.getTotalDeviceCapacity() ?? (ulong)(_driveInfo?.TotalSize ?? 0))).Bytes();
 		public Humanizer.Bytes.ByteSize UsedCapacity => TotalCapacity.Subtract(FreeCapacity);
 		/// <summary>
 		/// A fraction from 0 to 1. For example, 24 GB used of 32 GB gives 0.75.

@@ -318,6 +318,11 @@ namespace iExplorer
             }
         }
 
+        /// <summary>
+        /// Classic database images larger than this (bytes) get no thumbnail.
+        /// </summary>
+        private const ulong ThumbnailSizeLimit = 20 * 1024 * 1024;
+
         public override void CreateThumbnail()
         {
             if (IsIOS5Photo)

@@ -6,7 +6,7 @@ using Humanizer.Bytes;
 using iExplorer.Database_Parsing.Photos;
 using iExplorer.File_System_Item;
 using iExplorer.File_System_Item.Photos;
-using static iExplorer.File_System_Item.Photos.FSIs.CategoryFSI;
+using iExplorer.File_System_Item.Photos.FSIs;
 using iExplorer.Properties;
 using iExplorer.Utilities;
 using System.Web;
@@ -70,7 +70,7 @@ namespace iExplorer
             // The database check runs before any category is built.
             DbReader.VerifyDatabase();
 
-            return PhotosCategoryFSI.PhotosCategoryTypes.Select(x => new PhotosCategoryFSI(this, x)).Cast<FileSystemItem>().ToList();
+            return CategoryFSI.PhotosCategoryTypes.Select(x => new CategoryFSI(this, x)).Cast<FileSystemItem>().ToList();
         }
 
 

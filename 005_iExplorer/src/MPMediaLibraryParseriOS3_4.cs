@@ -95,7 +95,9 @@ namespace iExplorer
                 track.album = r.SafeGetString("album");
                 track.composer = r.SafeGetString("composer");
                 track.genre_id = r.SafeGetInt64("genre_id");
-                track.genre = r.SafeGetString("genre") ?? (genres.TryGetValue(track.genre_id, out string genre) ? genre : null);
+                track.genre = r.SafeGetString("genre");
+                if (string.IsNullOrEmpty(track.genre))
+                    genres.TryGetValue(track.genre_id, out track.genre);
                 track.album_pid = r.SafeGetInt64("album_pid");
                 track.category_id = r.SafeGetInt64("category_id");
                 track.trackNumberInAlbum = r.SafeGetInt32("track_number");

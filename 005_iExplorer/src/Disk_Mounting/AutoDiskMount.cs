@@ -27,7 +27,7 @@ namespace iExplorer.Disk_Mounting
         {
             get
             {
-                return DeviceFSI?.DeviceName ?? DeviceID;
+                return DeviceFSI?.DisplayName ?? DeviceID;
             }
         }
         /// <summary>
