@@ -6,7 +6,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Forms;
 using iExplorer.PlistCS;
-using iExplorer.Threading;
 using iExplorer.Utilities;
 using System.Timers;
 
@@ -15,6 +14,7 @@ namespace iExplorer
     public partial class IEBooksAccessFSI : FileSystemItem
     {
         private bool _waitingOnPathFSIs;
+        private IEDevicePathFSI _booksRootFolder;
 
         public IEBooksAccessFSI(IEDeviceRootFSI parentFSI) :
             base(parentFSI, FSItemType.BooksAccess, "Books", "Books", true)

@@ -1,4 +1,3 @@
-using iExplorer.Database_Parsing.MobileBackup;
 using iExplorer.File_System_Item.App_Access;
 using iExplorer.Tasks;
 using iExplorer.Utilities;
@@ -121,7 +120,7 @@ namespace iExplorer
 
         #region Awesome File Management
 
-        public IEDeviceAppDirectoryFSI AwesomeFilesRoot => Children.Cast<IEDeviceAppDirectoryFSI>().FirstOrDefault(x => x.Service.Name == "com.selmelin.AwesomeFiles");
+        public IEDeviceAppDirectoryFSI AwesomeFilesRoot => Children.Cast<IEDeviceAppDirectoryFSI>().FirstOrDefault(x => x.Service == "com.selmelin.AwesomeFiles");
 
         public IEDevicePathFSI FSIAwesomeFilesDocuments
         {

@@ -3,15 +3,11 @@ using System.ComponentModel;
 using System.IO;
 using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
-using iExplorer.Annotations;
 using iExplorer.Database_Parsing.Media;
 using iExplorer.Database_Parsing.Photos;
-using iExplorer.Database_Parsing.Voicemails;
 using iExplorer.Properties;
-using iExplorer.Resources.Lang;
 using iExplorer.Tasks;
 using iExplorer.Utilities;
-using iExplorer.Views.SettingsView;
 using MahApps.Metro.IconPacks;
 using JetBrains.Annotations;
 
@@ -32,6 +28,8 @@ namespace iExplorer
             Loaded,
             FailedToLoad
         }
+
+        public DatabaseStatus MediaLibraryDBStatus;     // ITUNESdb, MediaLibrary.sqlitedb
 
 		private IEDeviceRootFSI _dRootFSI;
         public IEDeviceRootFSI DeviceRootFSI

@@ -4,7 +4,6 @@ using System.Drawing;
 using System.IO;
 using System.Windows.Media;
 using iExplorer.Database_Parsing.Photos;
-using iExplorer.Database_Parsing.Shared;
 using iExplorer.File_System_Item;
 using iExplorer.Tasks;
 using iExplorer.Utilities;
@@ -318,6 +317,11 @@ namespace iExplorer
                     return "Photos";
             }
         }
+
+        /// <summary>
+        /// Classic database images larger than this (bytes) get no thumbnail.
+        /// </summary>
+        private const ulong ThumbnailSizeLimit = 20 * 1024 * 1024;
 
         public override void CreateThumbnail()
         {

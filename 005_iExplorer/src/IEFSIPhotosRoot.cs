@@ -4,10 +4,9 @@ using System.Drawing;
 using System.Linq;
 using Humanizer.Bytes;
 using iExplorer.Database_Parsing.Photos;
-using iExplorer.Database_Parsing.Shared;
 using iExplorer.File_System_Item;
 using iExplorer.File_System_Item.Photos;
-using iExplorer.File_System_Item.Photos.FSIs.CategoryFSI;
+using iExplorer.File_System_Item.Photos.FSIs;
 using iExplorer.Properties;
 using iExplorer.Utilities;
 using System.Web;
@@ -71,7 +70,7 @@ namespace iExplorer
             // The database check runs before any category is built.
             DbReader.VerifyDatabase();
 
-            return PhotosCategoryFSI.PhotosCategoryTypes.Select(x => new PhotosCategoryFSI(this, x)).Cast<FileSystemItem>().ToList();
+            return CategoryFSI.PhotosCategoryTypes.Select(x => new CategoryFSI(this, x)).Cast<FileSystemItem>().ToList();
         }
 
 
@@ -127,7 +126,7 @@ namespace iExplorer
             if (current == null)
                 return null;
 
-            return current.ChildWithPath(split.RemoveIndex(0).Join('/'));
+            return current.ChildWithPath(split.RemoveIndex(0).Join("/"));
         }
         public override bool HandlesContextMenu_ExportToDestination => true;
     }
