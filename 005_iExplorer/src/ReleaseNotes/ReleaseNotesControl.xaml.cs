@@ -81,7 +81,7 @@ namespace iExplorer.ReleaseNotes
 		        
 		        using (WebClient webClient = new WebClient())
 		        {
-			        string url = "https://selmelin.example/iexplorer/release-notes.json?os=pc";
+			        string url = WebApi.Endpoints.ReleaseNotesUrl;
 			        json = webClient.DownloadString(url);
 		        }
 		        
