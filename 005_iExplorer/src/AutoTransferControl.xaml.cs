@@ -1,11 +1,9 @@
-using iExplorer.Help;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Linq;
 using System.Windows;
 using System.Runtime.CompilerServices;
-using PasswordProtectedBackup;
 using iExplorer.Tasks;
 using System.Windows.Controls;
 using System.Windows.Media.Animation;

@@ -14,7 +14,7 @@ namespace iExplorer
     /// <summary>
     /// Interaction logic for IEDeviceOverviewControl.xaml
     /// </summary>
-    internal partial class IEDeviceOverviewControl : IECenterViewAreaUserControl
+    public partial class IEDeviceOverviewControl : IECenterViewAreaUserControl
     {
         public IEDeviceOverviewButtonManager _deviceOverviewButtonManager;
         public IEDeviceRootFSI _currentDevRootFSI;

@@ -21,7 +21,7 @@ namespace iExplorer
 	/// Description: IEExplorerControl provides the content for the tab in the tab control.
 	///
 	/// </summary>
-	internal partial class IEExplorerControl : IECenterViewAreaUserControl
+	public partial class IEExplorerControl : IECenterViewAreaUserControl
 	{
 		#region constructor
         static List<IEExplorerControl> allInstances = new List<IEExplorerControl>();

@@ -3,9 +3,7 @@ using iExplorer.Device_Manager;
 using iExplorer.File_System_Item;
 using iExplorer.File_System_Item.DragAndDrop;
 using iExplorer.Main_Window;
-using iExplorer.Models;
 using iExplorer.Tasks;
-using iExplorer.UserControls;
 using iExplorer.Utilities;
 using MahApps.Metro.Controls;
 using MahApps.Metro.Controls.Dialogs;
@@ -35,7 +33,7 @@ namespace iExplorer
         private const int DBT_DEVICEREMOVECOMPLETE = 0x8004; // a device has been removed from the system
 
         private const double MinWindowHeight = 710;
-        public readonly IEConnectDeviceScreen iEConnectDevice;
+        internal readonly IEConnectDeviceScreen iEConnectDevice;
 
         private UserControl mdDialog;
         private bool settingsIsOpen = false;

@@ -9,7 +9,6 @@ using System.Data.SQLite;
 using PdfSharp.Pdf;
 using iExplorer.Utilities;
 using iExplorer.Actions;
-using iExplorer.Actions.Dialogs;
 using TagLib;
 
 namespace iExplorer
@@ -17,7 +16,7 @@ namespace iExplorer
     /// <summary>
     /// Interaction logic for IEMediaControl.xaml
     /// </summary>
-    internal partial class IEMediaControl : IECenterViewAreaUserControl
+    public partial class IEMediaControl : IECenterViewAreaUserControl
     {
         /// <summary>
         /// Each media control registers itself here in its constructor so that the static progress,

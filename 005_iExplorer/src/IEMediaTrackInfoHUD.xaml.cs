@@ -1,5 +1,4 @@
 using iExplorer.Utilities;
-using iExplorer.Services.Media.Models;
 using System.Windows.Controls;
 using System.Windows;
 using System.Windows.Documents;

@@ -15,7 +15,7 @@ namespace iExplorer
 	/// <summary>
 	/// Interaction logic for IEPreferences.xaml
 	/// </summary>
-	public partial class IEPreferences : UserControl
+	internal partial class IEPreferences : UserControl
 	{
 		/// <summary>
 		/// Member order must match the TabItem order in the XAML, because tab indexes and enum

@@ -11,7 +11,6 @@ using iExplorer.Utilities.Alert;
 using iExplorer.Tasks.UserActionTasks.Safari;
 using iExplorer.Lib;
 using iExplorer.Utilities;
-using iExplorer.Utilities.Extensions;
 using iExplorer.Database_Parsing.Backups.Safari;
 
 

@@ -7,7 +7,7 @@ namespace iExplorer
     /// <summary>
     /// Interaction logic for IETabControl.xaml
     /// </summary>
-    internal partial class IETabControl : UserControl
+    public partial class IETabControl : UserControl
     {
         public readonly IEMainControl ParentControl;
         public readonly IETabItemControl iETabItemControl1;

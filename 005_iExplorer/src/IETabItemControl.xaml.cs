@@ -10,13 +10,13 @@ using System.Windows.Controls.Primitives;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Windows.Data;
-using iExplorer.Utilities.MPUtilities;
+using static iExplorer.Utilities.MPUtilities;
 
 namespace iExplorer {
     /// <summary>
     /// Interaction logic for IETabItemControl.xaml
     /// </summary>
-    internal partial class IETabItemControl : UserControl {
+    public partial class IETabItemControl : UserControl {
         public readonly IEMainWindow ParentWindow;
         public readonly IETabControl ParentTabController;
 

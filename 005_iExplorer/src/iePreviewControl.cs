@@ -3,7 +3,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.ComponentModel;
 
-using iExplorer.Database_Parsing.Music;
 using Selmelin;
 using iExplorer.Database_Parsing.Backups.Voicemail;
 
@@ -12,7 +11,7 @@ namespace iExplorer
 	/// <summary>
 	/// Interaction logic for iePreviewControl.xaml
 	/// </summary>
-	internal partial class IEPreviewControl : System.Windows.Controls.UserControl
+	public partial class IEPreviewControl : System.Windows.Controls.UserControl
 	{
 		/// <summary>
 		/// Item shown in the labels and handed to the media control; null until the first preview

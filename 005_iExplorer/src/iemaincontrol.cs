@@ -16,7 +16,7 @@ namespace iExplorer
 	/// Main control subview.
 	///   The root control for all views
 	/// </summary>
-	internal partial class IEMainControl : UserControl
+	public partial class IEMainControl : UserControl
 	{
 		public readonly IEMainWindow ParentWindow;
 

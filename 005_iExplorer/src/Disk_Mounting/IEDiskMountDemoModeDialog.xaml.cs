@@ -4,7 +4,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
 
-using Apple.Disk_Mounting;
 
 namespace iExplorer.Disk_Mounting
 {

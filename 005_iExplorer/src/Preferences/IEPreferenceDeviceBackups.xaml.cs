@@ -4,7 +4,6 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Documents;
-using iExplorer.Database_Parsing.IETransition.Transitions;
 using iExplorer.Database_Parsing.Backups;
 using iExplorer.Utilities;
 using System.Windows.Forms;

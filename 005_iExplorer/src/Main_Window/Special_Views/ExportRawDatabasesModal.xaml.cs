@@ -9,8 +9,6 @@ using iExplorer.Utilities.Alert;
 using Path = System.IO.Path;
 using System.Windows.Documents;
 using System.ComponentModel;
-using iExplorer.Backup_Parsing;
-using NSPopover;
 using System.Threading.Tasks;
 using System.Security.Permissions;
 

@@ -3,7 +3,6 @@ using System.Windows;
 using System.Windows.Automation;
 using System.Windows.Controls;
 using System.Windows.Media;
-using iExplorer.Backup_Parsing;
 using iExplorer.Utilities;
 
 using MahApps.Metro.IconPacks;

@@ -3,8 +3,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 
-using iExplorer.Database_Parsing.Backups.Photos;
-using iExplorer.Database_Parsing.Database_Readers.Photos;
 
 
 using System.Drawing.Imaging;

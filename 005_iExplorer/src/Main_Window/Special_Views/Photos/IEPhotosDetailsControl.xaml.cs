@@ -1,7 +1,6 @@
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media.Animation;
-using iExplorer.Database_Parsing.Backups.Messages;
 using PhoneNumbers;
 using System.Windows.Controls.Primitives;
 using iExplorer.Database_Parsing.Backups.Address_Book;

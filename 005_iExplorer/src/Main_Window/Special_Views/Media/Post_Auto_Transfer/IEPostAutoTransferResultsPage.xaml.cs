@@ -3,7 +3,6 @@ using System.Windows.Controls;
 
 
 using iExplorer.Utilities;
-using iExplorer.Utilities.General;
 
 namespace iExplorer.Main_Window.Special_Views.Media.Post_Auto_Transfer
 {

@@ -1,0 +1,46 @@
+using System;
+using System.Collections.Specialized;
+
+namespace iExplorer
+{
+	// The item the main window shows (the newer windows follow it through these).
+	public abstract partial class FileSystemItem
+	{
+		static FileSystemItem _activeFSI;
+
+		/// <summary>
+		/// Raised with the new active item as sender.
+		/// </summary>
+		public static event EventHandler ActiveFSIChanged;
+
+		/// <summary>
+		/// Raised with the active item as sender when its children change.
+		/// </summary>
+		public static event EventHandler ActiveFSIChildrenChanged;
+
+		public static FileSystemItem ActiveFSI
+		{
+			get => _activeFSI;
+			set
+			{
+				if (_activeFSI == value) return;
+				if (_activeFSI?.Children != null) _activeFSI.Children.CollectionChanged -= ActiveChildren_CollectionChanged;
+				_activeFSI = value;
+				if (_activeFSI?.Children != null) _activeFSI.Children.CollectionChanged += ActiveChildren_CollectionChanged;
+				ActiveFSIChanged?.Invoke(value, EventArgs.Empty);
+			}
+		}
+
+		static void ActiveChildren_CollectionChanged(object sender, NotifyCollectionChangedEventArgs e)
+			=> ActiveFSIChildrenChanged?.Invoke(_activeFSI, EventArgs.Empty);
+
+		/// <summary>
+		/// Tells the views that the active item's children were reloaded.
+		/// </summary>
+		public static void OnActiveFSIChildrenChanged(FileSystemItem fsi)
+		{
+			if (fsi != null && fsi == _activeFSI)
+				ActiveFSIChildrenChanged?.Invoke(fsi, EventArgs.Empty);
+		}
+	}
+}

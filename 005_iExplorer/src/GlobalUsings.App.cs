@@ -1,0 +1,4 @@
+// The newer windows name the tab and its preview pane MainTabControl and PreviewControl; the tree
+// holds them as IETabItemControl and IEPreviewControl (one class each, under two names).
+global using MainTabControl = iExplorer.IETabItemControl;
+global using PreviewControl = iExplorer.IEPreviewControl;

@@ -1,0 +1,20 @@
+namespace iExplorer
+{
+	// What the items call on the main window.
+	public partial class IEMainWindow
+	{
+		/// <summary>
+		/// The folder shown: the active item.
+		/// </summary>
+		public FileSystemItem SelectedFSIDirectory
+		{
+			get => FileSystemItem.ActiveFSI;
+			set => FileSystemItem.ActiveFSI = value;
+		}
+
+		/// <summary>
+		/// An item changed: the views showing it reload its children.
+		/// </summary>
+		public static void UpdateFSIForAll(FileSystemItem fsi) => FileSystemItem.OnActiveFSIChildrenChanged(fsi);
+	}
+}
