@@ -220,14 +220,14 @@ namespace iExplorer
 		/// <summary>
 		/// Only the backup explorer child is mounted; the parsed data nodes are not.
 		/// </summary>
-		public override List<IEFileSystemItem> MountedChildren
+		public override IEnumerable<IEFileSystemItem> MountedChildren
 		{
 			get
 			{
 				return new List<IEFileSystemItem> { this.fsi_BackupExplorer };
 			}
 		}
-		internal override IENavbarIconType NavbarIcon
+		public override IENavbarIconType NavbarIcon
 		{
 			get { return IENavbarIconType.Backup; }
 		}
@@ -237,10 +237,7 @@ namespace iExplorer
 			get { return this._backup; }
 		}
 
-		public override bool IsReadOnly()
-		{
-			return true;
-		}
+		public override bool IsReadOnly => true;
 
 		/// <summary>
 		/// Returns null unless the parent node is a device, so for local backups the code falls

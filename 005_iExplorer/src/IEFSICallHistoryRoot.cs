@@ -33,15 +33,12 @@ namespace iExplorer
 			get { return IECenterAreaViewMode.CallHistory; }
 		}
 		
-		internal override IENavbarIconType NavbarIcon
+		public override IENavbarIconType NavbarIcon
 		{
 			get { return IENavbarIconType.CallHistory; }
 		}
 
-		public override bool IsReadOnly()
-		{
-			return true;
-		}
+		public override bool IsReadOnly => true;
 
         public override ContextMenu ContextMenu
         {

@@ -37,12 +37,9 @@ namespace iExplorer
             return 0;
         }
 
-        public override bool IsReadOnly()
-        {
-            return false;
-        }
+        public override bool IsReadOnly => false;
 
-        internal override IENavbarIconType NavbarIcon
+        public override IENavbarIconType NavbarIcon
         {
             get { return IENavbarIconType.Unknown; }
         }

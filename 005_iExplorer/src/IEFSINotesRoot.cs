@@ -20,9 +20,9 @@ namespace iExplorer
         }
         
         override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.Notes; } }
-        override internal IENavbarIconType NavbarIcon { get { return IENavbarIconType.Notes; } }
+        override public IENavbarIconType NavbarIcon { get { return IENavbarIconType.Notes; } }
         
-        override public bool IsReadOnly() { return true; }
+        override public bool IsReadOnly => true;
         
         override public ContextMenu ContextMenu {
             get { return null; }

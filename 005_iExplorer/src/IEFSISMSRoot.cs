@@ -22,9 +22,9 @@ namespace iExplorer
         }
         
         override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.SMS; } }
-        override internal IENavbarIconType NavbarIcon { get { return IENavbarIconType.SMS; } }
+        override public IENavbarIconType NavbarIcon { get { return IENavbarIconType.SMS; } }
 
-        override public bool IsReadOnly() { return true; }
+        override public bool IsReadOnly => true;
         
         override public ContextMenu ContextMenu {
             get { return null; }

@@ -20,9 +20,9 @@ namespace iExplorer
         }
 
         override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.Safari; } }
-        override internal IENavbarIconType NavbarIcon { get { return IENavbarIconType.Safari; } }
+        override public IENavbarIconType NavbarIcon { get { return IENavbarIconType.Safari; } }
 
-        override public bool IsReadOnly() { return true; }
+        override public bool IsReadOnly => true;
         
         override public ContextMenu ContextMenu {
             get { return null; }

@@ -19,9 +19,9 @@ namespace iExplorer
             voicemailDatabase = new IEVoicemailDatabase(parentBackupFSI);
         }
         override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.Voicemail; } }
-        override internal IENavbarIconType NavbarIcon { get { return IENavbarIconType.VoiceMail; } }
+        override public IENavbarIconType NavbarIcon { get { return IENavbarIconType.VoiceMail; } }
 
-        override public bool IsReadOnly() { return true; }
+        override public bool IsReadOnly => true;
         
         override public ContextMenu ContextMenu {
             get { return null; }

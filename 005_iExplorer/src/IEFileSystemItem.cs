@@ -3,12 +3,14 @@ global using IEFileSystemItem = iExplorer.FileSystemItem;
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Collections.Concurrent;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
 using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Text;
+using System.Threading;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media;
@@ -30,8 +32,8 @@ namespace iExplorer
         internal readonly FSItemType FSIType;
         protected string _relativePath;
         private WeakReference _parentNodeRef;
-        protected ObservableCollection<IEFileSystemItem> _children;
-        public ObservableCollection<IEFileSystemItem> _navbarChildren;
+        protected ConcurrentBag<IEFileSystemItem> _children;
+        public List<IEFileSystemItem> _navbarChildren;
         protected string _typeStr;
         public string _displayName;
         protected IESpecialIconStatus _specialIconStatus;
@@ -70,9 +72,10 @@ namespace iExplorer
         /// <summary>
         /// Initializes a new instance of the IEFileSystemItem class.
         /// </summary>
-        public FileSystemItem(IEFileSystemItem parentFSI, FSItemType fsiType, string relativePath, string displayName, bool isDirectory)
+        public FileSystemItem(IEFileSystemItem parentFSI, FSItemType fsiType, string relativePath, string displayName, bool isDirectory = true, bool readOnly = false)
         {
             FSIType = fsiType;
+            _isReadOnly = readOnly;
             ParentNode = parentFSI;
             if (!string.IsNullOrEmpty(relativePath))
             {
@@ -88,13 +91,13 @@ namespace iExplorer
                 _fileOrFolder = IEFileSystemItemFolderOrFile.File;
             }
             // Only folders get child collections. They are built through InvokeOnActiveOrNow
-            // because they are ObservableCollections bound by WPF views.
+            // because WPF views bind to them.
             if (isDirectory)
             {
                 IEMainWindow.InvokeOnActiveOrNow(true, new Action(() =>
                 {
-                    _children = new ObservableCollection<IEFileSystemItem>();
-                    _navbarChildren = new ObservableCollection<IEFileSystemItem>();
+                    _children = new ConcurrentBag<IEFileSystemItem>();
+                    _navbarChildren = new List<IEFileSystemItem>();
                     // The dummy is a placeholder child, so the folder shows as expandable before
                     // its real children are loaded. MediaRoot starts with no placeholder.
                     if (FSIType != FSItemType.MediaRoot)
@@ -119,15 +122,15 @@ namespace iExplorer
         /// <summary>
         /// Initializes a new instance of the IEFileSystemItem class.
         /// </summary>
-        public FileSystemItem(IEFileSystemItem parentFSI, FSItemType fsiType, bool addToHash = true)
+        public FileSystemItem(IEFileSystemItem parentFSI, FSItemType fsiType, bool isFolderAndIsReal)
         {
             FSIType = fsiType;
             ParentNode = parentFSI;
-            // Items created with addToHash false are kept out of the registry. This constructor
+            // Items created with isFolderAndIsReal false are kept out of the registry. This constructor
             // sets no path, name or folder kind, and no child collections, so subclasses must fill
             // those in.
-            _optOutOfHashTable = !addToHash;
-            if (addToHash && fsiType != FSItemType.Dummy && !_allInstancesHashTable.ContainsKey(GetHashCode()))
+            _optOutOfHashTable = !isFolderAndIsReal;
+            if (isFolderAndIsReal && fsiType != FSItemType.Dummy && !_allInstancesHashTable.ContainsKey(GetHashCode()))
             {
                 _allInstancesHashTable.Add(GetHashCode(), this);
             }
@@ -135,9 +138,9 @@ namespace iExplorer
         #endregion
 
         #region Properties
-        public abstract bool IsReadOnly();
+        public virtual bool IsReadOnly => _isReadOnly;
 
-        internal virtual bool IsDirectory
+        public virtual bool IsDirectory
         {
             get { return _fileOrFolder == IEFileSystemItemFolderOrFile.Folder; }
         }
@@ -148,7 +151,7 @@ namespace iExplorer
             set { _relativePath = value; }
         }
 
-        public IEFileSystemItem ParentNode
+        public virtual IEFileSystemItem ParentNode
         {
             // The parent is held weakly, so a child does not keep its parent alive. This returns
             // null once the parent has been collected.
@@ -177,12 +180,17 @@ namespace iExplorer
             }
         }
 
-        public virtual ObservableCollection<IEFileSystemItem> Children
+        public virtual ConcurrentBag<IEFileSystemItem> Children
         {
             get { return _children; }
+            set
+            {
+                _children = value;
+                OnChildrenChanged();
+            }
         }
 
-        public virtual ObservableCollection<IEFileSystemItem> NavbarChildren
+        public virtual List<IEFileSystemItem> NavbarChildren
         {
             get { return _navbarChildren; }
         }
@@ -310,12 +318,12 @@ namespace iExplorer
             get { return 0u; }
         }
 
-        internal virtual IENavbarIconType NavbarIcon
+        public virtual IENavbarIconType NavbarIcon
         {
             get { return IENavbarIconType.Folder; }
         }
 
-        internal virtual string FullPath
+        public virtual string FullPath
         {
             get
             {
@@ -372,7 +380,7 @@ namespace iExplorer
             get { return false; }
         }
 
-        internal virtual bool CanBeRemoved
+        public virtual bool CanBeRemoved
         {
             get
             {
@@ -402,7 +410,7 @@ namespace iExplorer
             get { return null; }
         }
 
-        internal virtual IEControlViewType ControlViewType
+        public virtual IEControlViewType ControlViewType
         {
             get { return IEControlViewType.Explorer; }
         }
@@ -444,7 +452,7 @@ namespace iExplorer
             get { return RelativePath; }
         }
 
-        public virtual List<IEFileSystemItem> MountedChildren
+        public virtual IEnumerable<IEFileSystemItem> MountedChildren
         {
             get
             {
@@ -513,12 +521,12 @@ namespace iExplorer
             }
         }
 
-        internal static IEFileSystemItem Root
+        public static IERootFSI Root
         {
             get { return IERootFSI.SharedInstance; }
         }
 
-        public IEBackupFSI BackupRootFSI
+        public virtual IEBackupFSI BackupRootFSI
         {
             get
             {
@@ -570,7 +578,7 @@ namespace iExplorer
             }
         }
 
-        internal bool CanCopy
+        public virtual bool CanCopy
         {
             get
             {
@@ -601,7 +609,7 @@ namespace iExplorer
             get { return _cachedFilePath; }
         }
 
-        internal virtual bool AcceptsDrop
+        public virtual bool AcceptsDrop
         {
             get { return false; }
         }
@@ -796,7 +804,7 @@ namespace iExplorer
             }
         }
 
-        public bool IsSelectedInNavbar
+        public virtual bool IsSelectedInNavbar
         {
             get { return b_isSelectedInNavbar; }
             set
@@ -813,7 +821,7 @@ namespace iExplorer
 
         public virtual ContextMenu ContextMenu
         {
-            get { return IEContextMenuManager.SharedFSIContextMenu; }
+            get { return IEContextMenuManager.sharedInstance.ctxMenu; }
         }
         #endregion
 
@@ -826,8 +834,8 @@ namespace iExplorer
                 {
                     return;
                 }
-                // Stale entries are collected first and removed afterwards, because changing an
-                // ObservableCollection while enumerating it throws.
+                // Stale entries are collected first and removed afterwards, because changing a
+                // list while enumerating it throws.
                 List<IEFileSystemItem> removed = new List<IEFileSystemItem>();
                 foreach (IEFileSystemItem navbarChild in _navbarChildren)
                 {
@@ -907,10 +915,10 @@ namespace iExplorer
             }
             // Each ancestry is root-first, so the common prefix of all of them ends at the deepest
             // shared ancestor. Example: A/B/x and A/B/C/y share [A, B], so B is returned.
-            List<IEFileSystemItem> common = new List<IEFileSystemItem>(first.Ancestry());
+            List<IEFileSystemItem> common = new List<IEFileSystemItem>(first.Ancestry);
             for (int index = 1; index < itemList.Count; index++)
             {
-                List<IEFileSystemItem> ancestry = itemList[index].Ancestry();
+                List<IEFileSystemItem> ancestry = itemList[index].Ancestry;
                 int depth = 0;
                 for (; depth < common.Count && depth < ancestry.Count; depth++)
                 {
@@ -981,7 +989,9 @@ namespace iExplorer
 
         public virtual void RefreshChildren()
         {
-            TorriVo.LogViewer.LogEvent(1, "IEFileSystemItem: base method (" + MethodBase.GetCurrentMethod().ToString() + ") called, but it does nothing.");
+            // The newer items load their children through _RefreshChildren in LoadChildrenTask.
+            ChildrenLoadingStatus = IEFSIChildrenLoadingStatus.NotLoaded;
+            LoadChildrenTask?.StartAndWait(false);
         }
 
         public void RecurseRefreshAllChildren(Func<bool> shouldCancel = null)
@@ -1196,14 +1206,17 @@ namespace iExplorer
             return null;
         }
 
-        internal List<IEFileSystemItem> Ancestry()
+        public List<IEFileSystemItem> Ancestry
         {
+            get
+            {
             List<IEFileSystemItem> ancestry = new List<IEFileSystemItem>();
             for (IEFileSystemItem node = this; node != null; node = node.ParentNode)
             {
                 ancestry.Insert(0, node);
             }
             return ancestry;
+            }
         }
 
         internal bool HasAncestorOfType(FSItemType aType)
@@ -1432,7 +1445,7 @@ namespace iExplorer
             return items;
         }
 
-        internal virtual IETransferActionType GetTransferActionTypeWithFSI(IEFileSystemItem fsi, bool wantsCopy)
+        public virtual IETransferActionType GetTransferActionTypeWithFSI(IEFileSystemItem fsi, bool wantsCopy)
         {
             return IETransferActionType.Nothing;
         }
@@ -1444,7 +1457,7 @@ namespace iExplorer
                 // Folders are copied by IEAction, not here.
                 throw new Exception("This should be handled by iEActions");
             }
-            CopyFileNodeIntoChildren(sourceFSI, transferActionType, incrementIfNeeded);
+            CopyFileNodeIntoChildren(sourceFSI, transferActionType, CancellationToken.None, incrementIfNeeded ? FileExistsBehavior.increment : FileExistsBehavior.replace);
         }
 
         public virtual void WriteStream(Stream stream)
@@ -1520,7 +1533,7 @@ namespace iExplorer
             {
                 try
                 {
-                    ShowSelectedInExplorer.FileOrFolder(LocalPath, false);
+                    MPUtilities.RevealInExplorer(LocalPath);
                 }
                 catch (Exception)
                 {
@@ -1590,29 +1603,29 @@ namespace iExplorer
             return kind;
         }
 
-        internal virtual bool IsTopMostType()
-        {
-            return false;
-        }
+        public virtual bool IsTopMostType => false;
 
-        internal IEFileSystemItem DefaultTopMostNode()
+        public IEFileSystemItem DefaultTopMostNode
         {
+            get
+            {
             // Returns the nearest item, starting with this one, whose IsTopMostType is true, or
             // Root if there is none.
             IEFileSystemItem node = this;
-            if (node.IsTopMostType())
+            if (node.IsTopMostType)
             {
                 return node;
             }
             while (node.ParentNode != null)
             {
-                if (node.ParentNode.IsTopMostType())
+                if (node.ParentNode.IsTopMostType)
                 {
                     return node.ParentNode;
                 }
                 node = node.ParentNode;
             }
             return Root;
+            }
         }
 
         internal int NumberOfChildFilesRecursive()
@@ -1838,17 +1851,11 @@ namespace iExplorer
                 // Unlike ClearChildren_ThreadSafe, this also creates missing collections and
                 // clears the navbar list. Afterwards the folder has no children and no
                 // placeholder.
-                if (_children == null)
-                {
-                    _children = new ObservableCollection<IEFileSystemItem>();
-                }
-                else
-                {
-                    _children.Clear();
-                }
+                // A ConcurrentBag cannot be cleared here, so an empty one takes its place.
+                _children = new ConcurrentBag<IEFileSystemItem>();
                 if (_navbarChildren == null)
                 {
-                    _navbarChildren = new ObservableCollection<IEFileSystemItem>();
+                    _navbarChildren = new List<IEFileSystemItem>();
                 }
                 else
                 {
@@ -1865,7 +1872,7 @@ namespace iExplorer
                 // Null children stay null, and only the navbar is brought back in line.
                 if (_children != null)
                 {
-                    _children.Clear();
+                    _children = new ConcurrentBag<IEFileSystemItem>();
                 }
                 RefreshNavbarChildren();
             }));
@@ -1877,7 +1884,7 @@ namespace iExplorer
             {
                 if (_children == null)
                 {
-                    _children = new ObservableCollection<IEFileSystemItem>();
+                    _children = new ConcurrentBag<IEFileSystemItem>();
                 }
                 try
                 {
@@ -1896,7 +1903,8 @@ namespace iExplorer
         {
             IEMainWindow.InvokeOnActiveOrNow(true, new Action(() =>
             {
-                _children.Remove(fsi);
+                // A ConcurrentBag cannot remove a chosen item: it is rebuilt without it.
+                _children = new ConcurrentBag<IEFileSystemItem>(_children.Where(x => x != fsi));
                 RefreshNavbarChildren();
             }));
         }

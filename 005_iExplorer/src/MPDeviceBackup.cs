@@ -23,7 +23,7 @@ namespace iExplorer
     /// <summary>
     /// This class serves as the holder of an mb / mbdb pair on iOS devices.
     /// </summary>
-    public class MPDeviceBackup : INotifyPropertyChanged
+    public partial class MPDeviceBackup : INotifyPropertyChanged
     {
         #region Serial: Init
         public MPDeviceBackup(string deviceID, string location, bool loadDomainRoots = true, bool async = true)

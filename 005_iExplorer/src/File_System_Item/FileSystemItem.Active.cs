@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Specialized;
 
 namespace iExplorer
 {
@@ -24,18 +23,13 @@ namespace iExplorer
 			set
 			{
 				if (_activeFSI == value) return;
-				if (_activeFSI?.Children != null) _activeFSI.Children.CollectionChanged -= ActiveChildren_CollectionChanged;
 				_activeFSI = value;
-				if (_activeFSI?.Children != null) _activeFSI.Children.CollectionChanged += ActiveChildren_CollectionChanged;
 				ActiveFSIChanged?.Invoke(value, EventArgs.Empty);
 			}
 		}
 
-		static void ActiveChildren_CollectionChanged(object sender, NotifyCollectionChangedEventArgs e)
-			=> ActiveFSIChildrenChanged?.Invoke(_activeFSI, EventArgs.Empty);
-
 		/// <summary>
-		/// Tells the views that the active item's children were reloaded.
+		/// Tells the views that the active item's children were reloaded (OnChildrenChanged calls it).
 		/// </summary>
 		public static void OnActiveFSIChildrenChanged(FileSystemItem fsi)
 		{

@@ -21,14 +21,14 @@ namespace iExplorer.Lib
 		/// </summary>
 		public T Retrieve<T>(string key) => (T)this.ObjectCache.GetCacheItem(key).Value;
 
-		public void Store(string key, object data, IDictionary<string, object> parameters)
+		public void Store(string key, object data, IDictionary<string, object> parameters = null)
 		{
 			// Null data is ignored, so Contains stays false for that key.
 			if (data == null) return;
 			CacheItemPolicy cacheItemPolicy = null;
 			// "Duration" must be a boxed int of milliseconds; 5000 expires 5 s after storing.
 			// Without it the entry stays until removed or evicted.
-			if (parameters.ContainsKey("Duration"))
+			if (parameters != null && parameters.ContainsKey("Duration"))
 			{
 				cacheItemPolicy = new CacheItemPolicy()
 				{
