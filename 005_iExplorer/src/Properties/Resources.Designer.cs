@@ -25,6 +25,23 @@ namespace iExplorer.Properties
             set { resourceCulture = value; }
         }
 
+        /// <summary>
+        /// The device library's assembly (stubs/IDeviceLibrary here), embedded so that App can load
+        /// it by name.
+        /// </summary>
+        internal static byte[] IDeviceLibrary
+        {
+            get
+            {
+                using (var stream = typeof(Resources).Assembly.GetManifestResourceStream("iExplorer.Properties.IDeviceLibrary.dll"))
+                using (var bytes = new global::System.IO.MemoryStream())
+                {
+                    stream.CopyTo(bytes);
+                    return bytes.ToArray();
+                }
+            }
+        }
+
         internal static global::System.Drawing.Bitmap AppIcon
         {
             get { return ((global::System.Drawing.Bitmap)(ResourceManager.GetObject("AppIcon", resourceCulture))); }
