@@ -90,13 +90,12 @@ namespace iExplorer.Device_Manager
                         ConnectedClassicDeviceDrives.Add(di.RootDirectory.Name);
                         IEMainWindow.InvokeOnActiveOrNow(true, delegate
                         {
-                            IEDeviceRootFSI newRootFSI = IERootFSI.AddDeviceItem(di);
+                            // The new device becomes the active directory once its children have
+                            // loaded (AddDeviceItem does that in its task).
+                            IERootFSI.SharedInstance.AddDeviceItem(di);
                             if (IEMainWindow.ActiveWindow != null)
                             {
                                 IEMainWindow.ActiveWindow.DisplayOrHideConnectDeviceScreen();
-                                // The new device becomes the selected directory in the active
-                                // window.
-                                IEMainWindow.ActiveWindow.SelectedFSIDirectory = newRootFSI;
                             }
                         });
                     }
@@ -139,7 +138,7 @@ namespace iExplorer.Device_Manager
 
                 IEMainWindow.InvokeOnActiveOrNow(true, delegate
                 {
-                    IERootFSI.RemoveDeviceWithDriveName(dName);
+                    IERootFSI.SharedInstance.RemoveDeviceWithDriveName(dName);
                     // Unlike the connect path, this does not check ActiveWindow for null.
                     IEMainWindow.ActiveWindow.DisplayOrHideConnectDeviceScreen();
                 });
