@@ -232,7 +232,7 @@ namespace iExplorer.Actions
                             // For unregistered copies each finished media action is counted and
                             // pending work may be dropped: ten single tracks clear the queue,
                             // while one playlist, media root or photo action clears it at once.
-                            if (IERegistrationManager.RegistrationStatus != IERegistrationManager.IERegistrationStatus.IsRegistered)
+                            if (RegistrationManager.AppIsNotRegistered)
                             {
                                 // Only the first source item is inspected, so a mixed list is
                                 // classed by its first entry.
@@ -269,7 +269,7 @@ namespace iExplorer.Actions
 
                     // if user has exceeded transfer limit
                     // show register dialog
-                    if (IERegistrationManager.RegistrationStatus != IERegistrationManager.IERegistrationStatus.IsRegistered && _currentMediaTrackTransfers > 0)
+                    if (RegistrationManager.AppIsNotRegistered && _currentMediaTrackTransfers > 0)
                     {
                         // The dialog needs a window's dispatcher, so a main window is opened first
                         // if none is active.

@@ -84,7 +84,7 @@ namespace iExplorer.Actions
                             // For unregistered copies the copy of a playlist or media root stops
                             // after eleven children, because the check runs after each child is
                             // copied and i starts at zero.
-                            if ((IERegistrationManager.RegistrationStatus != IERegistrationManager.IERegistrationStatus.IsRegistered) && (i >= 10) && (srcFSI.FSIType == FSItemType.MediaPlaylist || srcFSI.FSIType == FSItemType.MediaRoot))
+                            if ((RegistrationManager.AppIsNotRegistered) && (i >= 10) && (srcFSI.FSIType == FSItemType.MediaPlaylist || srcFSI.FSIType == FSItemType.MediaRoot))
                                 break;
 
                             i++;

@@ -151,7 +151,7 @@ namespace iExplorer.Actions
                         IEAction.iTunesAutoTransferActionsCompleted++;
                         if (IEAction.iTunesAutoTransferActionsCompleted >= IEAction.totaliTunesAutoTransferActions)
                         {
-                            string deviceName = _srcTrack.DeviceName;
+                            string deviceName = _srcTrack.ParentDeviceRootFSI?.DisplayName;
                             if (string.IsNullOrEmpty(deviceName))
                             {
                                 // A fallback name is used so the summary always has a device

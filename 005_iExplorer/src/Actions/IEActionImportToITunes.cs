@@ -231,7 +231,7 @@ namespace iExplorer.Actions
             if (_isAutoRecover && IEAction.iTunesAutoTransferActionsCompleted >= IEAction.totaliTunesAutoTransferActions)
             {
 
-                String deviceName = _srcTrack.DeviceName;
+                String deviceName = _srcTrack.ParentDeviceRootFSI?.DisplayName;
 
                 if (String.IsNullOrEmpty(deviceName))
                 {
