@@ -112,10 +112,4 @@ namespace iExplorer
     public static IEFileSystemDropWatcher SharedInstance { get; } = new IEFileSystemDropWatcher();
 
   }
-
-  /// <summary>
-  /// The shell's change-notification event ids and flags that SHChangeNotify takes (shell32).
-  /// </summary>
-  public enum HChangeNotifyEventID { }
-  public enum HChangeNotifyFlags { }
 }
