@@ -263,9 +263,10 @@ namespace iExplorer
         {
             get
             {
-                // These top-level folders are protected only in the "/" service; the same paths in
-                // any other service can be deleted.
-                if (_idPathInfo.Service == "/")
+                // These top-level folders are protected only in the media service ("/", or
+                // "com.apple.afc" as the newer device root names it); the same paths in any other
+                // service can be deleted.
+                if (_idPathInfo.Service == "/" || _idPathInfo.Service == "com.apple.afc")
                 {
                     switch (FullPath)
                     {
