@@ -4,19 +4,12 @@ namespace iExplorer
 {
     /// <summary>
     /// This User Control is the base class for display UserControls in the IEMainWindow's CenterViewArea (a ContentControl)
+    /// (the older views' part; their tab is the shared ParentTabItemControl).
     /// </summary>
-    internal class IECenterViewAreaUserControl : UserControl
+    public partial class IECenterViewAreaUserControl : UserControl
     {
-        public readonly IETabItemControl ParentTabItemControl;
-
-        public IECenterViewAreaUserControl()
+        public IECenterViewAreaUserControl(IETabItemControl tic) : this()
         {
-            ParentTabItemControl = null;
-        }
-
-        public IECenterViewAreaUserControl(IETabItemControl tic)
-        {
-            this.ParentTabItemControl = tic;
         }
 
         public virtual void FilterTextChanged(string filterTxt)
@@ -25,6 +18,18 @@ namespace iExplorer
 
         public virtual void SetCurrentParentFSI(IEFileSystemItem fsi)
         {
+        }
+
+        public delegate void SetLoadingMessageDelegate(string message);
+        public delegate void LoadingCompleteDelegate(bool success);
+
+        /// <summary>
+        /// Loads what the view shows for the item; reports its progress and end through the delegates.
+        /// </summary>
+        public virtual void StartLoading(IEFileSystemItem fsi, SetLoadingMessageDelegate messageDelegate, LoadingCompleteDelegate completionDelegate)
+        {
+            SetCurrentParentFSI(fsi);
+            completionDelegate?.Invoke(true);
         }
 
         public virtual bool NeedsProgressOverlay { get { return false; } }

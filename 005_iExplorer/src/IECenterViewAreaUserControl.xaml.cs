@@ -5,7 +5,7 @@ using iExplorer.Lib;
 
 namespace iExplorer
 {
-    public class IECenterViewAreaUserControl : UserControl, INotifyPropertyChanged
+    public partial class IECenterViewAreaUserControl : UserControl, INotifyPropertyChanged
     {
         public IEMainWindow ParentWindow => IEMainWindow.ActiveWindow;
         public MainTabControl ParentTabItemControl => MainTabControl.SharedInstance;

@@ -32,6 +32,8 @@ namespace iExplorer {
         private IEVoicemailControl _voicemailControl;
         private IENotesControl _notesControl;
         private IESafariControl _safariControl;
+        private VoiceMemosControl _voiceMemosControl;
+        private Main_Window.Special_Views.Backups.BackupTableControl _backupTableControl;
 
         IEFileSystemItem _centerAreaControlFSI;
 
@@ -251,6 +253,12 @@ namespace iExplorer {
 
                 case IECenterAreaViewMode.Voicemail:
                     return VoicemailControl;
+
+                case IECenterAreaViewMode.VoiceMemos:
+                    return _voiceMemosControl ?? (_voiceMemosControl = new VoiceMemosControl());
+
+                case IECenterAreaViewMode.Backups:
+                    return _backupTableControl ?? (_backupTableControl = new Main_Window.Special_Views.Backups.BackupTableControl(this));
 
                 default:
                     btn_ViewModeMenu.IsEnabled = true;

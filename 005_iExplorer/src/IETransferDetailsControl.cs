@@ -11,7 +11,7 @@ using Selmelin;
 namespace iExplorer
 {
 	// Display Transfer Details from IEActions
-	internal partial class IETransferDetailsControl : UserControl
+	public partial class IETransferDetailsControl : UserControl
 	{
 		#region data
 

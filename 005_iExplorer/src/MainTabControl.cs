@@ -19,7 +19,12 @@ namespace iExplorer
 		{
 			SharedInstance = this;
 			Snackbar1.MessageQueue = new SnackbarMessageQueue();
-			FileSystemItem.ActiveFSIChanged += (s, e) => OnPropertyChanged(nameof(ActiveFSI));
+			// The centre area and path follow the active item (set from any thread).
+			FileSystemItem.ActiveFSIChanged += (s, e) => Dispatcher.BeginInvoke(new Action(() =>
+			{
+				updateCenterContentAreaWithFSI(s as FileSystemItem);
+				OnPropertyChanged(nameof(ActiveFSI));
+			}));
 			tb_Search.TextChanged += (s, e) => OnPropertyChanged(nameof(SearchBoxText));
 		}
 

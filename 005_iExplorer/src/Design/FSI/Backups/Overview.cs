@@ -1,4 +1,3 @@
-using IDeviceSharp;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

@@ -133,7 +133,7 @@ namespace iExplorer.Main_Window.Special_Views.SMS{
     /// ButtonText is the footer text of the calendar popup. ButtonEnabled controls whether that
     /// footer is visible, through BooleanToVisibilityHiddenConverter.
     /// </summary>
-    public class MessagesDatePicker : DatePicker{
+    public partial class MessagesDatePicker : DatePicker{
 
         public static readonly DependencyProperty ButtonTextProperty =
             DependencyProperty.Register("ButtonText", typeof(string), typeof(MessagesDatePicker));
