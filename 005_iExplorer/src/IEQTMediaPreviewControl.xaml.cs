@@ -18,7 +18,7 @@ namespace iExplorer
     /// <summary>
     /// Interaction logic for IEQTMediaPreviewControl.xaml
     /// </summary>
-    internal partial class IEQTMediaPreviewControl : IEMediaPreviewControl
+    internal partial class IEQTMediaPreviewControl : Main_Window.Main_View_Area.Tab_View.Preview_Control.IEMediaPreviewControl
     {
         private const double MAX_PREVIEW_HEIGHT_IF_NOT_VIDEO_OR_IMAGE = 200;
         private const double PLAYER_HEIGHT_FOR_CONTROLS_ONLY = 20;
@@ -119,7 +119,7 @@ namespace iExplorer
             MessageBox.Show("Unable to open file for a preview. {0}", e.ToString());
         }
 
-        internal override void SetParentPreviewControl(IEPreviewControl parent)
+        public override void SetParentPreviewControl(IEPreviewControl parent)
         {
             parentPreviewControl = parent;
         }
@@ -233,7 +233,7 @@ namespace iExplorer
             }
         }
 
-        internal override void PreviewFSI(IEFileSystemItem fsi, bool waitingOnFileLoad)
+        public override void PreviewFSI(IEFileSystemItem fsi, bool waitingOnFileLoad)
         {
             _currentFSI = fsi;
 

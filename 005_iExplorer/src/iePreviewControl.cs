@@ -201,7 +201,7 @@ namespace iExplorer
 			this.SetPreviewToFSI(fsi);
 		}
 
-		public void PreviewVoicemail(IEFSIVoicemailRoot vmRoot, IEVoicemailItem vm)
+		internal void PreviewVoicemail(IEFSIVoicemailRoot vmRoot, IEVoicemailItem vm)
 		{
 			// Each call builds a new wrapper, so the reference check in PreviewFileSystemItem
 			// never sees a repeat.

@@ -6,7 +6,7 @@ namespace iExplorer.File_System_Item.DragAndDrop
 {
 	public partial class DevicePathIStream : ReadableIStream
 	{
-		public DevicePathIStream(IEDevicePathFSI fsi)
+		internal DevicePathIStream(IEDevicePathFSI fsi)
 		{
 			this.Fsi = fsi;
 		}
