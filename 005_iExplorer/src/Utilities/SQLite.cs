@@ -304,7 +304,8 @@ namespace iExplorer.Utilities
 
         public static int? SqlInt(object sqlValue)
         {
-            return Convert.IsDBNull(sqlValue) ? (int?) null : Convert.ToInt32(sqlValue);
+            // Rows read with RowToDictionaryDT carry NULL as a C# null, which is missing too.
+            return sqlValue == null || Convert.IsDBNull(sqlValue) ? (int?) null : Convert.ToInt32(sqlValue);
         }
 
         public static long? SqlLong(object sqlValue)
@@ -342,7 +343,7 @@ namespace iExplorer.Utilities
         /// versions, so calling this function to determine a db version if not there by default isn't
         /// such a good idea
         /// </summary>
-        public static bool TableContainsColumm(SQLiteConnection conn, string tableName, string colName)
+        public static bool TableContainsColumm(this SQLiteConnection conn, string tableName, string colName)
         {
             try
             {
@@ -363,7 +364,7 @@ namespace iExplorer.Utilities
             }
         }
 
-        public static List<T> ReadTableToList<T>(SQLiteConnection conn, string tableName = null,
+        public static List<T> ReadTableToList<T>(this SQLiteConnection conn, string tableName = null,
             string whereQuery = null, string fullQuery = null, string orderByQuery = null,
             bool? orderByAscendingQuery = null) where T : class, RawTable, new()
         {

@@ -6,7 +6,9 @@ namespace iExplorer.File_System_Item.DragAndDrop
 {
 	public partial class DevicePathIStream : ReadableIStream
 	{
-		internal DevicePathIStream(IEDevicePathFSI fsi)
+		private IEDevicePathFSI Fsi { get; }
+
+		public DevicePathIStream(IEDevicePathFSI fsi)
 		{
 			this.Fsi = fsi;
 		}
