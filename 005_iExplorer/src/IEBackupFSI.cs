@@ -1,9 +1,13 @@
 using System;
+using System.Collections.Concurrent;
 using System.Collections.Generic;
+using System.Linq;
 
 using System.Windows;
 using System.Windows.Controls;
 using iExplorer.Database_Parsing.Backups.Address_Book;
+using iExplorer.Backup_Management.Encryption;
+using iExplorer.File_System_Item.Backups.Voice_Memos;
 using iExplorer.Utilities;
 using IDeviceLibrary;
 
@@ -55,6 +59,11 @@ namespace iExplorer
 		/// </summary>
 		public readonly IEFSINotesRoot fsi_Notes;
 
+		/// <summary>
+		/// Child for Voice Memos
+		/// </summary>
+		public readonly IEFSIVoiceMemosRoot fsi_VoiceMemos;
+
 		private string _deviceID;
 		private MPDeviceBackup _backup;
 
@@ -85,7 +94,7 @@ namespace iExplorer
 			this._deviceID = parent.Device.deviceID;
 			this._backup = MPDeviceBackup.GetBackup(this._deviceID);
 
-			this.fsi_BackupExplorer = new IEBackupExplorerFSI(this);
+			this.fsi_BackupExplorer = new IELocalBackupExplorerFSI(this);
 			this.fsi_AddressBook = new IEFSIAddressBookRoot(this);
 			this.fsi_SMS = new IEFSISMSRoot(this);
 			this.fsi_Safari = new IEFSISafariRoot(this);
@@ -94,6 +103,7 @@ namespace iExplorer
 
 			this.fsi_CallHistory = new IEFSICallHistoryRoot(this);
 			this.fsi_Voicemail = new IEFSIVoicemailRoot(this);
+			this.fsi_VoiceMemos = new IEFSIVoiceMemosRoot(this);
 
 			//
 			// Available child FSIs for Backups.
@@ -102,7 +112,7 @@ namespace iExplorer
 			{
 				IEMainWindow.InvokeOnActiveOrNow(true, delegate
 				{
-					this._children.Clear();
+					this._children = new ConcurrentBag<IEFileSystemItem>();
 					this._children.Add(this.fsi_BackupExplorer);
 					this._children.Add(this.fsi_AddressBook);
 					this._children.Add(this.fsi_SMS);
@@ -130,6 +140,7 @@ namespace iExplorer
 					this._children.Add(this.fsi_Safari);
 					this._children.Add(this.fsi_Calendar);
 					this._children.Add(this.fsi_Notes);
+					this._children.Add(this.fsi_VoiceMemos);
 
 					this.RefreshNavbarChildren();
 				});
@@ -154,7 +165,7 @@ namespace iExplorer
 
 			this._displayName = this._backup.ShortDisplayName;
 
-			this.fsi_BackupExplorer = new IEBackupExplorerFSI(this);
+			this.fsi_BackupExplorer = new IELocalBackupExplorerFSI(this);
 			this.fsi_AddressBook = new IEFSIAddressBookRoot(this);
 			this.fsi_SMS = new IEFSISMSRoot(this);
 			this.fsi_Safari = new IEFSISafariRoot(this);
@@ -163,6 +174,7 @@ namespace iExplorer
 
 			this.fsi_CallHistory = new IEFSICallHistoryRoot(this);
 			this.fsi_Voicemail = new IEFSIVoicemailRoot(this);
+			this.fsi_VoiceMemos = new IEFSIVoiceMemosRoot(this);
 
 			//
 			// Available child FSIs for Backups.
@@ -171,7 +183,7 @@ namespace iExplorer
 			{
 				IEMainWindow.InvokeOnActiveOrNow(true, delegate
 				{
-					this._children.Clear();
+					this._children = new ConcurrentBag<IEFileSystemItem>();
 					this._children.Add(this.fsi_BackupExplorer);
 					this._children.Add(this.fsi_AddressBook);
 					this._children.Add(this.fsi_SMS);
@@ -199,6 +211,7 @@ namespace iExplorer
 					this._children.Add(this.fsi_Safari);
 					this._children.Add(this.fsi_Calendar);
 					this._children.Add(this.fsi_Notes);
+					this._children.Add(this.fsi_VoiceMemos);
 
 					this.RefreshNavbarChildren();
 				});
@@ -235,6 +248,13 @@ namespace iExplorer
 		public MPDeviceBackup Backup
 		{
 			get { return this._backup; }
+			protected set
+			{
+				this._backup = value;
+				this._deviceID = null;
+				this._backupFullPath = value?.Location;
+				OnPropertyChanged();
+			}
 		}
 
 		public override bool IsReadOnly => true;
@@ -243,7 +263,7 @@ namespace iExplorer
 		/// Returns null unless the parent node is a device, so for local backups the code falls
 		/// back to values read from the backup.
 		/// </summary>
-		public IDIDevice Device
+		public MobileDevice Device
 		{
 			get
 			{
@@ -338,7 +358,7 @@ namespace iExplorer
 
 					if (me != null)
 					{
-						ABPerson abPerson = this.fsi_AddressBook.AddressBookDatabase.abPersonWithPhoneNumber(me);
+						ABPerson abPerson = this.fsi_AddressBook.AddressBookDatabase.abPersonWithAddress(me);
 
 						if (abPerson != null)
 						{
@@ -355,6 +375,70 @@ namespace iExplorer
 		/// device is connected, offers to create one when none exists, and in silent mode always
 		/// answers No.
 		/// </summary>
+		/// <summary>
+		/// The address book person of the backup's own phone number.
+		/// </summary>
+		public ABPerson MePerson
+		{
+			get
+			{
+				string me = this.MeNumber;
+				return me == null ? null : this.fsi_AddressBook?.AddressBookDatabase?.abPersonWithAddress(me);
+			}
+		}
+
+		/// <summary>
+		/// The path on this computer of a file of the backup (decrypted first when the backup is
+		/// encrypted); null when the backup has no such file.
+		/// </summary>
+		public string GetCachedBackupFile(string domain, string path)
+		{
+			var node = this.Backup?.FindNode(domain, path);
+			if (node == null || node.IsFolder)
+				return null;
+			string cachedPath = node.GetCachedPath();
+			return cachedPath != null && System.IO.File.Exists(cachedPath) ? cachedPath : null;
+		}
+
+		public string GetCachedBackupFile(FSILocator locator)
+		{
+			return locator == null ? null : GetCachedBackupFile(locator.Domain, locator.Path);
+		}
+
+		/// <summary>
+		/// The local path of each backup file named (null for one the backup lacks).
+		/// </summary>
+		public Dictionary<FSILocator, string> MakeLocalPathsForBackupItems(IEnumerable<FSILocator> locators)
+		{
+			var paths = new Dictionary<FSILocator, string>();
+			foreach (var locator in locators ?? Enumerable.Empty<FSILocator>())
+			{
+				if (locator != null && !paths.ContainsKey(locator))
+					paths[locator] = GetCachedBackupFile(locator);
+			}
+			return paths;
+		}
+
+		/// <summary>
+		/// Backup passwords the user entered, kept by backup folder name while the program runs.
+		/// </summary>
+		private static readonly ConcurrentDictionary<string, BackupDecryptor.PasswordWithKey> _savedPasswordsWithKeys = new ConcurrentDictionary<string, BackupDecryptor.PasswordWithKey>();
+
+		public static BackupDecryptor.PasswordWithKey GetSavedPasswordWithKey(string backupFolderName)
+		{
+			BackupDecryptor.PasswordWithKey passPair;
+			return backupFolderName != null && _savedPasswordsWithKeys.TryGetValue(backupFolderName, out passPair) ? passPair : null;
+		}
+
+		public static void SetSavedPasswordWithKey(BackupDecryptor.PasswordWithKey passPair, string backupFolderName)
+		{
+			if (backupFolderName == null) return;
+			if (passPair == null)
+				_savedPasswordsWithKeys.TryRemove(backupFolderName, out passPair);
+			else
+				_savedPasswordsWithKeys[backupFolderName] = passPair;
+		}
+
 		public void HandleBackupRootFSISelected()
 		{
 			var backup = this.Backup;
@@ -384,7 +468,7 @@ namespace iExplorer
 
 					doBackupThisDevice = (result == MessageBoxResult.Yes);
 				}
-				else if (deviceBackupState == MPDeviceBackup.DeviceBackupState.None)
+				else if (deviceBackupState == MPDeviceBackup.DeviceBackupState.NoneOrICloud)
 				{
 					MessageBoxResult result = MessageBoxResult.None;
 

@@ -9,5 +9,13 @@ namespace iExplorer
         {
 
         }
+
+        /// <summary>
+        /// The file's extension with its dot (".jpg"); empty for none.
+        /// </summary>
+        public string Extension
+        {
+            get { return System.IO.Path.GetExtension(DisplayName ?? ""); }
+        }
     }
 }

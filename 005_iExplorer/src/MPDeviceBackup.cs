@@ -23,7 +23,7 @@ namespace iExplorer
     /// <summary>
     /// This class serves as the holder of an mb / mbdb pair on iOS devices.
     /// </summary>
-    public partial class MPDeviceBackup : INotifyPropertyChanged
+    public class MPDeviceBackup : INotifyPropertyChanged
     {
         #region Serial: Init
         public MPDeviceBackup(string deviceID, string location, bool loadDomainRoots = true, bool async = true)
@@ -794,6 +794,93 @@ namespace iExplorer
                 OnPropertyChanged(nameof(OldBackupMessageIsVisible));
                 OnPropertyChanged(nameof(HideOldBackupMessage));
             }
+        }
+
+        #endregion
+
+        #region From the older copy (MPDeviceBackup.2.cs), written on this class
+
+        public enum DeviceBackupState
+        {
+            /// <summary>
+            /// The device has no backup ever or it has moved all backups to iCloud
+            /// </summary>
+            NoneOrICloud,
+            /// <summary>
+            /// Looks like the device was backed up, but not any state to be able to recover from.
+            /// </summary>
+            Damaged,
+            /// <summary>
+            /// Device encrypted iOS 3 backup, not supported
+            /// </summary>
+            Encrypted_iOS3,
+            ExistsNotEncrypted,
+            ExistsEncrypted,
+            ConfirmedNone,
+            ConfirmedICloud,
+            ConfirmedDamaged,
+        }
+
+        /// <summary>
+        /// The newest backup found for a device in the search paths, or null.
+        /// </summary>
+        public static MPDeviceBackup GetBackup(string deviceID)
+        {
+            LoadBackupsInBackupSearchPaths();
+            return AvailableBackups.Values.Where(x => x.DeviceID == deviceID).OrderBy(x => x.StatusDate).LastOrDefault();
+        }
+
+        /// <summary>
+        /// The backup in a folder, one per folder for the life of the process; null for a folder
+        /// whose name is no device ID.
+        /// </summary>
+        public static MPDeviceBackup GetBackupWithPath(string fullPath)
+        {
+            string deviceID = DeviceIDFromFullPath(fullPath);
+            if (deviceID == null) return null;
+            return AvailableBackups.GetOrAdd(fullPath, x => new MPDeviceBackup(deviceID, x));
+        }
+
+        public static string DeviceIDFromFullPath(string fullPath) => DeviceBackupUtils.DeviceIDFromFullPath(fullPath);
+
+        /// <summary>
+        /// True once the backup's domains are read.
+        /// </summary>
+        public bool IsParsed => DomainRoots != null;
+
+        /// <summary>
+        /// Whether the backup's folder holds a backup that can be read. An encrypted backup with no
+        /// keybag in its manifest is the older iOS 3 format.
+        /// </summary>
+        public DeviceBackupState DoesiTunesBackupExist()
+        {
+            if (Location == null || !Directory.Exists(Location))
+            {
+                return DeviceBackupState.NoneOrICloud;
+            }
+            if (File.Exists(System.IO.Path.Combine(Location, "Manifest.plist")))
+            {
+                if (IsEncrypted)
+                {
+                    return IsEncrypted_IOS3 ? DeviceBackupState.Encrypted_iOS3 : DeviceBackupState.ExistsEncrypted;
+                }
+                return DeviceBackupState.ExistsNotEncrypted;
+            }
+            return DeviceBackupState.Damaged;
+        }
+
+        /// <summary>
+        /// Backs the device up into basePath; the explorer lists the backup again when it is done.
+        /// </summary>
+        public void BackupAndParseAsync(string basePath, IEBackupExplorerFSI explorer)
+        {
+            if (IsPerformingBackup)
+                return;
+            StartNewPerformBackupTask(basePath)?.Task.ContinueWith(x =>
+            {
+                if (x.Status == TaskStatus.RanToCompletion)
+                    (explorer as IELocalBackupExplorerFSI)?.OnBackupCancelled();
+            });
         }
 
         #endregion
