@@ -3,6 +3,7 @@ using System.ComponentModel;
 using System.Deployment.Application;
 using System.Windows;
 using SharpRaven.Data;
+using iExplorer.Utilities;
 
 namespace iExplorer
 {

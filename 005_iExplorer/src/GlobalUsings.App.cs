@@ -2,3 +2,5 @@
 // holds them as IETabItemControl and IEPreviewControl (one class each, under two names).
 global using MainTabControl = iExplorer.IETabItemControl;
 global using PreviewControl = iExplorer.IEPreviewControl;
+// The older windows name the registration manager IERegistrationManager.
+global using IERegistrationManager = iExplorer.RegistrationManager;

@@ -3,6 +3,7 @@ using System.ComponentModel;
 using System.Linq;
 using System.Text.RegularExpressions;
 using Humanizer;
+using iExplorer.Utilities;
 using Microsoft.Win32;
 
 namespace iExplorer {
@@ -44,6 +45,10 @@ namespace iExplorer {
 		public bool IsNotRegistered => !IsRegistered;
 		
 		public static bool AppIsNotRegistered => !AppIsRegistered;
+
+		// The older windows ask for the same state under these names (IERegistrationManager).
+		public enum IERegistrationStatus { IsNotRegistered, IsRegistered }
+		public static IERegistrationStatus RegistrationStatus => AppIsRegistered ? IERegistrationStatus.IsRegistered : IERegistrationStatus.IsNotRegistered;
 		public static bool AppIsRegistered => SharedInstance.IsRegistered;
 
 		public string DebugMenuRegisterItemText => "INSTANT " + (IsRegistered ? "UN" : "") + "REGISTER";
