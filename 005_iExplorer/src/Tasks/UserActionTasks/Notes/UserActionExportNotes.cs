@@ -18,6 +18,7 @@ using iExplorer.Main_Window.Special_Views.Backup.Notes;
 using iExplorer.Utilities;
 using iExplorer.Utilities.Alert;
 using PdfSharp.Xps;
+using PasswordEntryDialog = iExplorer.Main_Window.Special_Views.Backup.Notes.PasswordEntryDialog;
 
 namespace iExplorer.Tasks.UserActionTasks.Notes
 {
