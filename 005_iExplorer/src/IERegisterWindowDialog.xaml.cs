@@ -278,7 +278,7 @@ namespace iExplorer
 			countDownTimer = new Timer(TimerThreadStart, new AutoResetEvent(false), 1000, 1000);
 		}
 
-		void ShowModal(string featureName = null, bool countdown = false) {
+		internal void ShowModal(string featureName = null, bool countdown = false) {
 
 			if (IEMainWindow.ActiveWindow?.MDDialog?.GetType() == typeof(IERegisterWindowDialog)) {
 				if ((IEMainWindow.ActiveWindow?.MDDialog as IERegisterWindowDialog)?.IsOpen == true) {

@@ -47,7 +47,7 @@ namespace iExplorer
 
         private void HideWelcomeScreen()
         {
-            _mainWindow.windowGrid.Children.Remove(this);
+            if (IEMainWindow.ActiveWindow?.MDDialog == this) IEMainWindow.ActiveWindow.MDDialog = null;
         }
 
         private void btn_Continue_Click(object sender, RoutedEventArgs e)

@@ -13,7 +13,7 @@ namespace iExplorer.Utilities
         /// Opens the vendor's purchase page in the browser; the feature that asked for
         /// registration goes with it as the tracking content.
         /// </summary>
-        public static void OpenPurchasePageURLInBrowser(string featureName)
+        public static void OpenPurchasePageURLInBrowser(string featureName = null)
             => OpenWebpageURL("https://www.vendor.example/iexplorer/buy", true, featureName ?? "Unknown");
 
         /// <summary>
