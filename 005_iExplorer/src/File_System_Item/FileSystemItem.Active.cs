@@ -35,6 +35,11 @@ namespace iExplorer
 			=> ActiveFSIChildrenChanged?.Invoke(_activeFSI, EventArgs.Empty);
 
 		/// <summary>
+		/// What the explorer list shows when this item's children could not be loaded; none by default.
+		/// </summary>
+		public virtual ErrorDisplayContent LoadErrorDisplayContent => null;
+
+		/// <summary>
 		/// Tells the views that the active item's children were reloaded.
 		/// </summary>
 		public static void OnActiveFSIChildrenChanged(FileSystemItem fsi)
