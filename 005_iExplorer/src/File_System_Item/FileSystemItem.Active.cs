@@ -29,6 +29,11 @@ namespace iExplorer
 		}
 
 		/// <summary>
+		/// What the explorer list shows when this item's children could not be loaded; none by default.
+		/// </summary>
+		public virtual ErrorDisplayContent LoadErrorDisplayContent => null;
+
+		/// <summary>
 		/// Tells the views that the active item's children were reloaded (OnChildrenChanged calls it).
 		/// </summary>
 		public static void OnActiveFSIChildrenChanged(FileSystemItem fsi)

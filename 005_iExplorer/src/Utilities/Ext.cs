@@ -95,6 +95,38 @@ namespace iExplorer
         /// <summary>
         /// The last length characters (the whole string when it is shorter).
         /// </summary>
+        /// <summary>
+        /// A duration as clock time: "0:35", "12:04", "1:02:03".
+        /// </summary>
+        public static string Prettify(this TimeSpan duration)
+            => duration.TotalHours >= 1 ? ((int)duration.TotalHours) + duration.ToString(@"\:mm\:ss") : ((int)duration.TotalMinutes) + duration.ToString(@"\:ss");
+
+        /// <summary>
+        /// A phone number written the way this computer's region writes it (national form for a
+        /// number of the region, international form for another); anything that is no phone number
+        /// (an e-mail address) is returned as it is.
+        /// </summary>
+        public static string PrettifyPhoneNumber(this string number, PhoneNumberFormatPreference preference = PhoneNumberFormatPreference.DEFAULT)
+        {
+            if (string.IsNullOrWhiteSpace(number) || number.Contains("@")) return number;
+            var util = PhoneNumbers.PhoneNumberUtil.GetInstance();
+            try
+            {
+                string region = System.Globalization.RegionInfo.CurrentRegion.TwoLetterISORegionName;
+                var parsed = util.Parse(number, region);
+                if (!util.IsValidNumber(parsed)) return number;
+                return util.Format(parsed, util.GetRegionCodeForNumber(parsed) == region ? PhoneNumbers.PhoneNumberFormat.NATIONAL : PhoneNumbers.PhoneNumberFormat.INTERNATIONAL);
+            }
+            catch (PhoneNumbers.NumberParseException)
+            {
+                return number;
+            }
+            catch (ArgumentException)
+            {
+                return number;
+            }
+        }
+
         public static string Right(this string value, int length) => value.Length <= length ? value : value.Substring(value.Length - length);
 
         /// <summary>
