@@ -20,5 +20,10 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
         }
 
         public List<ABPerson> members = new List<ABPerson>();
+
+        /// <summary>
+        /// The group's people (the newer name of members).
+        /// </summary>
+        public List<ABPerson> Members => members;
     }
 }

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 
 namespace iExplorer.Database_Parsing.Backups.Address_Book
 {
-    public class ABMultiValue
+    public partial class ABMultiValue
     {
         public const Int32 PropertyEmail = 4;
         public const Int32 PropertyURL = 22;
@@ -117,7 +117,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
         }
     }
 
-    public class ABMultiValueEntry : ABMultiValue
+    public partial class ABMultiValueEntry : ABMultiValue
     {
         public UInt32 parentID;
         public UInt32 key;

@@ -18,7 +18,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
     /// from its fields. Labels for multi-values are looked up in the parent database, so that
     /// database must be set before any label-dependent member runs.
     /// </summary>
-    public class ABPerson
+    public partial class ABPerson
     {
         public String _firstName = "";
         public String _lastName = "";
@@ -208,16 +208,16 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
             get { return _modifiedDate; }
         }
 
-        public String Birthday
+        public DateTime? Birthday
         {
             get
             {
-                // An unset DateTime equals MinValue, and that is shown as an empty string rather
-                // than a year-1 date.
+                // An unset DateTime equals MinValue, and that is shown as no date rather than a
+                // year-1 date.
                 if (_birthday.Equals(DateTime.MinValue))
-                    return ("");
+                    return null;
                 else
-                    return(_birthday.ToShortDateString());
+                    return _birthday;
             }
         }
 

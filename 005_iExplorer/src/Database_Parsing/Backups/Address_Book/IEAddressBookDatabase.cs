@@ -129,7 +129,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
             if (ParserUtilities.SQLDatabaseContainsTable(addressBookDBPath, "ABPerson"))
             {
-                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABPerson", out database, out command);
+                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABPerson", ref database, ref command);
             }
 
             if (SQLreader != null)
@@ -160,7 +160,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
             if (ParserUtilities.SQLDatabaseContainsTable(addressBookDBPath, "ABMultiValueEntry"))
             {
-                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABMultiValueEntry", out database, out command);
+                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABMultiValueEntry", ref database, ref command);
             }
 
             if (SQLreader != null)
@@ -192,7 +192,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
             if (ParserUtilities.SQLDatabaseContainsTable(addressBookDBPath, "ABMultiValueLabel"))
             {
-                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABMultiValueLabel", out database, out command);
+                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABMultiValueLabel", ref database, ref command);
             }
 
             if (SQLreader != null)
@@ -230,7 +230,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
             if (ParserUtilities.SQLDatabaseContainsTable(addressBookDBPath, "ABMultiValueEntryKey"))
             {
-                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABMultiValueEntryKey", out database, out command);
+                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABMultiValueEntryKey", ref database, ref command);
             }
 
 
@@ -408,7 +408,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
             if (ParserUtilities.SQLDatabaseContainsTable(addressBookDBPath, "ABGroup"))
             {
-                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABGroup", out database, out command);
+                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABGroup", ref database, ref command);
             }
 
             if (SQLreader != null)
@@ -433,7 +433,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
             if (ParserUtilities.SQLDatabaseContainsTable(addressBookDBPath, "ABGroupMembers"))
             {
-                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABGroupMembers", out database, out command);
+                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABGroupMembers", ref database, ref command);
             }
 
             if (SQLreader != null)
@@ -473,7 +473,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
             if (ParserUtilities.SQLDatabaseContainsTable(addressBookDBPath, "ABMultiValue"))
             {
-                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABMultiValue", out database, out command);
+                SQLreader = ParserUtilities.SQLConnectCommandExecute(addressBookDBPath, "ABMultiValue", ref database, ref command);
             }
 
             if (SQLreader != null)

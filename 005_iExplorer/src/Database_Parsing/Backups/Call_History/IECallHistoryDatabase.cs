@@ -63,7 +63,7 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 			try
 			{
 				SQLiteConnection dbConnection; SQLiteCommand command; SQLiteDataReader dbReader;
-				dbReader = ParserUtilities.SQLConnectCommandExecute(callHistoryDBPath, "call", out dbConnection, out command);
+				dbReader = ParserUtilities.SQLConnectCommandExecute(callHistoryDBPath, "call", ref dbConnection, ref command);
 
 				if (dbReader != null)
 				{
@@ -100,7 +100,7 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 				SQLiteConnection dbConnection; SQLiteCommand command; SQLiteDataReader dbReader;
 				// The reader's date uses a different epoch than the older table, which goes
 				// through PolishSQLDateFrom1970; these dates are compared below.
-				dbReader = ParserUtilities.SQLConnectCommandExecute(callHistoryDBPath, "ZCALLRECORD", out dbConnection, out command);
+				dbReader = ParserUtilities.SQLConnectCommandExecute(callHistoryDBPath, "ZCALLRECORD", ref dbConnection, ref command);
 
 				if (dbReader != null)
 				{
