@@ -135,6 +135,8 @@ namespace iExplorer
         public static DateTime? ToDate(this string text, string format)
             => DateTime.TryParseExact(text, format, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out var date) ? date : (DateTime?)null;
 
+        public static string IncrementFilePathIfNeeded(string path) => Utilities.MPUtilities.IncrementFilePathIfNeeded(path);
+
         public static string RemoveInvalidFilenameChars(this string fileName) => Utilities.MPUtilities.RemoveInvalidFilenameChars(fileName);
 
         public static string SanitizeFilename(this string fileName) => Utilities.MPUtilities.RemoveInvalidFilenameChars(fileName);

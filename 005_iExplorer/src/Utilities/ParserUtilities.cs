@@ -186,6 +186,16 @@ namespace iExplorer.Utilities
             }
         }
 
+        /// <summary>
+        /// A column's value (seconds since 2001); a missing value takes the fallback.
+        /// </summary>
+        public static DateTime PolishSQLDate(Object value) => PolishSQLDate(value == null || value is DBNull ? double.NaN : Convert.ToDouble(value));
+
+        /// <summary>
+        /// A column's value (seconds since 1970); a missing value takes the fallback.
+        /// </summary>
+        public static DateTime PolishSQLDateFrom1970(Object value) => PolishSQLDateFrom1970(value == null || value is DBNull ? double.NaN : Convert.ToDouble(value));
+
         public static DateTime PolishSQLDateFrom1970(Double value)
         {
             try

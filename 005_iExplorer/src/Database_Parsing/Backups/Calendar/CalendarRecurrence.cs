@@ -189,7 +189,7 @@ namespace iExplorer.Database_Parsing.Backups.Calendar
             {
                 var list = new List<DateRecurrenceRuleBase>();
                 if (string.IsNullOrEmpty(Specifier)) return list;
-                var split = Specifier.Split(";");
+                var split = Specifier.Split(';');
                 foreach (string rule in split)
                 {
                     var dayRule = ReadDayOfWeekRule(rule);

@@ -62,7 +62,7 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 
 			try
 			{
-				SQLiteConnection dbConnection; SQLiteCommand command; SQLiteDataReader dbReader;
+				SQLiteConnection dbConnection = null; SQLiteCommand command = null; SQLiteDataReader dbReader;
 				dbReader = ParserUtilities.SQLConnectCommandExecute(callHistoryDBPath, "call", ref dbConnection, ref command);
 
 				if (dbReader != null)
@@ -97,7 +97,7 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 			List<IECallHistoryItem> tmpList = new List<IECallHistoryItem>();
 			try
 			{
-				SQLiteConnection dbConnection; SQLiteCommand command; SQLiteDataReader dbReader;
+				SQLiteConnection dbConnection = null; SQLiteCommand command = null; SQLiteDataReader dbReader;
 				// The reader's date uses a different epoch than the older table, which goes
 				// through PolishSQLDateFrom1970; these dates are compared below.
 				dbReader = ParserUtilities.SQLConnectCommandExecute(callHistoryDBPath, "ZCALLRECORD", ref dbConnection, ref command);
@@ -134,6 +134,8 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 							int answered = ParserUtilities.PolishRawSQLInt(dbReader["ZANSWERED"]);
 							int originated = ParserUtilities.PolishRawSQLInt(dbReader["ZORIGINATED"]);
 							chItem.SetFromIOS8Flags(iOS8CallType, answered, faceTimeData, originated);
+							chItem._location = ParserUtilities.ConvertSQLToString(ColumnOrNull(dbReader, "ZLOCATION"));
+							chItem._service = ParserUtilities.ConvertSQLToString(ColumnOrNull(dbReader, "ZSERVICE_PROVIDER"));
 
 							tmpList.Add(chItem);
 						}
@@ -152,6 +154,19 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 			}
 
 			historyList.AddRange(tmpList);
+		}
+
+		/// <summary>
+		/// A column's value; null when the table has no such column (older databases).
+		/// </summary>
+		private static object ColumnOrNull(SQLiteDataReader reader, string column)
+		{
+			for (int i = 0; i < reader.FieldCount; i++)
+			{
+				if (reader.GetName(i) == column)
+					return reader.GetValue(i);
+			}
+			return null;
 		}
 
 		/// <summary>

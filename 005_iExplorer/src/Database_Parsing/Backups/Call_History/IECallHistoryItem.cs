@@ -165,6 +165,26 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 
 		public DateTime CHDate { get { return _date; } }
 
+		public String _location;
+		public String _service;
+
+		/// <summary>
+		/// The raw number or address of the call (as the database holds it).
+		/// </summary>
+		public String Address { get { return _contactAddress; } }
+
+		public DateTime? Date { get { return _date; } }
+
+		/// <summary>
+		/// Where the number is from (ZLOCATION); null for the older database.
+		/// </summary>
+		public String Location { get { return _location; } }
+
+		/// <summary>
+		/// The service the call went through (ZSERVICE_PROVIDER, e.g. com.apple.Telephony).
+		/// </summary>
+		public String Service { get { return _service; } }
+
 		public TimeSpan Duration
 		{
 			get { return _duration; }

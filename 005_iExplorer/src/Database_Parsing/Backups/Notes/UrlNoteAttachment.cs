@@ -26,7 +26,7 @@ namespace iExplorer.Database_Parsing.Backups.Notes {
                 // Protected previews are stored with an extra suffix, e.g.
                 // "<PreviewUUID>.png.encrypted".
                 string previewFileName = PreviewUUID + ".png" + (IsPasswordProtected ? ".encrypted" : "");
-                string previewPath = ListExtension.UriCombine("/Previews", new[] {previewFileName});
+                string previewPath = Ext.UriCombine("/Previews", new[] {previewFileName});
                 return new NoteAttachmentLocator("AppDomainGroup-group.com.apple.notes", previewPath, this);
             }
         }

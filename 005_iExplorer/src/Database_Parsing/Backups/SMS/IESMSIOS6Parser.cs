@@ -1,5 +1,3 @@
-using iExplorer.Database_Parsing.Backups.Contacts;
-using iExplorer.Database_Parsing.Utilities;
 
 namespace iExplorer.Database_Parsing.Backups.SMS
 {

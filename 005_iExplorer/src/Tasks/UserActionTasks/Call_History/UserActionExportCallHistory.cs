@@ -64,12 +64,12 @@ namespace iExplorer.Tasks.UserActionTasks.Call_History
 
 		public static void ExportCalls(List<IECallHistoryItem> calls, CallHistoryExportType exportType)
 		{
-			if (RegistrationManager.AssertRegistrationRequired(nameOfActionType: "Call History Export"))
+			if (RegistrationManager.AssertRegistrationRequired(featureName: "Call History Export"))
 				return;
 
 			if ((calls?.Count ?? 0) <= 0)
 			{
-				Snack.QueueMessage("Cannot export empty selection", settingsDisable: false);
+				Snack.QueueMessage("Cannot export empty selection", false);
 				return;
 			}
 
@@ -150,7 +150,7 @@ namespace iExplorer.Tasks.UserActionTasks.Call_History
 			ChildTasks.Push(task);
 			// Waits for the child task, then checks cancellation again so a cancel during saving
 			// leaves the outer task cancelled.
-			task.StartAndWait(internalCall: true);
+			task.StartAndWait();
 			CancelToken.ThrowIfCancellationRequested();
 		}
 
