@@ -29,7 +29,11 @@ namespace iExplorer
 
     public enum BackupLoadState { NotLoaded, Loading, Finished }
 
-    public enum LoadingStatus { NotLoaded, Waiting, Loading, Loaded, NotFound, Unloaded }
+    /// <summary>
+    /// Whether something (a chat's messages, a notes folder, an attachment's image) is loaded. Its
+    /// readers name the state before loading NotLoaded, Waiting or Unloaded: one state, the default.
+    /// </summary>
+    public enum LoadingStatus { NotLoaded = 0, Waiting = 0, Unloaded = 0, Loading, Loaded, NotFound }
 
     /// <summary>
     /// Which view the center area shows for the selected item.

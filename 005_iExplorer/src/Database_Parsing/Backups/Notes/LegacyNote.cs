@@ -19,7 +19,48 @@ namespace iExplorer.Database_Parsing.Backups.Notes
         public IEBackupFSI BackupFSI { get; set; }
 
         // Represents any attachments contained within this note
-        public Dictionary<string, LegacyNoteAttachment> Attachments { get; set; }
+        public virtual Dictionary<string, LegacyNoteAttachment> Attachments { get; set; }
+
+        // The note's row of the notes database (the newer readers make notes from rows)
+        public Dictionary<string, object> DBRow { get; }
+
+        public LegacyNote()
+        {
+        }
+
+        public LegacyNote(IEBackupFSI backupFSI, Dictionary<string, object> dbRow)
+        {
+            BackupFSI = backupFSI;
+            DBRow = dbRow;
+        }
+
+        // The key of the note's body in note_bodies (note_id): the note's row id
+        public virtual long BodyId => (long)DBRow["ROWID"];
+
+        public override string Title
+        {
+            get => base.Title ?? DBRow?.ValueOrDefault("title") as string;
+            set => base.Title = value;
+        }
+
+        public override DateTime DateCreated
+        {
+            get => DBRow?.ValueOrDefault("creation_date") != null ? SQLiteHelper.SqlDateFrom2001(DBRow["creation_date"]) : base.DateCreated;
+            set => base.DateCreated = value;
+        }
+
+        public override DateTime DateModified
+        {
+            get => DBRow?.ValueOrDefault("modification_date") != null ? SQLiteHelper.SqlDateFrom2001(DBRow["modification_date"]) : base.DateModified;
+            set => base.DateModified = value;
+        }
+
+        // The body is read from the note's reader the first time it is needed
+        public override string Body
+        {
+            get => base.Body ?? (base.Body = (Parent?.DBReader as DB_Reader.LegacyDbReader)?.LoadNoteBody(this));
+            set => base.Body = value;
+        }
 
         #endregion
 

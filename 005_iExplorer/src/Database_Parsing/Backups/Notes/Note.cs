@@ -1,4 +1,5 @@
 using System;
+using System.ComponentModel;
 using System.Drawing;
 using System.Threading;
 using System.Threading.Tasks;
@@ -7,16 +8,16 @@ using System.Windows.Markup;
 using iExplorer.Utilities;
 
 namespace iExplorer.Database_Parsing.Backups.Notes {
-    public abstract class Note {
+    public abstract class Note : INotifyPropertyChanged {
 		public static readonly Size MaxImageSize = new Size(1000, 1000);
 
-		public string Title { get; set; }
+		public virtual string Title { get; set; }
 
 		public virtual string Body { get; set; }
 
-		public DateTime DateModified { get; set; }
+		public virtual DateTime DateModified { get; set; }
 
-		public DateTime DateCreated { get; set; }
+		public virtual DateTime DateCreated { get; set; }
 
 		public FlowDocument FlowDocumentContent { get; private set; }
 
@@ -52,9 +53,31 @@ namespace iExplorer.Database_Parsing.Backups.Notes {
 			return builderTask;
 		}
 		
-		public abstract string BuildNoteText(NoteDecryptor decryptor);
+		// Each kind of note builds its text and content in one of the two forms: the older notes
+		// are handed the decryptor, the newer ones take their folder reader's (Decryptor).
+		public virtual string BuildNoteText(NoteDecryptor decryptor) => BuildNoteText();
 
-		public abstract FlowDocument BuildNoteContent(NoteDecryptor decryptor);
+		public virtual FlowDocument BuildNoteContent(NoteDecryptor decryptor) => BuildNoteContent();
+
+		public virtual string BuildNoteText() => BuildNoteText(Decryptor);
+
+		public virtual FlowDocument BuildNoteContent() => BuildNoteContent(Decryptor);
+
+		/// <summary>
+		/// The decryptor of the note's reader (for locked notes); none for notes that can't be locked.
+		/// </summary>
+		public virtual NoteDecryptor Decryptor => null;
+
+		/// <summary>
+		/// The folder the note was read into.
+		/// </summary>
+		public NoteFolder Parent { get; set; }
+
+		public event PropertyChangedEventHandler PropertyChanged;
+
+		public virtual void OnPropertyChanged(string propertyName) {
+			PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(propertyName));
+		}
 
 		private void AttachHandlerToHyperlinks() {
 			foreach (var block in FlowDocumentContent.Blocks) {
