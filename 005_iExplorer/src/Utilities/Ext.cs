@@ -25,7 +25,7 @@ namespace iExplorer
         /// </summary>
         public static List<string> Compact(this IEnumerable<string> items) => items.Where(x => !string.IsNullOrEmpty(x)).ToList();
 
-        public static string Join(this IEnumerable<string> items, string separator) => string.Join(separator, items);
+        public static string Join<T>(this IEnumerable<T> items, string separator) => string.Join(separator, items);
 
         /// <summary>
         /// The value under key, or the type's default when the key is missing or the dictionary null.

@@ -313,7 +313,7 @@ namespace iExplorer.Utilities
             return Convert.IsDBNull(sqlValue) ? (long?) null : Convert.ToInt64(sqlValue);
         }
 
-        public static bool? SqlBool(object sqlValue)
+        public static bool? SqlBool(this object sqlValue)
         {
             return Convert.IsDBNull(sqlValue) ? (bool?) null : Convert.ToBoolean(sqlValue);
         }

@@ -504,7 +504,7 @@ namespace iExplorer.Tasks.Messages
 
                     // cleanup
                     try { XpsConverter.ClearImageCache(); } catch { }
-                    PdfSharp.Pdf.PdfDocument.ClearCaches();
+                    // (PDFsharp 1.50 keeps no document caches: it has no PdfDocument.ClearCaches to call)
                     msgPartsForPage.Select(mp => mp.MessageItem).Distinct().ForEach(m => m.Cache.Clear());
                     GC.Collect();
                 });

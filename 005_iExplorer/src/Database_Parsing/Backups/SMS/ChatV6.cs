@@ -107,7 +107,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
             // Load Messages
             var messagesV6 = DBReader.MessagesForChat(this);
             // The list is built once, so enumerating Messages never queries the reader again.
-            Messages = messagesV6.ToList().Cast<Message>();
+            Messages = messagesV6.Cast<Message>().ToList();
             NewestMessage = Messages.LastOrDefault();
             MessageParts = Messages.SelectMany(x => x.MessageParts).ToList();
             MarkFirstMessageOfEachDay(Messages);

@@ -92,6 +92,28 @@ namespace iExplorer.Database_Parsing.Backups.SMS
 
         public override string Text => SqlData["text"].ToString();
 
+        /// <summary>
+        /// When the message was sent, as a local time (the date column counts seconds, or on newer
+        /// systems nanoseconds, since 2001).
+        /// </summary>
+        public override DateTime LocalDateTime => MPUtilities.GetSqlDate2001("date", SqlData) ?? DateTime.MinValue;
+
+        /// <summary>
+        /// The message split into its text and attachment balloons, made once.
+        /// </summary>
+        public override List<MessagePart> MessageParts
+        {
+            get
+            {
+                const string cacheKey = "iExplorer.Database_Parsing.Backups.SMS.MessageV6.MessageParts";
+                if (Cache.Contains(cacheKey))
+                    return Cache.Retrieve<List<MessagePart>>(cacheKey);
+                var parts = SplitMessageIntoParts();
+                Cache.Store(cacheKey, parts);
+                return parts;
+            }
+        }
+
         private string Account
         {
             get
