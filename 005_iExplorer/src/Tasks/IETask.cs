@@ -374,7 +374,7 @@ namespace iExplorer.Tasks
         [field: NonSerialized]
         public event System.ComponentModel.PropertyChangedEventHandler PropertyChanged;
 
-        public virtual void OnPropertyChanged(string propertyName)
+        public virtual void OnPropertyChanged([System.Runtime.CompilerServices.CallerMemberName] string propertyName = null)
         {
             // The handler is copied first so an unsubscribe between the check and the call cannot
             // leave it null.

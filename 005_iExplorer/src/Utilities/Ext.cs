@@ -127,6 +127,11 @@ namespace iExplorer
             }
         }
 
+        /// <summary>
+        /// The text cut to length characters, its end marked with "…" (Humanizer's Truncate).
+        /// </summary>
+        public static string TruncateWithEllipsis(this string value, int length) => value?.Truncate(length);
+
         public static string Right(this string value, int length) => value.Length <= length ? value : value.Substring(value.Length - length);
 
         /// <summary>

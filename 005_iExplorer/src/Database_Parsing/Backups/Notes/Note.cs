@@ -15,6 +15,11 @@ namespace iExplorer.Database_Parsing.Backups.Notes {
 
 		public virtual string Body { get; set; }
 
+		/// <summary>
+		/// The title an exported note's file is named by ("Untitled Note" for a note without one).
+		/// </summary>
+		public virtual string TitleForExport => string.IsNullOrWhiteSpace(Title) ? "Untitled Note" : Title.Trim();
+
 		public virtual DateTime DateModified { get; set; }
 
 		public virtual DateTime DateCreated { get; set; }

@@ -17,6 +17,7 @@ using iExplorer.Database_Parsing.Backups.Notes.Notes;
 using iExplorer.Main_Window.Special_Views.Backup.Notes;
 using iExplorer.Utilities;
 using iExplorer.Utilities.Alert;
+using iExplorer.SUtilities;
 using PdfSharp.Xps;
 using PasswordEntryDialog = iExplorer.Main_Window.Special_Views.Backup.Notes.PasswordEntryDialog;
 
