@@ -43,8 +43,7 @@ namespace iExplorer.Actions
             MPStatusManager.SimpleStatusBlock(this.BusyStatusMessage, () =>
             {
                 _dateExecuted = DateTime.Now;
-                // Artwork is released after this operation, since the flag passed is false.
-                _targetParentFSI.CopyNodeIntoChildren(_srcFSI, IETransferActionType.Copy, doNotReleaseArtworkAfterOperation:false);
+                _targetParentFSI.CopyNodeIntoChildren(_srcFSI, IETransferActionType.Copy);
                 // do NOT refresh IE views here -- it is already done in CopyNodeIntoChildren which ~actually~ copies the files.
             });
 

@@ -33,6 +33,16 @@ namespace iExplorer.File_System_Item.Photos.FSIs
 
         #endregion
 
+        /// <summary>
+        /// One photo or video of an album, named by its file name on the device.
+        /// </summary>
+        public AssetFSI(AlbumFSI parent, GenericAsset asset, CloudMaster cloudAsset)
+            : base(parent: parent, itemType: FSItemType.Photo, displayName: asset.FileName)
+        {
+            Asset = asset;
+            CloudAsset = cloudAsset;
+        }
+
 
 
 
