@@ -275,7 +275,7 @@ namespace iExplorer.Actions
                         // if none is active.
                         if (IEMainWindow.ActiveWindow == null)
                         {
-                            IEMainWindow.OpenNewWindow();
+                            IEMainWindow.ShowAnyWindow();
                         }
 
                         // The dialog is shown on the UI thread through Invoke, and this background
