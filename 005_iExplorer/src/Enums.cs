@@ -135,6 +135,11 @@ namespace iExplorer
 
     public enum CallHistoryExportType { Csv, Txt }
 
+    /// <summary>
+    /// How a phone number is written (DEFAULT: as this computer's region writes it).
+    /// </summary>
+    public enum PhoneNumberFormatPreference { DEFAULT }
+
     public enum NoteExportType { Txt, Pdf }
 
     public enum SafariExportType { Csv, Txt, Html }

@@ -19,17 +19,6 @@ using iExplorer.Utilities;
 
 namespace iExplorer
 {
-    /// <summary>
-    /// What the center area shows when an item's children failed to load or are empty.
-    /// </summary>
-    public class ErrorDisplayContent
-    {
-        public string Title { get; set; }
-        public string FallbackMessage { get; set; }
-        public string ButtonText { get; set; }
-        public Action ButtonAction { get; set; }
-    }
-
     public abstract partial class FileSystemItem
     {
         private bool _isReadOnly;
@@ -536,11 +525,6 @@ namespace iExplorer
         public virtual BitmapImage FallbackIcon
         {
             get { return IsDirectory ? DefaultFolderImage : DefaultFileImage; }
-        }
-
-        public virtual ErrorDisplayContent LoadErrorDisplayContent
-        {
-            get { return null; }
         }
 
         #endregion
