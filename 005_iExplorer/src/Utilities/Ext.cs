@@ -60,31 +60,6 @@ namespace iExplorer
 
         public static string DirectoryPath(this string path) => Path.GetDirectoryName(path);
 
-        /// <summary>
-        /// A phone number as people write it: national form for a number of this computer's
-        /// region, international form for others; text that is no phone number (an e-mail
-        /// address, a short code) is returned as it is.
-        /// </summary>
-        public static string PrettifyPhoneNumber(this string number, PhoneNumberFormatPreference preference = PhoneNumberFormatPreference.DEFAULT)
-        {
-            if (string.IsNullOrWhiteSpace(number)) return number;
-            try
-            {
-                var util = PhoneNumbers.PhoneNumberUtil.GetInstance();
-                string region = System.Globalization.RegionInfo.CurrentRegion.TwoLetterISORegionName;
-                var parsed = util.Parse(number, region);
-                return util.Format(parsed, util.GetRegionCodeForNumber(parsed) == region ? PhoneNumbers.PhoneNumberFormat.NATIONAL : PhoneNumbers.PhoneNumberFormat.INTERNATIONAL);
-            }
-            catch (PhoneNumbers.NumberParseException)
-            {
-                return number;
-            }
-        }
-
-        /// <summary>A duration as m:ss, or h:mm:ss from an hour on (e.g. 3:07, 1:02:05).</summary>
-        public static string Prettify(this TimeSpan duration)
-            => duration.TotalHours >= 1 ? $"{(int)duration.TotalHours}:{duration:mm\\:ss}" : $"{(int)duration.TotalMinutes}:{duration:ss}";
-
         /// <summary>The text without any occurrence of value.</summary>
         public static string Remove(this string text, string value) => text.Replace(value, "");
 
@@ -191,7 +166,4 @@ namespace iExplorer
 
         public IEException(string message, Exception innerException) : base(message, innerException) { }
     }
-
-    /// <summary>How PrettifyPhoneNumber writes a number.</summary>
-    public enum PhoneNumberFormatPreference { DEFAULT }
 }
