@@ -779,6 +779,20 @@ namespace iExplorer
         }
 
 
+        /// <summary>
+        /// Copies the file from the device to path in one device transfer (ReadBytes always gives
+        /// whole buffers, so the base's chunked copy can't tell the end of the file); a failed copy
+        /// throws.
+        /// </summary>
+        public override void CopyFileToPath(string path, CancellationToken cancelToken)
+        {
+            cancelToken.ThrowIfCancellationRequested();
+            if (!Device.CopyFromDeviceToComputer(FullPath, path, Service))
+            {
+                throw new IOException("Could not copy " + FullPath + " from the device");
+            }
+        }
+
         public override void CancelOperation()
         {
             Device.CancelTransfer();
