@@ -1,7 +1,13 @@
 using System;
 using System.ComponentModel;
 using System.IO;
+using System.Collections.Generic;
+using System.Linq;
+using System.Reflection;
+using System.Windows;
 using System.Windows.Input;
+using System.Windows.Media.Imaging;
+using Humanizer;
 
 namespace iExplorer.Utilities
 {
@@ -39,7 +45,69 @@ namespace iExplorer.Utilities
         public static bool CtrlPressed => (Keyboard.Modifiers & ModifierKeys.Control) != 0;
         public static bool AltPressed => (Keyboard.Modifiers & ModifierKeys.Alt) != 0;
 
+        public static bool CtrlOrShiftPressed => CtrlPressed || ShiftPressed;
+
         public static bool IsKeyAChar(Key key) => key >= Key.A && key <= Key.Z;
         public static bool IsKeyADigit(Key key) => (key >= Key.D0 && key <= Key.D9) || (key >= Key.NumPad0 && key <= Key.NumPad9);
+            /// <summary>
+        /// An image of the program's resources, by its path in them ("/Images/...").
+        /// </summary>
+        public static BitmapImage GetBitmapImageFromFilename(string path)
+            => new BitmapImage(new Uri("pack://application:,,," + path, UriKind.Absolute));
+
+        /// <summary>
+        /// The dependency property a type registers under the given field name.
+        /// </summary>
+        public static DependencyProperty GetDependencyProperty(Type type, string fieldName)
+            => type.GetField(fieldName, BindingFlags.Public | BindingFlags.Static | BindingFlags.FlattenHierarchy)?.GetValue(null) as DependencyProperty;
+
+        /// <summary>
+        /// " \"text\"" after a label, or nothing when there is no text.
+        /// </summary>
+        public static string ToQuotedOrEmpty(string text) => string.IsNullOrEmpty(text) ? "" : " \"" + text + "\"";
+
+        /// <summary>
+        /// A size for people to read, e.g. "15.7 GB".
+        /// </summary>
+        public static string getSizeAsString(ulong bytes) => ((double)bytes).Bytes().Humanize("0.#");
+
+        public static void RemoveDuplicates<T>(List<T> list)
+        {
+            var distinct = list.Distinct().ToList();
+            list.Clear();
+            list.AddRange(distinct);
+        }
+
+        /// <summary>
+        /// The name with each character a file name can't hold replaced by "_".
+        /// </summary>
+        public static string DummyizeInvalidFileChars(string name)
+            => new string(name.Select(c => Path.GetInvalidFileNameChars().Contains(c) ? '_' : c).ToArray());
+
+        /// <summary>
+        /// Creates the folder, or "name (2)", "name (3)", ... when it exists; returns the one created.
+        /// </summary>
+        public static string CreateAndIncrementFolder(string path)
+        {
+            var target = path.IncrementFilePathIfNeeded();
+            Directory.CreateDirectory(target);
+            return target;
+        }
+
+        /// <summary>
+        /// Empties the program's temporary folder (at exit); files still in use stay.
+        /// </summary>
+        public static void CleanTempDir()
+        {
+            foreach (var entry in new DirectoryInfo(TempDirectory).EnumerateFileSystemInfos())
+            {
+                try
+                {
+                    if (entry is DirectoryInfo dir) dir.Delete(true); else entry.Delete();
+                }
+                catch (IOException) { }
+                catch (UnauthorizedAccessException) { }
+            }
+        }
     }
 }
