@@ -53,7 +53,7 @@ namespace iExplorer
                 // Each selection change builds a new wrapper to hand to the preview pane.
                 IEFSIABPerson springySpringy = new IEFSIABPerson(currentPerson._parentAddressBookDatabase._backupRootFSI.fsi_AddressBook, currentPerson);
 
-                IEMainWindow.ActiveWindow.iEMainControl1.iETabControl1.iETabItemControl1.previewControl.PreviewFileSystemItem(springySpringy);
+                MainTabControl.SharedInstance.previewControl.PreviewFileSystemItem(springySpringy);
             }
         }
 

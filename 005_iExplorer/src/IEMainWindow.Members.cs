@@ -13,6 +13,11 @@ namespace iExplorer
 		}
 
 		/// <summary>
+		/// The window's modal dialog as the older windows name it (made on first use).
+		/// </summary>
+		public IEModalDialog ieModalDialog1 => _ieModalDialog1 ?? (_ieModalDialog1 = new IEModalDialog(Grid1));
+
+		/// <summary>
 		/// An item changed: the views showing it reload its children.
 		/// </summary>
 		public static void UpdateFSIForAll(FileSystemItem fsi) => FileSystemItem.OnActiveFSIChildrenChanged(fsi);

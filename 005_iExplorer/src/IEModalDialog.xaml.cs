@@ -90,6 +90,11 @@ namespace iExplorer
             return _result;
         }
 
+        /// <summary>
+        /// The older windows' name for Show.
+        /// </summary>
+        public bool ShowCustomDialog(UIElement uiel, Button btnDone, bool includeBackground) => Show(uiel, btnDone, includeBackground);
+
         public void HideHandlerDialog()
         {
             // The flag is set first; the waiting loop notices it on its next pass, within about 20

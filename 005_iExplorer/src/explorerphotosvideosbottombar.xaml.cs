@@ -130,10 +130,10 @@ namespace iExplorer
             }
 
             // With nothing selected, no dialog is shown and nothing is exported.
-            if (IEMainWindow.ActiveWindow.iEMainControl1.iETabControl1.iETabItemControl1.ExplorerControl.iEExplorerDetailsControl1.iEFileSystemItemListView.SelectedItems.Count > 0)
+            if (MainTabControl.SharedInstance.ExplorerControl.iEExplorerDetailsControl1.iEFileSystemItemListView.SelectedItems.Count > 0)
             {
                 var tempList = new List<IEFileSystemItem>();
-                foreach (IEFileSystemItem selectedItem in IEMainWindow.ActiveWindow.iEMainControl1.iETabControl1.iETabItemControl1.ExplorerControl.iEExplorerDetailsControl1.iEFileSystemItemListView.SelectedItems)
+                foreach (IEFileSystemItem selectedItem in MainTabControl.SharedInstance.ExplorerControl.iEExplorerDetailsControl1.iEFileSystemItemListView.SelectedItems)
                     tempList.Add(selectedItem);
 
                 CopyItems(tempList, "Photos");
