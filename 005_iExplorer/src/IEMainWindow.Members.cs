@@ -17,6 +17,10 @@ namespace iExplorer
 		/// </summary>
 		public IEModalDialog ieModalDialog1 => _ieModalDialog1 ?? (_ieModalDialog1 = new IEModalDialog(Grid1));
 
+		public void MoveBackInHistory() => FileSystemItem.MoveBackInHistory();
+
+		public void MoveForwardInHistory() => FileSystemItem.MoveForwardInHistory();
+
 		/// <summary>
 		/// An item changed: the views showing it reload its children.
 		/// </summary>
