@@ -67,6 +67,11 @@ namespace iExplorer
     public enum FileExistsBehavior { abort, skip, replace, increment }
 
     /// <summary>
+    /// How a file item opens its file for reads and writes.
+    /// </summary>
+    public enum OpenMode { Read, Write, ReadWrite }
+
+    /// <summary>
     /// What a copy does when the target folder already exists.
     /// </summary>
     public enum DirectoryExistsBehavior { abort, merge, increment }
@@ -129,6 +134,11 @@ namespace iExplorer
     public enum MessageExportType { txt, csv, pdf, attachments, images }
 
     public enum CallHistoryExportType { Csv, Txt }
+
+    /// <summary>
+    /// How a phone number is written (DEFAULT: as this computer's region writes it).
+    /// </summary>
+    public enum PhoneNumberFormatPreference { DEFAULT }
 
     public enum NoteExportType { Txt, Pdf }
 

@@ -1,11 +1,11 @@
 using System;
 using System.Collections.Generic;
-using System.Collections.Specialized;
 
 namespace iExplorer
 {
 	// What the windows use of the items: the item the main window shows (the views follow it),
-	// back and forward through the items shown, the bookmark toggle and the load-error content.
+	// back and forward through the items shown, the bookmark toggle and the load-error content
+	// (the items say whether they take a bookmark and whether toggling adds one).
 	public abstract partial class FileSystemItem
 	{
 		static FileSystemItem _activeFSI;
@@ -31,9 +31,7 @@ namespace iExplorer
 					BackHistory.Push(_activeFSI);
 					ForwardHistory.Clear();
 				}
-				if (_activeFSI?.Children != null) _activeFSI.Children.CollectionChanged -= ActiveChildren_CollectionChanged;
 				_activeFSI = value;
-				if (_activeFSI?.Children != null) _activeFSI.Children.CollectionChanged += ActiveChildren_CollectionChanged;
 				ActiveFSIChanged?.Invoke(value, EventArgs.Empty);
 			}
 		}
@@ -61,15 +59,6 @@ namespace iExplorer
 			finally { _movingInHistory = false; }
 		}
 
-		public virtual bool HandlesContextMenu_ToggleBookmark => HandlesContextMenu_AddBookmark;
-
-		/// <summary>
-		/// True when toggling adds a bookmark: the item is not among the saved bookmarks.
-		/// </summary>
-		public virtual bool ToggleBookmarkWillAdd => FSIType == FSItemType.LocalPath
-			? !IEBookmarks.SavedLocalBookmarks.Contains(FullPath)
-			: !IEBookmarks.SavedDeviceBookmarks.Contains(PathFromDeviceRoot);
-
 		public void Action_ToggleBookmark()
 		{
 			if (!HandlesContextMenu_ToggleBookmark) return;
@@ -86,16 +75,13 @@ namespace iExplorer
 			NotifyPropertyChanged(nameof(ToggleBookmarkWillAdd));
 		}
 
-		static void ActiveChildren_CollectionChanged(object sender, NotifyCollectionChangedEventArgs e)
-			=> ActiveFSIChildrenChanged?.Invoke(_activeFSI, EventArgs.Empty);
-
 		/// <summary>
 		/// What the explorer list shows when this item's children could not be loaded; none by default.
 		/// </summary>
 		public virtual ErrorDisplayContent LoadErrorDisplayContent => null;
 
 		/// <summary>
-		/// Tells the views that the active item's children were reloaded.
+		/// Tells the views that the active item's children were reloaded (OnChildrenChanged calls it).
 		/// </summary>
 		public static void OnActiveFSIChildrenChanged(FileSystemItem fsi)
 		{
