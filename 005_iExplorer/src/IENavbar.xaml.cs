@@ -10,12 +10,12 @@ using System.Windows.Threading;
 
 using iExplorer.Utilities;
 
-namespace iExplorer
+namespace iExplorer.Controls
 {
     /// <summary>
     /// Interaction logic for IENavbar.xaml
     /// </summary>
-    internal partial class IENavbar : UserControl
+    public partial class Navbar : UserControl
     {
 
         #region Properties
@@ -40,7 +40,7 @@ namespace iExplorer
         /// Registers this instance before the setup below, so a failing binding still leaves it in
         /// the refresh list. Setup errors are swallowed and the tree stays empty.
         /// </summary>
-        public IENavbar()
+        public Navbar()
         {
             this.InitializeComponent();
             allInstnaces.Add(this);
