@@ -109,7 +109,7 @@ namespace iExplorer.Main_Window.Special_Views.Backup.SMS {
 		}
 
 		private IEnumerable<string> GetLines(string text) {
-			foreach (var line in text.Split(@"\r\n|\r|\n")) {
+			foreach (var line in System.Text.RegularExpressions.Regex.Split(text, @"\r\n|\r|\n")) {
 				// Counts text elements rather than chars, so surrogate pairs and combining marks
 				// are never split. Lines are wrapped every 50 elements, and empty lines yield
 				// nothing.
