@@ -98,14 +98,8 @@ namespace iExplorer
                 {
                     _children = new ConcurrentBag<IEFileSystemItem>();
                     _navbarChildren = new List<IEFileSystemItem>();
-                    // The dummy is a placeholder child, so the folder shows as expandable before
-                    // its real children are loaded. MediaRoot starts with no placeholder.
-                    if (FSIType != FSItemType.MediaRoot)
-                    {
-                        IEFileSystemItem dummy = new IEFSIDummy(this);
-                        _children.Add(dummy);
-                        _navbarChildren.Add(dummy);
-                    }
+                    // No placeholder child: the navbar shows a folder's expander through
+                    // NavbarExpanderIsVisible before its children are loaded (LoadChildrenTask).
                 }));
             }
             // Dummies are never registered in the hash table.
