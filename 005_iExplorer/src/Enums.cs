@@ -23,7 +23,10 @@ namespace iExplorer
     /// </summary>
     public enum IESpecialIconStatus { Default, Unknown, NotChecked, NotLoaded, Loading, Loaded, NotAvailable, Error }
 
-    public enum IEFileSystemItemFolderOrFile { Folder, File }
+    /// <summary>
+    /// An item is a file until it is made a folder (the leaf items' constructor sets neither).
+    /// </summary>
+    public enum IEFileSystemItemFolderOrFile { File, Folder }
 
     public enum IEFSIChildrenLoadingStatus { NotLoaded, Loading, Loaded, Error }
 

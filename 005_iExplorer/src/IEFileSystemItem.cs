@@ -121,8 +121,8 @@ namespace iExplorer
             FSIType = fsiType;
             ParentNode = parentFSI;
             // Items created with isFolderAndIsReal false are kept out of the registry. This constructor
-            // sets no path, name or folder kind, and no child collections, so subclasses must fill
-            // those in.
+            // sets no path, name or folder kind (an item is a file until made a folder), and no
+            // child collections, so subclasses must fill those in.
             _optOutOfHashTable = !isFolderAndIsReal;
             if (isFolderAndIsReal && fsiType != FSItemType.Dummy && !_allInstancesHashTable.ContainsKey(GetHashCode()))
             {
