@@ -59,19 +59,16 @@ namespace iExplorer
         }
 
         /// <summary>
-        /// The newer items' constructor: a folder (isBrowsable) gets its children collections; with
-        /// addChildrenFromCtor the item adds itself to its parent's children.
+        /// The newer items' constructor: an item that is browsed (isBrowsable) or that has children
+        /// (addChildrenFromCtor: its children collections are made here) is a folder; others are
+        /// files. The parent lists the item itself (its _RefreshChildren returns it).
         /// </summary>
         public FileSystemItem(FileSystemItem parent, FSItemType itemType, string displayName = null, bool isBrowsable = false, string formatGroup = null, bool addChildrenFromCtor = false)
             : this(parent, itemType, true)
         {
             _displayName = displayName;
             FormatGroup = formatGroup;
-            setupAsFileOrFolder(isBrowsable);
-            if (addChildrenFromCtor && parent != null)
-            {
-                parent.AddChildNode_ThreadSafe(this);
-            }
+            setupAsFileOrFolder(isBrowsable || addChildrenFromCtor);
         }
 
         /// <summary>
