@@ -46,7 +46,7 @@ namespace iExplorer
             {
                 // In silent or background mode, closing the last window does not end the process;
                 // only an explicit Shutdown does.
-                Current.ShutdownMode = (IsSilentMode || Properties.Settings.Default.AllowInBackground)
+                Current.ShutdownMode = (IsSilentMode || iExplorer.Properties.Settings.Default.AllowInBackground)
                     ? ShutdownMode.OnExplicitShutdown
                     : ShutdownMode.OnLastWindowClose;
             }
@@ -84,11 +84,11 @@ namespace iExplorer
             try
             {
                 // Migrate settings from the previous version (this can only happen on the first run after an upgrade)
-                if (Properties.Settings.Default.callUpgrade)
+                if (iExplorer.Properties.Settings.Default.callUpgrade)
                 {
-                    Properties.Settings.Default.Upgrade();
-                    Properties.Settings.Default.callUpgrade = false;
-                    Properties.Settings.Default.Save();
+                    iExplorer.Properties.Settings.Default.Upgrade();
+                    iExplorer.Properties.Settings.Default.callUpgrade = false;
+                    iExplorer.Properties.Settings.Default.Save();
                 }
             }
             catch (Exception upgradeException)
@@ -108,14 +108,14 @@ namespace iExplorer
             if (IsSilentMode)
             {
                 //make sure background mode is on, so we close silently and cleanly
-                Properties.Settings.Default.AllowInBackground = true;
-                Properties.Settings.Default.OnLoginStartupDontOpenWindow = true;
+                iExplorer.Properties.Settings.Default.AllowInBackground = true;
+                iExplorer.Properties.Settings.Default.OnLoginStartupDontOpenWindow = true;
             }
 
             //Check command line for silent mode
             //Note: at this time, app doesn't have a dispatcher, so can't show message boxes
             _silentMode_commandLine = e.Args.Any(x => x.In("/background", "background", "/b", "/silent")) ||
-                                      Properties.Settings.Default.OnLoginStartupDontOpenWindow;
+                                      iExplorer.Properties.Settings.Default.OnLoginStartupDontOpenWindow;
 
             // Runs only after silent mode is fully resolved, so a silent start shows no splash.
             ShowSplashIfNeeded();

@@ -152,7 +152,7 @@ namespace iExplorer {
 			
 			var exporTypeSetting = UserActionExportContacts.ContactExportTypeWithString( exportSettingString );
 			
-			var exportContactTask = UserActionExportContacts.ExportContacts( contacts , exporTypeSetting );
+			UserActionExportContacts.ExportContacts( contacts , exporTypeSetting );
 		
 		}
 
@@ -166,7 +166,7 @@ namespace iExplorer {
 
 			var exporTypeSetting = UserActionExportContacts.ContactExportTypeWithString( exportSettingString );
 
-			var exportContactTask = UserActionExportContacts.ExportContacts( contacts , exporTypeSetting );
+			UserActionExportContacts.ExportContacts( contacts , exporTypeSetting );
 
 		}
 
@@ -181,7 +181,7 @@ namespace iExplorer {
 
 			var exporTypeSetting = UserActionExportContacts.ContactExportTypeWithString( exportSettingString );
 
-			var exportContactTask = UserActionExportContacts.ExportContacts( contacts , exporTypeSetting );
+			UserActionExportContacts.ExportContacts( contacts , exporTypeSetting );
 
 		}
 

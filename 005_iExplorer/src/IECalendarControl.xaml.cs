@@ -253,7 +253,7 @@ namespace iExplorer
             }
             catch
             {
-                Alert.Alert.Show("iExplorer - Navigate to Webpage", "An error occurred while navigating to the following webpage:" + e.Uri.ToString());
+                Utilities.Alert.Alert.Show("iExplorer - Navigate to Webpage", "An error occurred while navigating to the following webpage:" + e.Uri.ToString());
             }
         }
 

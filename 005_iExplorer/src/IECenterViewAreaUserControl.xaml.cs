@@ -62,7 +62,7 @@ namespace iExplorer
         public virtual PackIconFontAwesomeKind SearchBoxButtonIcon => string.IsNullOrEmpty(FilterText) ? PackIconFontAwesomeKind.SearchSolid : PackIconFontAwesomeKind.TimesCircleSolid;
 
         public event PropertyChangedEventHandler PropertyChanged;
-        public void OnPropertyChanged(string name)
+        public void OnPropertyChanged([System.Runtime.CompilerServices.CallerMemberName] string name = null)
         {
             PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(name));
         }

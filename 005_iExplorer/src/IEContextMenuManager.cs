@@ -24,6 +24,11 @@ namespace iExplorer
         public static IEContextMenuManager sharedInstance { get; } = new IEContextMenuManager();
         public ContextMenu ctxMenu { get; } = new ContextMenu();
 
+        /// <summary>
+        /// The items' context menu, shared by the views (the navbar, the explorer list, the items).
+        /// </summary>
+        public static ContextMenu SharedFSIContextMenu => sharedInstance.ctxMenu;
+
         public IEContextMenuManager()
         {
             // The binding paths passed to newMenuItem are plain strings resolved against this

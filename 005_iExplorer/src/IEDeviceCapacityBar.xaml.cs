@@ -15,6 +15,15 @@ namespace iExplorer
     {
         ByteSize whyBT;
         /// <summary>
+        /// Shows a device's capacity and free space, both in bytes.
+        /// </summary>
+        public void SetCapacity(ulong totalCapacity, ulong freeSpace)
+        {
+            TotalCapacity = ByteSize.FromBytes(totalCapacity);
+            FreeCapacity = ByteSize.FromBytes(freeSpace);
+        }
+
+        /// <summary>
         /// The setter notifies every property derived from the total, so the bound strings and
         /// widths refresh together. Setting the same value again raises nothing.
         /// </summary>

@@ -15,7 +15,7 @@ namespace iExplorer
 	/// <summary>
 	/// Interaction logic for IEDeviceOverviewButtonManager.xaml
 	/// </summary>
-	internal partial class IEDeviceOverviewButtonManager : UserControl
+	public partial class IEDeviceOverviewButtonManager : UserControl
 	{
 
 		private enum IEOverviewButtonAnimationDirection

@@ -17,6 +17,12 @@ namespace iExplorer
 		/// </summary>
 		public IEModalDialog ieModalDialog1 => _ieModalDialog1 ?? (_ieModalDialog1 = new IEModalDialog(Grid1));
 
+		/// <summary>
+		/// The older windows' main control: this window hosts its tab directly and has none (the
+		/// older code reads it as "no active main control").
+		/// </summary>
+		internal IEMainControl iEMainControl1 => null;
+
 		public void MoveBackInHistory() => FileSystemItem.MoveBackInHistory();
 
 		public void MoveForwardInHistory() => FileSystemItem.MoveForwardInHistory();

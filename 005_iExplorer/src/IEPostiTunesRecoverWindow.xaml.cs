@@ -29,6 +29,14 @@ namespace iExplorer
         }
 
 
+        /// <summary>
+        /// After an automatic transfer: the results page shows what was imported.
+        /// </summary>
+        public IEPostiTunesRecoverWindow(string deviceName, iTunesRecoverResults results) : this(deviceName)
+        {
+            resultsPageCtrl.UpdateDisplayResults(results);
+        }
+
         private void btn_Close_Click(object sender, RoutedEventArgs e)
         {
             Close();

@@ -88,7 +88,7 @@ namespace iExplorer {
                 SetupSearchBox(true, "Search Address Book");
 
                 if (_addressBookControl == null)
-                    _addressBookControl = new IEAddressBookControl(this);
+                    _addressBookControl = new IEAddressBookControl();
                 return _addressBookControl;
             }
         }
@@ -97,7 +97,7 @@ namespace iExplorer {
             get {
                 SetupSearchBox(false, "");
                 if (_calendarControl == null)
-                    _calendarControl = new IECalendarControl(this);
+                    _calendarControl = new IECalendarControl();
                 return _calendarControl;
             }
         }
@@ -106,7 +106,7 @@ namespace iExplorer {
             get {
                 SetupSearchBox(true, "Search Call History");
                 if (_callHistoryControl == null)
-                    _callHistoryControl = new IECallHistoryControl(this);
+                    _callHistoryControl = new IECallHistoryControl();
                 return _callHistoryControl;
             }
         }
@@ -124,7 +124,7 @@ namespace iExplorer {
             get {
                 SetupSearchBox(true, "Search Voicemail");
                 if (_voicemailControl == null)
-                    _voicemailControl = new IEVoicemailControl(this);
+                    _voicemailControl = new IEVoicemailControl();
                 return _voicemailControl;
             }
         }
@@ -133,7 +133,7 @@ namespace iExplorer {
             get {
                 SetupSearchBox(true, "Search Selected Note");
                 if (_notesControl == null)
-                    _notesControl = new IENotesControl(this);
+                    _notesControl = new IENotesControl();
                 return _notesControl;
             }
         }
@@ -142,7 +142,7 @@ namespace iExplorer {
             get {
                 SetupSearchBox(true, "Search Safari");
                 if (_safariControl == null)
-                    _safariControl = new IESafariControl(this);
+                    _safariControl = new IESafariControl();
                 return _safariControl;
             }
         }

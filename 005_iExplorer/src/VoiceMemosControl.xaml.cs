@@ -2,6 +2,7 @@ using iExplorer.File_System_Item.Backups.Voice_Memos;
 using iExplorer.Tasks;
 using iExplorer.Utilities;
 using iExplorer.Utilities.Alert;
+using PGK.Extensions.Collections;
 using System;
 using System.Collections.Generic;
 using System.Linq;

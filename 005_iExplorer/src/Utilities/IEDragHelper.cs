@@ -32,6 +32,8 @@ namespace iExplorer.Utilities
         /// </summary>
         private static DateTime _lastApprovedDrag;
 
+        public static bool CtrlOrShiftPressed => Utilities.MPUtilities.CtrlOrShiftPressed;
+
         /// <summary>
         /// If the control key is currently pressed
         /// </summary>
@@ -376,8 +378,9 @@ namespace iExplorer.Utilities
         /// Starts a drag only if every item exists and can be copied; a null item ends the check
         /// with no drag at all.
         /// </summary>
-        public static void Handle_OnMouseMove(List<IEFileSystemItem> draggedFSIs, Control treeOrListView, MouseEventArgs e)
+        public static void Handle_OnMouseMove(IEnumerable<IEFileSystemItem> draggedItems, Control treeOrListView, MouseEventArgs e)
         {
+            var draggedFSIs = draggedItems?.ToList();
             // Only start a drag if:
             // 1) Its a valid drag 2) We have items actually dragging inside 3) They all can actually copy
             if (IsValidDrag(treeOrListView) && draggedFSIs != null && draggedFSIs.Count > 0)
@@ -401,7 +404,7 @@ namespace iExplorer.Utilities
                 if (passCheck)
                 {
                     // Start a new drag/drop operation, passing the FSI in the drag data to identify ourselves
-                    DragManager.BeginFSIDrag((DependencyObject)e.OriginalSource, draggedFSIs, -1);
+                    DragManager.BeginFSIDrag((DependencyObject)e.OriginalSource, draggedFSIs);
                 }
             }
         }

@@ -39,7 +39,7 @@ namespace iExplorer.Utilities
                 : property.DefaultValue;
         }
 
-        public static void FocusOnMainWindow() => System.Windows.Application.Current?.MainWindow?.Activate();
+        public static void FocusOnMainWindow(Window window = null) => (window ?? System.Windows.Application.Current?.MainWindow)?.Activate();
 
         public static bool ShiftPressed => (Keyboard.Modifiers & ModifierKeys.Shift) != 0;
         public static bool CtrlPressed => (Keyboard.Modifiers & ModifierKeys.Control) != 0;
@@ -64,7 +64,7 @@ namespace iExplorer.Utilities
         /// <summary>
         /// " \"text\"" after a label, or nothing when there is no text.
         /// </summary>
-        public static string ToQuotedOrEmpty(string text) => string.IsNullOrEmpty(text) ? "" : " \"" + text + "\"";
+        public static string ToQuotedOrEmpty(this string text) => string.IsNullOrEmpty(text) ? "" : " \"" + text + "\"";
 
         /// <summary>
         /// A size for people to read, e.g. "15.7 GB".

@@ -22,6 +22,12 @@ namespace iExplorer.Utilities
         }
 
         /// <summary>
+        /// The exceptions an aggregate holds, nested aggregates flattened.
+        /// </summary>
+        public static IEnumerable<Exception> Exceptions(this AggregateException exception)
+            => exception.Flatten().InnerExceptions;
+
+        /// <summary>
         /// The message of the exception and of each inner one, outermost first.
         /// </summary>
         public static List<string> Messages(this Exception exception)

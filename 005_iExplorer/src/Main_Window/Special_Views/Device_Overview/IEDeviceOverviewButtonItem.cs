@@ -11,7 +11,7 @@ using iExplorer.Utilities;
 
 namespace iExplorer.Main_Window.Special_Views.Device_Overview
 {
-    internal partial class IEDeviceOverviewButtonItem : UserControl
+    public partial class IEDeviceOverviewButtonItem : UserControl
     {        
         /// <summary>
         /// The manager reads this field to match existing tiles by type, so it must not change

@@ -3,7 +3,7 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using iExplorer.Database_Parsing.Backups.SMS;
-using iExplorer.Tasks;
+using iExplorer.Tasks.Messages;
 
 namespace iExplorer
 {

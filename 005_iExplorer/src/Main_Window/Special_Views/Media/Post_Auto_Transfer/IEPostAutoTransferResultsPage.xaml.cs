@@ -27,6 +27,25 @@ namespace iExplorer.Main_Window.Special_Views.Media.Post_Auto_Transfer
     }
 
     /// <summary>
+    /// One row for each kind of item the transfer imported (kinds with none are left out);
+    /// calling it again replaces the rows.
+    /// </summary>
+    public void UpdateDisplayResults(iTunesRecoverResults results)
+    {
+      stackPanel_Count.Children.Clear();
+      stackPanel_Name.Children.Clear();
+
+      AddResultData((int)results.transferredSongs, "Song");
+      AddResultData((int)results.transferredMovies, "Movie");
+      AddResultData((int)results.transferredTvShows, "TV Show");
+      AddResultData((int)results.transferredPodcasts, "Podcast");
+      AddResultData((int)results.transferredRingtones, "Ringtone");
+      AddResultData((int)results.transferredVoiceMemos, "Voice Memo");
+      AddResultData((int)results.transferredMusicVideos, "Music Video");
+      AddResultData((int)results.transferrediTunesU, "iTunes U");
+    }
+
+    /// <summary>
     /// Adds one label to each of two parallel panels, so counts and names line up by position. A
     /// zero count adds nothing. Example: (1, "Photo") shows "Photo"; (3, "Photo") shows "Photos".
     /// </summary>
