@@ -23,13 +23,20 @@ namespace iExplorer
     /// </summary>
     public enum IESpecialIconStatus { Default, Unknown, NotChecked, NotLoaded, Loading, Loaded, NotAvailable, Error }
 
-    public enum IEFileSystemItemFolderOrFile { Folder, File }
+    /// <summary>
+    /// An item is a file until it is made a folder (the leaf items' constructor sets neither).
+    /// </summary>
+    public enum IEFileSystemItemFolderOrFile { File, Folder }
 
     public enum IEFSIChildrenLoadingStatus { NotLoaded, Loading, Loaded, Error }
 
     public enum BackupLoadState { NotLoaded, Loading, Finished }
 
-    public enum LoadingStatus { NotLoaded, Waiting, Loading, Loaded, NotFound, Unloaded }
+    /// <summary>
+    /// Whether something (a chat's messages, a notes folder, an attachment's image) is loaded. Its
+    /// readers name the state before loading NotLoaded, Waiting or Unloaded: one state, the default.
+    /// </summary>
+    public enum LoadingStatus { NotLoaded = 0, Waiting = 0, Unloaded = 0, Loading, Loaded, NotFound }
 
     /// <summary>
     /// Which view the center area shows for the selected item.

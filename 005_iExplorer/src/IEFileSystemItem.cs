@@ -98,14 +98,8 @@ namespace iExplorer
                 {
                     _children = new ConcurrentBag<IEFileSystemItem>();
                     _navbarChildren = new List<IEFileSystemItem>();
-                    // The dummy is a placeholder child, so the folder shows as expandable before
-                    // its real children are loaded. MediaRoot starts with no placeholder.
-                    if (FSIType != FSItemType.MediaRoot)
-                    {
-                        IEFileSystemItem dummy = new IEFSIDummy(this);
-                        _children.Add(dummy);
-                        _navbarChildren.Add(dummy);
-                    }
+                    // No placeholder child: the navbar shows a folder's expander through
+                    // NavbarExpanderIsVisible before its children are loaded (LoadChildrenTask).
                 }));
             }
             // Dummies are never registered in the hash table.
@@ -127,8 +121,8 @@ namespace iExplorer
             FSIType = fsiType;
             ParentNode = parentFSI;
             // Items created with isFolderAndIsReal false are kept out of the registry. This constructor
-            // sets no path, name or folder kind, and no child collections, so subclasses must fill
-            // those in.
+            // sets no path, name or folder kind (an item is a file until made a folder), and no
+            // child collections, so subclasses must fill those in.
             _optOutOfHashTable = !isFolderAndIsReal;
             if (isFolderAndIsReal && fsiType != FSItemType.Dummy && !_allInstancesHashTable.ContainsKey(GetHashCode()))
             {

@@ -25,7 +25,7 @@ namespace iExplorer
         /// </summary>
         public static List<string> Compact(this IEnumerable<string> items) => items.Where(x => !string.IsNullOrEmpty(x)).ToList();
 
-        public static string Join(this IEnumerable<string> items, string separator) => string.Join(separator, items);
+        public static string Join<T>(this IEnumerable<T> items, string separator) => string.Join(separator, items);
 
         /// <summary>
         /// The value under key, or the type's default when the key is missing or the dictionary null.
@@ -127,6 +127,11 @@ namespace iExplorer
             }
         }
 
+        /// <summary>
+        /// The text cut to length characters, its end marked with "…" (Humanizer's Truncate).
+        /// </summary>
+        public static string TruncateWithEllipsis(this string value, int length) => value?.Truncate(length);
+
         public static string Right(this string value, int length) => value.Length <= length ? value : value.Substring(value.Length - length);
 
         /// <summary>
@@ -134,6 +139,8 @@ namespace iExplorer
         /// </summary>
         public static DateTime? ToDate(this string text, string format)
             => DateTime.TryParseExact(text, format, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out var date) ? date : (DateTime?)null;
+
+        public static string IncrementFilePathIfNeeded(string path) => Utilities.MPUtilities.IncrementFilePathIfNeeded(path);
 
         public static string RemoveInvalidFilenameChars(this string fileName) => Utilities.MPUtilities.RemoveInvalidFilenameChars(fileName);
 
