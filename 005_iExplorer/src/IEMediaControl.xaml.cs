@@ -217,13 +217,13 @@ namespace iExplorer
             {
                 IEFSIMediaRoot root = (IEFSIMediaRoot)currentMediaParent;
                 childrenCount = root.Children.Count;
-                totalFileSize = root.AggregateFileSize;
+                totalFileSize = (ulong)(root.AggregateFileSize?.Bytes ?? 0);
             }
             else if (currentMediaParent.FSIType == FSItemType.MediaPlaylist)
             {
                 IEFSIMediaPlaylist playlist = (IEFSIMediaPlaylist)currentMediaParent;
                 childrenCount = playlist.Children.Count;
-                totalFileSize = playlist.AggregateFileSize;
+                totalFileSize = (ulong)(playlist.AggregateFileSize?.Bytes ?? 0);
             }
 
             if (childrenCount > 0)

@@ -249,7 +249,7 @@ namespace iExplorer
                 {
                     IEFSIPhotosRoot root = (IEFSIPhotosRoot)this._currentFSI;
                     itemCount = root.Children.Count;
-                    totalSizes = root.AggregateFileSize;
+                    totalSizes = (ulong)(root.AggregateFileSize?.Bytes ?? 0);
                 }
                 else //is album | no other options right now
                 {

@@ -126,7 +126,7 @@ namespace iExplorer
 
 				IEFSIVoicemailItem vmItem = fsi as IEFSIVoicemailItem;
 
-				this.ctrl_mediaPreviewControl.tb_BigTitle2.Text = vmItem.Contact;
+				this.ctrl_mediaPreviewControl.tb_BigTitle2.Text = vmItem.ContactName;
 				this.ctrl_mediaPreviewControl.imageElement.Source = vmItem.DisplayImage;
 			}
 
@@ -199,14 +199,6 @@ namespace iExplorer
 		public void RefreshFileSystemItemPreview(IEFileSystemItem fsi)
 		{
 			this.SetPreviewToFSI(fsi);
-		}
-
-		internal void PreviewVoicemail(IEFSIVoicemailRoot vmRoot, IEVoicemailItem vm)
-		{
-			// Each call builds a new wrapper, so the reference check in PreviewFileSystemItem
-			// never sees a repeat.
-			IEFSIVoicemailItem vmItem = new IEFSIVoicemailItem(vmRoot, vm);
-			this.PreviewFileSystemItem(vmItem);
 		}
 
 		#region Accessors
