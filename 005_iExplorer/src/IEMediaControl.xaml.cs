@@ -74,11 +74,11 @@ namespace iExplorer
             bool atLeastOneItem = (this.iEMediaDetailsControl1.iEFSIMediaTrackListView.Items.Count) > 0;
 
             // Sending to iTunes is offered only when at least one selected track has
-            // TrackStatus.ETS_IPOD; folder export only needs a selection of any kind.
+            // the status OnDeviceOnly; folder export only needs a selection of any kind.
             bool onediPodSelectedTrack = false;
             foreach (IEFSIMediaTrack item in SelectedMediaTracks)
             {
-                if (item.Track.status == TrackStatus.ETS_IPOD)
+                if (item.Track.status == MPMediaTrackStatus.OnDeviceOnly)
                 {
                     onediPodSelectedTrack = true;
                     break;
@@ -376,7 +376,7 @@ namespace iExplorer
             {
                 playlists = null;
             }
-            else if (currentMediaPlaylist.Playlist.categoryPlaylistType == CategoryPlaylistTypes.NOT_A_CATEGORY_PLAYLIST)
+            else if (currentMediaPlaylist.Playlist.categoryPlaylistType == MPMediaPlaylistType.None)
             {
                 playlists.Add(currentMediaPlaylist);
             }
