@@ -10,15 +10,6 @@ using System.Threading;
 
 namespace iExplorer
 {
-	public enum IEPreviewType
-	{
-		Audio,
-		Video,
-		Voicemail,
-		Image,
-		Default
-	};
-
 	/// <summary>
 	/// Interaction logic for iePreviewControl.xaml
 	/// </summary>
