@@ -151,7 +151,7 @@ namespace iExplorer
                 var fsi = IEFileSystemItem.GetFileSystemItemWithDisplayPath(selectedPath);
                 if (fsi != null)
                 {
-                    if (fsi._childrenAreLoaded == IEFileSystemItem.ChildrenLoadedOptions.NeedsLoading)
+                    if (fsi._childrenAreLoaded == IEFSIChildrenLoadingStatus.NotLoaded)
                     {
                         fsi.LoadChildrenIfNeeded();
                     }

@@ -76,6 +76,30 @@ namespace iExplorer
 		}
 
 		/// <summary>
+		/// Whether the explorer list offers the photo export buttons (photos, albums and photos).
+		/// </summary>
+		public virtual bool ShowsPhotosExportBar
+			=> FSIType == FSItemType.PhotosRoot || FSIType == FSItemType.PhotoAlbum || FSIType == FSItemType.Photo;
+
+		/// <summary>
+		/// What the preview shows of the item: its image (a new element each time, as the preview
+		/// places it in more than one spot).
+		/// </summary>
+		public virtual System.Windows.UIElement DisplayElement
+			=> new System.Windows.Controls.Image { Source = DisplayImage, Stretch = System.Windows.Media.Stretch.Uniform };
+
+		/// <summary>
+		/// The explorer list's Mount item: mounts the item as a disk, or unmounts it when mounted.
+		/// </summary>
+		public void ToggleMoutedDisk()
+		{
+			if (ToggleMountWillMount == true)
+				DiskMount.MountFSI(this);
+			else if (ToggleMountWillMount == false)
+				DiskMount.UnmountFSI(this);
+		}
+
+		/// <summary>
 		/// What the explorer list shows when this item's children could not be loaded; none by default.
 		/// </summary>
 		public virtual ErrorDisplayContent LoadErrorDisplayContent => null;
