@@ -74,11 +74,11 @@ namespace iExplorer
             bool atLeastOneItem = (this.iEMediaDetailsControl1.iEFSIMediaTrackListView.Items.Count) > 0;
 
             // Sending to iTunes is offered only when at least one selected track has
-            // TrackStatus.ETS_IPOD; folder export only needs a selection of any kind.
+            // the status OnDeviceOnly; folder export only needs a selection of any kind.
             bool onediPodSelectedTrack = false;
             foreach (IEFSIMediaTrack item in SelectedMediaTracks)
             {
-                if (item.Track.status == TrackStatus.ETS_IPOD)
+                if (item.Track.status == MPMediaTrackStatus.OnDeviceOnly)
                 {
                     onediPodSelectedTrack = true;
                     break;
@@ -217,13 +217,13 @@ namespace iExplorer
             {
                 IEFSIMediaRoot root = (IEFSIMediaRoot)currentMediaParent;
                 childrenCount = root.Children.Count;
-                totalFileSize = root.AggregateFileSize;
+                totalFileSize = (ulong)(root.AggregateFileSize?.Bytes ?? 0);
             }
             else if (currentMediaParent.FSIType == FSItemType.MediaPlaylist)
             {
                 IEFSIMediaPlaylist playlist = (IEFSIMediaPlaylist)currentMediaParent;
                 childrenCount = playlist.Children.Count;
-                totalFileSize = playlist.AggregateFileSize;
+                totalFileSize = (ulong)(playlist.AggregateFileSize?.Bytes ?? 0);
             }
 
             if (childrenCount > 0)
@@ -376,7 +376,7 @@ namespace iExplorer
             {
                 playlists = null;
             }
-            else if (currentMediaPlaylist.Playlist.categoryPlaylistType == CategoryPlaylistTypes.NOT_A_CATEGORY_PLAYLIST)
+            else if (currentMediaPlaylist.Playlist.categoryPlaylistType == MPMediaPlaylistType.None)
             {
                 playlists.Add(currentMediaPlaylist);
             }
