@@ -83,7 +83,11 @@ Public Class Form1
             ' The buffers are pre-sized to the fixed lengths declared on SHFILEINFO.
             fi.szDisplayName = New String(Chr(0), MAX_PATH)
             fi.szTypeName = New String(Chr(0), 80)
-            iconHandle = SHGetFileInfo(fullPath, 0, fi, Marshal.SizeOf(fi), SHGFI_ICON Or SHGFI_SMALLICON)
+            Try
+                iconHandle = SHGetFileInfo(fullPath, 0, fi, Marshal.SizeOf(fi), SHGFI_ICON Or SHGFI_SMALLICON)
+            Catch shellEx As Exception
+                Return 1
+            End Try
             If iconHandle = 0 Then Return 1
             iconBitmap = Icon.FromHandle(fi.hIcon).ToBitmap
             Me.ImageList2.Images.Add(fileExt, iconBitmap)
@@ -135,7 +139,7 @@ Public Class Form1
         IPEBusyStatusController.sharedInstance = New IPEBusyStatusController
         Dim MPU As New BriviTor.Updater
         If MPU.shouldCheckForUpdatesOnStart Then
-            MPU.checkUrlForUpdate("http://www.vendor.example/iphoneexplorer/upgrade.php")
+            MPU.checkUrlForUpdate(My.Settings.updateCheckURL)
             If MPU.shouldCloseProgram Then Application.Exit()
         End If
         My.Settings.isFirstRun = False
@@ -639,7 +643,11 @@ Public Class Form1
         Catch deleteEx As Exception
             System.Console.WriteLine(deleteEx.ToString)
         End Try
-        SHChangeNotify(&H8000000, 0, 0, 0)
+        Try
+            SHChangeNotify(&H8000000, 0, 0, 0)
+        Catch chgex As Exception
+            System.Console.WriteLine(chgex.ToString)
+        End Try
         Return result
     End Function
     ''' <summary>
@@ -768,6 +776,19 @@ Public Class Form1
                             End If
                         Catch setupEx As Exception
                             System.Console.WriteLine(setupEx.ToString)
+                            ' A drive root that can't be watched whole (under Mono "/" holds /proc) leaves
+                            ' the home and temp folders watched, so drops there are still seen.
+                            For Each fallbackFolder As String In {Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), tempDirectory}
+                                Try
+                                    Dim fallbackFSM As New FileSystemWatcher(fallbackFolder, "*." + FSMExtension)
+                                    AddHandler fallbackFSM.Created, AddressOf handleFSMHit
+                                    fallbackFSM.IncludeSubdirectories = True
+                                    fallbackFSM.EnableRaisingEvents = True
+                                    addToArray(FSMonitors, fallbackFSM)
+                                Catch fallbackEx As Exception
+                                    System.Console.WriteLine(fallbackEx.ToString)
+                                End Try
+                            Next
                         End Try
                     End If
                 End If
@@ -778,12 +799,12 @@ Public Class Form1
     ''' Runs on a watcher thread. A marker created in the temp directory is the staging copy from
     ''' ListView1_ItemDrag and is ignored. Any other creation is a drop target: its path is stored
     ''' under the lock and the copy runs on a new thread. The compare is case-sensitive after
-    ''' trimming backslashes.
+    ''' trimming path separators.
     ''' </summary>
     Private Sub handleFSMHit(sender As Object, e As System.IO.FileSystemEventArgs)
         If e.ChangeType = WatcherChangeTypes.Created Then
             Dim directoryPath As String = Path.GetDirectoryName(e.FullPath)
-            If String.Compare(directoryPath.Trim("\"), Form1.tempDirectory.Trim("\")) = 0 Then
+            If String.Compare(directoryPath.Trim(Path.DirectorySeparatorChar), Form1.tempDirectory.Trim(Path.DirectorySeparatorChar)) = 0 Then
             Else
                 Dim thisThread1 As Thread
                 SyncLock Me
@@ -1442,7 +1463,7 @@ jump2:
     End Sub
     Private Sub CheckForUpdatesToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles CheckForUpdatesToolStripMenuItem.Click
         Dim myUpdater As New BriviTor.Updater
-        myUpdater.manualUpdateCheck("http://www.vendor.example/iphoneexplorer/upgrade.php")
+        myUpdater.manualUpdateCheck(My.Settings.updateCheckURL)
     End Sub
     Private Sub IWipeToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles IWipeToolStripMenuItem.Click
         Dim IW As New iWipe

@@ -1,0 +1,9 @@
+Namespace iExplorer
+Public Class PromoAF
+
+    Private Sub btnClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClose.Click
+        Me.Close()
+    End Sub
+
+End Class
+End Namespace
