@@ -1121,7 +1121,7 @@ jump2:
     End Sub
     Private Sub VisitWebsiteToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles VisitWebsiteToolStripMenuItem.Click
         Try
-            Process.Start("http://www.vendor.example/iphoneexplorer" + Utils.utmString)
+            Utils.launchWebsite("http://www.vendor.example/iphoneexplorer" + Utils.utmString)
         Catch ex As Exception
         End Try
     End Sub

@@ -41,9 +41,17 @@ Public Class Utils
         Return "?utm_source=" + Uri.EscapeDataString(My.Application.Info.ProductName) + "&utm_medium=software&utm_campaign=" + Uri.EscapeDataString(My.Application.Info.Version.ToString)
     End Function
 
+    ''' <summary>
+    ''' Opens the address in the browser. Mono's shell execute can't open an address, so on Unix
+    ''' the desktop's opener (xdg-open) is asked.
+    ''' </summary>
     Public Shared Sub launchWebsite(ByVal url As String)
         Try
-            System.Diagnostics.Process.Start(url)
+            If Environment.OSVersion.Platform = PlatformID.Unix Then
+                System.Diagnostics.Process.Start("xdg-open", url)
+            Else
+                System.Diagnostics.Process.Start(url)
+            End If
         Catch ex As Exception
             MsgBox("Couldn't open URL" & vbCrLf & url & vbCrLf & vbCrLf & ex.ToString)
         End Try
