@@ -43,6 +43,7 @@ Public Class DLG_Preferences
     Private Sub DLG_Preferences_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
         Me.CheckBox1.Checked = My.Settings.previewsOnlyOnDoubleClick
         Me.tbox_MaxPreviewSize.Text = My.Settings.maxPreviewMBFileSize
+        Me.chkBx_allowAFC2.Checked = My.Settings.allowAFC2
         Me.chkbx_eventLogToDesktop.Checked = My.Settings.writeEventLogToDesktop
         Me.chkbx_showHiddenFilesAndFolders.Checked = My.Settings.showHiddenFiles
 

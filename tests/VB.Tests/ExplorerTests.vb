@@ -184,12 +184,18 @@ Public Class ExplorerTests
         Dim prefs As Task = ExplorerFixture.Answer(Of DLG_Preferences)(Sub(d)
                                                                            d.tbox_MaxPreviewSize.Text = "0"
                                                                            d.chkbx_showHiddenFilesAndFolders.Checked = False
+                                                                           d.chkBx_allowAFC2.Checked = False
                                                                            d.OK_Button.PerformClick()
                                                                        End Sub)
         prefs.Wait()
         Try
             Assert.Equal(0, My.Settings.maxPreviewMBFileSize)
             Assert.False(My.Settings.showHiddenFiles)
+            Dim shownAgain As String = Nothing
+            Dim reopened As Task = ExplorerFixture.Answer(Of DLG_Preferences)(Sub(d) shownAgain = d.tbox_MaxPreviewSize.Text & " " & d.chkbx_showHiddenFilesAndFolders.Checked & " " & d.chkBx_allowAFC2.Checked)
+            fx.Handler("PreferencesToolStripMenuItem_Click", Nothing, EventArgs.Empty)
+            reopened.Wait()
+            Assert.Equal("0 False False", shownAgain)
             fx.Handler("btn_Refresh_Click", Nothing, EventArgs.Empty)
             fx.Go("Phone/Media/Docs")
             Assert.DoesNotContain(".hidden", fx.Names())
@@ -201,6 +207,10 @@ Public Class ExplorerTests
         Finally
             My.Settings.maxPreviewMBFileSize = 10
             My.Settings.showHiddenFiles = True
+            My.Settings.allowAFC2 = True
+            For Each device As PodPhone2.iPhone In iPhoneImporter.connectedDevices
+                device.ReConnect(True)
+            Next
         End Try
     End Sub
 
