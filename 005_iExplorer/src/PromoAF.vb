@@ -1,8 +1,11 @@
 Namespace iExplorer
 Public Class PromoAF
+    Inherits PromoWindow
 
-    Private Sub btnClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClose.Click
-        Me.Close()
+    Public Sub New()
+        Me.Text = "View Files using Device"
+        Me.PictureBox1.Image = Global.My.Resources.Resources.awesomefiles_Functionality_1_
+        Me.Label1.Text = "View the files of this computer on your device, over your wireless network."
     End Sub
 
 End Class

@@ -1,8 +1,11 @@
 Namespace iExplorer
 Public Class PromoPD
+    Inherits PromoWindow
 
-    Private Sub btnClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClose.Click
-        Me.Close()
+    Public Sub New()
+        Me.Text = "Mount iDevice"
+        Me.PictureBox1.Image = Global.My.Resources.Resources.phonediskFunctionality_1_
+        Me.Label1.Text = "Mount your device as a drive of this computer and open its files from any program."
     End Sub
 
 End Class

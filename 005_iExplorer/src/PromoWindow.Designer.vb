@@ -1,6 +1,6 @@
 Namespace iExplorer
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class PromoPD
+Partial Class PromoWindow
     Inherits System.Windows.Forms.Form
 
     'Form overrides dispose to clean up the component list.
@@ -31,7 +31,6 @@ Partial Class PromoPD
         '
         'PictureBox1
         '
-        Me.PictureBox1.Image = Global.My.Resources.Resources.phonediskFunctionality_1_
         Me.PictureBox1.Location = New System.Drawing.Point(12, 12)
         Me.PictureBox1.Name = "PictureBox1"
         Me.PictureBox1.Size = New System.Drawing.Size(96, 96)
@@ -45,7 +44,6 @@ Partial Class PromoPD
         Me.Label1.Name = "Label1"
         Me.Label1.Size = New System.Drawing.Size(260, 96)
         Me.Label1.TabIndex = 1
-        Me.Label1.Text = "Mount your device as a drive of this computer and open its files from any program."
         '
         'btnClose
         '
@@ -56,7 +54,7 @@ Partial Class PromoPD
         Me.btnClose.TabIndex = 2
         Me.btnClose.Text = "Close"
         '
-        'PromoPD
+        'PromoWindow
         '
         Me.AcceptButton = Me.btnClose
         Me.CancelButton = Me.btnClose
@@ -69,9 +67,8 @@ Partial Class PromoPD
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
         Me.MinimizeBox = False
-        Me.Name = "PromoPD"
+        Me.Name = "PromoWindow"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
-        Me.Text = "Mount iDevice"
         CType(Me.PictureBox1, System.ComponentModel.ISupportInitialize).EndInit()
         Me.ResumeLayout(False)
 
