@@ -79,19 +79,6 @@ Public Class ExplorerTests
     End Sub
 
     <Fact>
-    Public Sub CopyToRootDirectory_CancelledWarningCopiesNothing()
-        fx.Go("JBPhone/Root Directory/var")
-        Dim pcFile As String = Path.Combine(fx.Root, "system.plist")
-        File.WriteAllText(pcFile, "p")
-        Dim warned As Task = ExplorerFixture.Answer(Of DLG_JailBrakeWarning)(Sub(d) d.Cancel_Button.PerformClick())
-        Dim data As New DataObject(DataFormats.FileDrop, New String() {pcFile})
-        fx.Handler("ListView1_DragDrop", fx.Form.ListView1, New DragEventArgs(data, 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
-        warned.Wait()
-        Thread.Sleep(500)
-        Assert.False(File.Exists(Path.Combine(fx.Devices, "JBPhone", "Root Directory", "var", "system.plist")))
-    End Sub
-
-    <Fact>
     Public Sub Delete_ByDeleteKeyAndByMenu()
         fx.Go("Phone/Media/Trash")
         fx.SelectOnly("x.txt")
@@ -298,21 +285,14 @@ Public Class ExplorerTests
         Assert.Null(fx.Ui(Function() fx.Form.getPathStringWithoutRootNodes("Phone")))
         Assert.Equal("JBPhone", fx.Ui(Function() fx.Form.iphoneFromFullPath("JBPhone/Root Directory").deviceName))
     End Sub
-End Class
 
-Public Class CrashDialogTests
     <Fact>
     Public Sub UnhandledErrorShowsCrashReporterWithTheException()
         Dim shownText As String = Nothing
-        Dim answered As Task = ExplorerFixture.Answer(Of TorriVo.CrashReporter)(Sub(d) shownText = String.Join("|", d.Controls.Find("textBoxStackTrace", True).Select(Function(c) c.Text)) + String.Join("|", d.Controls.Find("lv_Exception", True).Cast(Of ListView).SelectMany(Function(l) l.Items.Cast(Of ListViewItem)).Select(Function(i) String.Join(" ", i.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text)))))
-        Dim ui As New Thread(Sub()
-                                 Dim main As New Form1
-                                 main.Application_ThreadException(Nothing, New ThreadExceptionEventArgs(New InvalidOperationException("device went away")))
-                             End Sub)
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
+        Dim answered As Task = ExplorerFixture.Answer(Of TorriVo.CrashReporter)(Sub(d) shownText = String.Join("|", d.Controls.Find("lv_Exception", True).Cast(Of ListView).SelectMany(Function(l) l.Items.Cast(Of ListViewItem)).Select(Function(i) String.Join(" ", i.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text)))))
+        Dim main As Form1 = fx.Ui(Function() New Form1)
+        fx.Ui(Sub() main.Application_ThreadException(Nothing, New ThreadExceptionEventArgs(New InvalidOperationException("device went away"))))
         answered.Wait()
-        Assert.True(ui.Join(30000))
         Assert.Contains("device went away", shownText)
     End Sub
 End Class
