@@ -10,7 +10,8 @@ Namespace My
 
     Partial Friend NotInheritable Class MySettings
         ''' <summary>
-        ''' The update file that Check For Updates and the check on start read (set in iExplorer.exe.config).
+        ''' The update file that Check For Updates and the check on start read; iExplorer.exe.config sets it
+        ''' (here a local listener on 127.0.0.1).
         ''' </summary>
         <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
          Global.System.Configuration.DefaultSettingValueAttribute("http://www.vendor.example/iphoneexplorer/upgrade.php")> _
