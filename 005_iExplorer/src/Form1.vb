@@ -756,8 +756,8 @@ Public Class Form1
     ''' <summary>
     ''' Watches every fixed, ready drive, subfolders included, for files ending in FSMExtension, so
     ''' a marker dropped anywhere on a local disk is noticed. The watchers are kept in FSMonitors so
-    ''' they stay reachable for the life of the form. A drive that fails to set up is logged and
-    ''' skipped.
+    ''' they stay reachable for the life of the form. A drive that fails to set up is logged, and
+    ''' the home and temp folders are watched in its place.
     ''' </summary>
     Sub setupFSMs()
         Dim allDrives As System.IO.DriveInfo() = System.IO.DriveInfo.GetDrives()
