@@ -74,11 +74,6 @@ namespace iExplorer
     public enum FileExistsBehavior { abort, skip, replace, increment }
 
     /// <summary>
-    /// How a file item opens its file for reads and writes.
-    /// </summary>
-    public enum OpenMode { Read, Write, ReadWrite }
-
-    /// <summary>
     /// What a copy does when the target folder already exists.
     /// </summary>
     public enum DirectoryExistsBehavior { abort, merge, increment }

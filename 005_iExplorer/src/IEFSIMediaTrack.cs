@@ -204,6 +204,15 @@ namespace iExplorer {
 
         public string TrackNumberOnly => Track.trackNumberInAlbum > 0 ? $"{Track.trackNumberInAlbum}" : "";
 
+        /// <summary>"3 of 12", or just "3" without a total; empty without a track number.</summary>
+        public string TrackNumberWithTrackCount => Track.trackNumberInAlbum == 0 ? "" : Track.totalTracksInAlbum == 0 ? TrackNumberOnly : $"{Track.trackNumberInAlbum} of {Track.totalTracksInAlbum}";
+
+        /// <summary>Whole seconds of the duration (milliseconds), else of timeInMillis; empty without either.</summary>
+        public string DurationInSeconds => Track.duration > 0 ? (Track.duration / 1000).ToString() : Track.timeInMillis > 0 ? (Track.timeInMillis / 1000).ToString() : "";
+
+        /// <summary>The track's size as text; null for a size of 0, so bindings tell it is missing.</summary>
+        public string FormattedFileSize => Track.byteSize == 0 ? null : MPUtilities.getFileLengthString(Track.byteSize);
+
         /// <summary>
         /// Loaded on first use and kept on the Track, so later reads reuse the same image.
         /// </summary>

@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Collections.Generic;
+using System.Linq;
 using System.Threading;
 using System.Runtime.InteropServices;
 using System.Windows;
@@ -46,7 +47,7 @@ namespace iExplorer
 
             // Unregistered copies stop here once the saved quota is used up, so no new drive is
             // created.
-            if (IERegistrationManager.RegistrationStatus == iExplorer.IERegistrationManager.IERegistrationStatus.IsNotRegistered &&
+            if (RegistrationManager.SharedInstance.IsNotRegistered &&
                 IEMountDevice.FreeModeBytesUsed >= FreeModeMaxBytes)
             {
                 if (!App.IsSilentMode)
@@ -130,7 +131,7 @@ namespace iExplorer
             if (!Properties.Settings.Default.DoAutomounting)
                 return;
 
-            if (IERegistrationManager.RegistrationStatus != iExplorer.IERegistrationManager.IERegistrationStatus.IsRegistered &&
+            if (!RegistrationManager.AppIsRegistered &&
                 IEMountDevice.FreeModeBytesUsed >= FreeModeMaxBytes)
             {
                 return;
@@ -196,7 +197,7 @@ namespace iExplorer
                                                     }
 
                                                 }
-                                                else if (devRootFSI.FSIApps._childrenAreLoaded == IEFSIChildrenLoadingStatus.IsNotLoaded)
+                                                else if (devRootFSI.FSIApps._childrenAreLoaded == IEFSIChildrenLoadingStatus.NotLoaded)
                                                 {
                                                     devRootFSI.FSIApps.LoadChildrenIfNeeded();
                                                 }
@@ -523,8 +524,7 @@ namespace iExplorer
             _isWaiting = false;
             _isMounted = true;
 
-            List<IEMainWindow> winList = IEMainWindow.AllWindows;
-            if (winList != null && winList.Count > 0 && !App.IsSilentMode)
+            if (IEMainWindow.ActiveWindow != null && !App.IsSilentMode)
             {
                 Utilities.MPUtilities.OpenInWindowsExplorer(_mountDrivePath);
             }
@@ -1238,7 +1238,7 @@ namespace iExplorer
                 IEMountDevice.UnmountAll();
 
                 if (!App.IsSilentMode)
-                    new IERegisterWindowDialog().Show();
+                    IERegisterWindowDialog.Show();
             }
 
             // make sure the dialog closes
@@ -1250,7 +1250,7 @@ namespace iExplorer
 
         /// <summary>
         /// Can be called from file system callback threads, so the unmount and the dialog are
-        /// handed to the first main window's dispatcher. With no window open, nothing happens. The
+        /// handed to the main window's dispatcher. With no window open, nothing happens. The
         /// flag check here only cuts down repeat posts; _UnmountAndReg makes the real once-only
         /// decision under the lock.
         /// </summary>
@@ -1259,11 +1259,7 @@ namespace iExplorer
             // only need to do it once for the app, so let's lock so we dont have multiple-firing
             if (!_hasShownOverLimitRegWindow)
             {
-                IEMainWindow win = null;
-                if (IEMainWindow.AllWindows != null && IEMainWindow.AllWindows.Count > 0)
-                {
-                    win = IEMainWindow.AllWindows[0];
-                }
+                IEMainWindow win = IEMainWindow.ActiveWindow;
 
                 if (win != null)
                 {
@@ -1345,7 +1341,7 @@ namespace iExplorer
                 {
                     if (fsi.IsDirectory)
                     {
-                        IsEmpty = (fsi.MountedChildren.Count == 0);
+                        IsEmpty = (!fsi.MountedChildren.Any());
                     }
                 }
             }
@@ -1386,16 +1382,16 @@ namespace iExplorer
 
                 bool matchFailed = _parentFSI.MountedRelativePath == "Blah";
 
-                if (_currentIndex < _parentFSI.MountedChildren.Count)
+                if (_currentIndex < _parentFSI.MountedChildren.Count())
                 {
                     // When the loop runs out of children, the last child is returned even if it
                     // does not match the mask, because the loop exits on the index test alone.
                     do
                     {
-                        fsi = _parentFSI.MountedChildren[_currentIndex];
+                        fsi = _parentFSI.MountedChildren.ElementAt(_currentIndex);
                         _currentIndex++;
                     }
-                    while (_mask != null && _mask.Length > 0 && _mask != "*" && !MPUtilities.CompareWildcard(fsi.MountedRelativePath.ToLower(), _mask) && _currentIndex < _parentFSI.MountedChildren.Count);
+                    while (_mask != null && _mask.Length > 0 && _mask != "*" && !MPUtilities.CompareWildcard(fsi.MountedRelativePath.ToLower(), _mask) && _currentIndex < _parentFSI.MountedChildren.Count());
 
                     if (fsi == null)
                     {

@@ -120,7 +120,27 @@ namespace IDeviceLibrary
                 Array.Resize(ref buffer, read);
             return buffer;
         }
+
+        private long position;
+
+        public string FileName => Filename;
+
+        /// <summary>Reads up to count bytes at the file's position into buffer and moves the position past them.</summary>
+        public uint FileRefRead(byte[] buffer, uint count)
+        {
+            int read = Device.ReadBytesFromFile(FullPath, Service, position, (int)count, buffer, false);
+            position += read;
+            return (uint)read;
+        }
+
+        /// <summary>Moves the file's position (opening it for the mode's reads or writes).</summary>
+        public void FileRefSeek(long offset, OpenMode mode) => position = offset;
+
+        public void FileRefClose() => Device.CloseFile(FullPath, Service);
     }
+
+    /// <summary>How a device file is opened.</summary>
+    public enum OpenMode { Read, Write, ReadWrite }
 
     public class IDDeviceApplicationInfo
     {

@@ -131,7 +131,7 @@ namespace iExplorer.Actions
             destPath = MPUtilities.IncrementFilePathIfNeeded(destPath);
 
             // if the pref is set to not recopy, and this file is in the location, let us skip it!
-            bool preventDuplicate = (_srcTrack.Track.locationOnComputer != null && File.Exists(_srcTrack.Track.locationOnComputer) && IEPreferences.DoNotReCopyDuplicates);
+            bool preventDuplicate = (_srcTrack.Track.locationOnComputer != null && File.Exists(_srcTrack.Track.locationOnComputer) && Properties.Settings.Default.DoNotRecopyDuplicates);
 
             // Copy File
             if (!preventDuplicate && CreateNeededDirectories(destPath))

@@ -16,6 +16,7 @@ using System.Windows.Media;
 using iExplorer.Lib;
 using iExplorer.Tasks;
 using iExplorer.Utilities;
+using IDeviceLibrary;
 
 namespace iExplorer
 {
