@@ -9,7 +9,7 @@ using System.Windows.Forms;
 
 namespace AxQTOControlLib
 {
-    public class AxQTControl : Control, ISupportInitialize
+    public partial class AxQTControl : Control, ISupportInitialize
     {
         private string url;
         private bool autoPlay;
@@ -57,7 +57,7 @@ namespace AxQTOControlLib
     }
 
     /// <summary>A movie loaded from a file.</summary>
-    public class QTMovie
+    public partial class QTMovie
     {
         private readonly Control owner;
 
