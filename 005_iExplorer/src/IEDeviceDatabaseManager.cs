@@ -55,6 +55,12 @@ namespace iExplorer
             set { if (Equals(_photoCollection, value)) return; _photoCollection = value; OnPropertyChanged(); }
         }
 
+        /// <summary>
+        /// An auto transfer (or a recovery of ratings and play counts) is running; the views
+        /// disable their buttons that would start another.
+        /// </summary>
+        public static bool AutoTransferInProgress { get; set; }
+
         private IEClassicPhotosDatabase _classicPhotosDatabase;
         public IEClassicPhotosDatabase ClassicPhotosDatabase
         {

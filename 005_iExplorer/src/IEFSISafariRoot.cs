@@ -9,14 +9,14 @@ namespace iExplorer
     /// </summary>
     public class IEFSISafariRoot : IEFileSystemItem
     {
-        public readonly IESafariDatabase safariDatabase;
+        public IESafariDatabase SafariDatabase { get; }
         
         public IEFSISafariRoot(IEBackupFSI parentBackup)
             : base(parentBackup, FSItemType.SafariRoot, null, "Safari", readOnly:true)
         {
-            // The Safari view draws from safariDatabase, not from tree children.
+            // The Safari view draws from SafariDatabase, not from tree children.
             ClearChildren_ThreadSafe();
-            safariDatabase = new IESafariDatabase(BackupRootFSI);
+            SafariDatabase = new IESafariDatabase(BackupRootFSI);
         }
 
         override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.Safari; } }

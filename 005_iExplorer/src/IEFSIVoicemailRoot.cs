@@ -8,7 +8,7 @@ namespace iExplorer
     /// </summary>
     public class IEFSIVoicemailRoot : IEFileSystemItem
     {
-        public readonly IEVoicemailDatabase voicemailDatabase;
+        public IEVoicemailDatabase VoicemailDatabase { get; }
         
         public IEFSIVoicemailRoot(IEBackupFSI parentBackupFSI)
             : base(parentBackupFSI, FSItemType.VoicemailRoot, null, "Voicemail", readOnly:true)
@@ -16,7 +16,7 @@ namespace iExplorer
             ClearChildren_ThreadSafe();
             // Unlike the other roots, this passes the parent backup node itself rather than
             // BackupRootFSI.
-            voicemailDatabase = new IEVoicemailDatabase(parentBackupFSI);
+            VoicemailDatabase = new IEVoicemailDatabase(parentBackupFSI);
         }
         override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.Voicemail; } }
         override public IENavbarIconType NavbarIcon { get { return IENavbarIconType.VoiceMail; } }

@@ -1275,7 +1275,7 @@ namespace iExplorer
             return path;
         }
 
-        internal void Action_NewFolder()
+        internal FileSystemItem Action_NewFolder()
         {
             LoadChildrenIfNeeded();
             string folderName = "New Folder";
@@ -1286,7 +1286,10 @@ namespace iExplorer
             {
                 folderName = string.Format("New folder ({0})", number++);
             }
-            IEAction.AddNewFolderActionWithName(folderName, this);
+            // Made by the newer task, which gives back the new folder's item (null when it failed).
+            var act = new Tasks.IEActionNewFolder(folderName, this, CancellationToken.None);
+            act.StartAndWait(true);
+            return act.Result;
         }
 
         public virtual void CancelOperation()

@@ -11,6 +11,12 @@ namespace iExplorer.Database_Parsing.Backups
         /// </summary>
         public IEBackupFSI BackupRootFSI => _backupRootFSI;
 
+        /// <summary>
+        /// Parsing has ended: the database was read, or the backup does not hold it. The views
+        /// show their empty state only then.
+        /// </summary>
+        public bool DatabaseLoadingFinished => _parsingStatus == IEParsingStatus.Parsed || _parsingStatus == IEParsingStatus.NotAvailable;
+
         private IETask _loadDatabaseTask;
         private readonly object _loadDatabaseTaskLock = new object();
 

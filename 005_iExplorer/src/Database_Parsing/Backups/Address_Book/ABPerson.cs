@@ -44,6 +44,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
         public UInt32 ID;
 
         public readonly IEAddressBookDatabase _parentAddressBookDatabase;
+        public IEAddressBookDatabase ParentAddressBookDatabase => _parentAddressBookDatabase;
 
         ImageSource _pdfImage;          // ~120 x 120 image, created on-demand in PDFImage accessor
         public PdfSharp.Drawing.XImage PDFContactImage;     // cached gfx for PDF creation

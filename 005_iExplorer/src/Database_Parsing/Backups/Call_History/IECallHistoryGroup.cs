@@ -111,6 +111,14 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 		{
 			get { return _children.Count; }
 		}
+
+		public List<IECallHistoryItem> Children => _children;
+
+		/// <summary>
+		/// The contact's name or the address holds the text (any case).
+		/// </summary>
+		public bool MatchesFilterText(string filterText)
+			=> CHContact.IndexOf(filterText, StringComparison.OrdinalIgnoreCase) >= 0 || _groupAddress?.IndexOf(filterText, StringComparison.OrdinalIgnoreCase) >= 0;
 		#endregion
 
 		public IECallHistoryGroup(IEBackupFSI backupRootFSI)

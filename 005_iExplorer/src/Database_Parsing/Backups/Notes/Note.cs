@@ -58,6 +58,21 @@ namespace iExplorer.Database_Parsing.Backups.Notes {
 			return builderTask;
 		}
 		
+		/// <summary>
+		/// The note's content as XAML, built once on an STA thread (with the reader's decryptor);
+		/// the notes view parses it on its own thread and attaches the hyperlinks' handler.
+		/// </summary>
+		public string SerializedNote { get; private set; }
+
+		public void LoadNoteContent() {
+			if (SerializedNote != null)
+				return;
+			var staThread = new Thread(() => SerializedNote = XamlWriter.Save(BuildNoteContent()));
+			staThread.SetApartmentState(ApartmentState.STA);
+			staThread.Start();
+			staThread.Join();
+		}
+
 		// Each kind of note builds its text and content in one of the two forms: the older notes
 		// are handed the decryptor, the newer ones take their folder reader's (Decryptor).
 		public virtual string BuildNoteText(NoteDecryptor decryptor) => BuildNoteText();
@@ -84,8 +99,8 @@ namespace iExplorer.Database_Parsing.Backups.Notes {
 			PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(propertyName));
 		}
 
-		private void AttachHandlerToHyperlinks() {
-			foreach (var block in FlowDocumentContent.Blocks) {
+		public void AttachHandlerToHyperlinks(FlowDocument document = null) {
+			foreach (var block in (document ?? FlowDocumentContent).Blocks) {
 				if (block is Paragraph paragraph) {
 					foreach (var inline in paragraph.Inlines) {
 						if (inline is Hyperlink hyperlink) {
