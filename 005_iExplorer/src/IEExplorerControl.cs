@@ -12,6 +12,7 @@ using System.Drawing;
 using ImageConverter = System.Drawing.ImageConverter;
 using IEExplorerViewMode = iExplorer.Utilities.MPUtilities.IEExplorerViewMode;
 using Selmelin;
+using iExplorer.Actions;
 // UI Specific
 
 namespace iExplorer
