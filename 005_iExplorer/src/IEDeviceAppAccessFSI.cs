@@ -120,7 +120,7 @@ namespace iExplorer
 
         #region Awesome File Management
 
-        public IEDeviceAppDirectoryFSI AwesomeFilesRoot => Children.Cast<IEDeviceAppDirectoryFSI>().FirstOrDefault(x => x.Service == "com.selmelin.AwesomeFiles");
+        public IEDeviceAppDirectoryFSI FSIAwesomeFilesRoot => Children.Cast<IEDeviceAppDirectoryFSI>().FirstOrDefault(x => x.Service == "com.selmelin.AwesomeFiles");
 
         public IEDevicePathFSI FSIAwesomeFilesDocuments
         {
@@ -129,12 +129,12 @@ namespace iExplorer
                 // With Documents-only access, the app directory already is the Documents folder.
                 // Otherwise its children are loaded and the "Documents" child is picked. The
                 // result is null when the app is absent.
-                if (AwesomeFilesRoot?.AccessType == AppAccessType.Documents)
-                    return AwesomeFilesRoot;
+                if (FSIAwesomeFilesRoot?.AccessType == AppAccessType.Documents)
+                    return FSIAwesomeFilesRoot;
 
-                AwesomeFilesRoot?.LoadChildrenTask?.StartAndWait(false);
+                FSIAwesomeFilesRoot?.LoadChildrenTask?.StartAndWait(false);
 
-                return AwesomeFilesRoot?.Children.FirstOrDefault(x => x.DisplayName == "Documents") as IEDevicePathFSI;
+                return FSIAwesomeFilesRoot?.Children.FirstOrDefault(x => x.DisplayName == "Documents") as IEDevicePathFSI;
             }
         }
 

@@ -8,6 +8,7 @@ namespace iExplorer
   {
     public bool matchedDeviceMediaCollectionWithiTunesLibrary = false;
     public List<MPMediaTrack> MediaTracks { get; set; } = new List<MPMediaTrack>();
+    public List<MPMediaTrack> AllMediaTracks => MediaTracks;
     public List<MPMediaPlaylist> MediaPlaylists { get; set; } = new List<MPMediaPlaylist>();
     public Dictionary<Int64, MPMediaArtworkInfo> MediaArtwork { get; set; } = new Dictionary<Int64, MPMediaArtworkInfo>();
 

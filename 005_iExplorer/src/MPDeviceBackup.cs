@@ -155,6 +155,9 @@ namespace iExplorer
         public string DeviceID { get; }
         public string Location { get; }
 
+        /// <summary>The backup's folder (the backup views' name for Location).</summary>
+        public string FullPath => Location;
+
         private bool _BackupExists;
 
         public bool BackupExists

@@ -124,7 +124,7 @@ namespace iExplorer.Actions
                 {
                     b_runITunesQueueIsRunning = true;
 
-                    // (the bottom bar has no cancel button: queued work is cancelled from its task)
+                    IEBottomBarControl.SetCancelButtonIsVisible(true);
                 
                     // The loop ends once the queue is empty or cancel-all is set, and the flag is
                     // cleared then so the next enqueue starts a fresh consumer.
@@ -166,7 +166,7 @@ namespace iExplorer.Actions
                         }
                     }
 
-                    // (the bottom bar has no cancel button: queued work is cancelled from its task)
+                    IEBottomBarControl.SetCancelButtonIsVisible(false);
                 }
             }
             catch (Exception ex)
@@ -191,7 +191,7 @@ namespace iExplorer.Actions
                     // applies per run of the queue, not per session.
                     _currentMediaTrackTransfers = 0;
 
-                    // (the bottom bar has no cancel button: queued work is cancelled from its task)
+                    IEBottomBarControl.SetCancelButtonIsVisible(true);
 
                     while (b_runQueueIsRunning == true)
                     {
@@ -265,7 +265,7 @@ namespace iExplorer.Actions
                         }
                     }
 
-                    // (the bottom bar has no cancel button: queued work is cancelled from its task)
+                    IEBottomBarControl.SetCancelButtonIsVisible(false);
 
                     // if user has exceeded transfer limit
                     // show register dialog
@@ -282,7 +282,8 @@ namespace iExplorer.Actions
                         // task blocks until it closes.
                         IEMainWindow.ActiveWindow.Dispatcher.Invoke((Action)delegate()
                         {
-                            IERegisterWindowDialog.Show(true);
+                            IERegisterWindowDialog dialog = new IERegisterWindowDialog();
+                            dialog.ShowModalWithTimer();
                         });
                     }
                 }
