@@ -92,11 +92,8 @@ namespace iExplorer.Device_Manager
                         {
                             // The new device becomes the active directory once its children have
                             // loaded (AddDeviceItem does that in its task).
+                            // The views follow the root's children (as with the newer devices).
                             IERootFSI.SharedInstance.AddDeviceItem(di);
-                            if (IEMainWindow.ActiveWindow != null)
-                            {
-                                IEMainWindow.ActiveWindow.DisplayOrHideConnectDeviceScreen();
-                            }
                         });
                     }
                 }
@@ -139,8 +136,6 @@ namespace iExplorer.Device_Manager
                 IEMainWindow.InvokeOnActiveOrNow(true, delegate
                 {
                     IERootFSI.SharedInstance.RemoveDeviceWithDriveName(dName);
-                    // Unlike the connect path, this does not check ActiveWindow for null.
-                    IEMainWindow.ActiveWindow.DisplayOrHideConnectDeviceScreen();
                 });
             }
         }
