@@ -23,6 +23,17 @@ namespace iExplorer
 		/// </summary>
 		internal IEMainControl iEMainControl1 => null;
 
+		/// <summary>
+		/// The connect screen covers the main area while no device is connected, unless the user
+		/// went on from it to the backups.
+		/// </summary>
+		internal void DisplayOrHideConnectDeviceScreen()
+		{
+			bool show = !IERootFSI.SharedInstance.DeviceIsConnected && !IERootFSI.SharedInstance.doNotReshowConnectDeviceScreen;
+			if (!show) MainArea.Children.Remove(iEConnectDevice);
+			else if (!MainArea.Children.Contains(iEConnectDevice)) MainArea.Children.Add(iEConnectDevice);
+		}
+
 		public void MoveBackInHistory() => FileSystemItem.MoveBackInHistory();
 
 		public void MoveForwardInHistory() => FileSystemItem.MoveForwardInHistory();

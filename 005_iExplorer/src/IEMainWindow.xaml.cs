@@ -179,6 +179,9 @@ namespace iExplorer
             // device messages to the device manager.
             _ = IEFileSystemDropWatcher.SharedInstance;
             _ = IEClassicDeviceManager.SharedInstance();
+            iEConnectDevice = new IEConnectDeviceScreen { _mainWindow = this };
+            IERootFSI.SharedInstance.PropertyChanged += (s, e) => Dispatcher.BeginInvoke(new Action(DisplayOrHideConnectDeviceScreen));
+            DisplayOrHideConnectDeviceScreen();
 
             System.Windows.Application.Current.Exit += Current_Exit;
 
@@ -201,6 +204,7 @@ namespace iExplorer
         {
             IERootFSI.SharedInstance.doNotReshowConnectDeviceScreen = true;
             IEBackupAccessFSI.SharedInstance.ActivateDirectory(false);
+            DisplayOrHideConnectDeviceScreen();
         }
 
         /// <summary>

@@ -221,7 +221,7 @@ namespace iExplorer
             }
             else
             {
-                new UserActionCopy(copiedFSIs: SelectedVoicemails.Cast<FileSystemItem>(), taskName: "Voicemail Export") { FileExistsAction = FileExistsBehavior.increment }.Start();
+                new UserActionCopy(srcArray: SelectedVoicemails.Cast<FileSystemItem>().ToList(), nestDirectoryName: "Voicemail Export") { FileExistsAction = FileExistsBehavior.increment }.Start();
             }
         }
 
@@ -231,7 +231,7 @@ namespace iExplorer
                 return;
 
             // Set task item group
-            new UserActionCopy(copiedFSIs: Voicemails.Cast<FileSystemItem>(), taskName: "Voicemail Export") { FileExistsAction = FileExistsBehavior.increment }.Start();
+            new UserActionCopy(srcArray: Voicemails.Cast<FileSystemItem>().ToList(), nestDirectoryName: "Voicemail Export") { FileExistsAction = FileExistsBehavior.increment }.Start();
         }
 
         Point startPoint;
