@@ -124,7 +124,7 @@ namespace iExplorer.Actions
                 {
                     b_runITunesQueueIsRunning = true;
 
-                    IEBottomBarControl.SetCancelButtonIsVisible(true);
+                    // (the bottom bar has no cancel button: queued work is cancelled from its task)
                 
                     // The loop ends once the queue is empty or cancel-all is set, and the flag is
                     // cleared then so the next enqueue starts a fresh consumer.
@@ -166,7 +166,7 @@ namespace iExplorer.Actions
                         }
                     }
 
-                    IEBottomBarControl.SetCancelButtonIsVisible(false);
+                    // (the bottom bar has no cancel button: queued work is cancelled from its task)
                 }
             }
             catch (Exception ex)
@@ -191,7 +191,7 @@ namespace iExplorer.Actions
                     // applies per run of the queue, not per session.
                     _currentMediaTrackTransfers = 0;
 
-                    IEBottomBarControl.SetCancelButtonIsVisible(true);
+                    // (the bottom bar has no cancel button: queued work is cancelled from its task)
 
                     while (b_runQueueIsRunning == true)
                     {
@@ -265,7 +265,7 @@ namespace iExplorer.Actions
                         }
                     }
 
-                    IEBottomBarControl.SetCancelButtonIsVisible(false);
+                    // (the bottom bar has no cancel button: queued work is cancelled from its task)
 
                     // if user has exceeded transfer limit
                     // show register dialog
@@ -282,8 +282,7 @@ namespace iExplorer.Actions
                         // task blocks until it closes.
                         IEMainWindow.ActiveWindow.Dispatcher.Invoke((Action)delegate()
                         {
-                            IERegisterWindowDialog dialog = new IERegisterWindowDialog();
-                            dialog.ShowModalWithTimer();
+                            IERegisterWindowDialog.Show(true);
                         });
                     }
                 }
