@@ -1287,7 +1287,14 @@ namespace iExplorer
                 folderName = string.Format("New folder ({0})", number++);
             }
             // Made by the newer task, which gives back the new folder's item (null when it failed).
+            // A new folder item builds its child lists on the UI thread, so a caller on that thread
+            // (the context menu) starts the task without waiting for it and gets null.
             var act = new Tasks.IEActionNewFolder(folderName, this, CancellationToken.None);
+            if (Application.Current?.Dispatcher.CheckAccess() == true)
+            {
+                act.Start();
+                return null;
+            }
             act.StartAndWait(true);
             return act.Result;
         }
