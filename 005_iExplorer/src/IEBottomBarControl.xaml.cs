@@ -17,6 +17,14 @@ namespace iExplorer
         }
         
         /// <summary>
+        /// Whether a running action queue (IEAction) has asked for a cancel button; the media view
+        /// shows its own cancel button, this bar shows none.
+        /// </summary>
+        public static bool CancelButtonIsVisible { get; private set; }
+
+        public static void SetCancelButtonIsVisible(bool isVisible) => CancelButtonIsVisible = isVisible;
+
+        /// <summary>
         /// Raises PropertyChanged for bindings on this control; does nothing when no one is
         /// subscribed.
         /// </summary>

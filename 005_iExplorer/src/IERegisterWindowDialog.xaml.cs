@@ -302,6 +302,9 @@ namespace iExplorer
 			IEMainWindow.ActiveWindow.MDDialog = this;
 		}
 
+		/// <summary>The older actions' name for showing the dialog with its 60-second countdown.</summary>
+		internal void ShowModalWithTimer() => ShowModal(countdown: true);
+
 		public static void Show(bool countDown = false, string featureName = null, string notificationMessage = null)
 		{
 			try
