@@ -24,12 +24,13 @@ namespace iExplorer
 		internal IEMainControl iEMainControl1 => null;
 
 		/// <summary>
-		/// The connect screen covers the main area while no device is connected, unless the user
+		/// The connect screen takes the tab's place while no device is connected, unless the user
 		/// went on from it to the backups.
 		/// </summary>
 		internal void DisplayOrHideConnectDeviceScreen()
 		{
 			bool show = !IERootFSI.SharedInstance.DeviceIsConnected && !IERootFSI.SharedInstance.doNotReshowConnectDeviceScreen;
+			tabItemControl.Visibility = show ? System.Windows.Visibility.Collapsed : System.Windows.Visibility.Visible;
 			if (!show) MainArea.Children.Remove(iEConnectDevice);
 			else if (!MainArea.Children.Contains(iEConnectDevice)) MainArea.Children.Add(iEConnectDevice);
 		}
