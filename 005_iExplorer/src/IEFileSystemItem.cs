@@ -1275,7 +1275,7 @@ namespace iExplorer
             return path;
         }
 
-        internal void Action_NewFolder()
+        internal FileSystemItem Action_NewFolder()
         {
             LoadChildrenIfNeeded();
             string folderName = "New Folder";
@@ -1286,7 +1286,17 @@ namespace iExplorer
             {
                 folderName = string.Format("New folder ({0})", number++);
             }
-            IEAction.AddNewFolderActionWithName(folderName, this);
+            // Made by the newer task, which gives back the new folder's item (null when it failed).
+            // A new folder item builds its child lists on the UI thread, so a caller on that thread
+            // (the context menu) starts the task without waiting for it and gets null.
+            var act = new Tasks.IEActionNewFolder(folderName, this, CancellationToken.None);
+            if (Application.Current?.Dispatcher.CheckAccess() == true)
+            {
+                act.Start();
+                return null;
+            }
+            act.StartAndWait(true);
+            return act.Result;
         }
 
         public virtual void CancelOperation()
