@@ -86,7 +86,7 @@ namespace iExplorer.Database_Parsing.Backups
 
                         if (IEMainWindow.ActiveWindow != null)
                         {
-                            var activeTabItemCtrl = IEMainWindow.ActiveWindow.iEMainControl1.iETabControl1.iETabItemControl1;
+                            var activeTabItemCtrl = MainTabControl.SharedInstance;
                             // Refreshes the view on the UI thread, because this code may run on a
                             // worker thread.
                             activeTabItemCtrl.Dispatcher.BeginInvoke((Action)(() =>
