@@ -215,7 +215,7 @@ namespace iExplorer
 
         private void ExportSelected_Click(object sender, RoutedEventArgs e)
         {
-            // The Tag set in XAML, "CSV" or "PDF", picks the export format. The handler expects
+            // The Tag set in XAML, "CSV" or "TXT", picks the export format. The handler expects
             // its sender to be a MenuItem.
             UserActionExportSafari.ExportHistory(this.SelectedFolder?.ChildBookmarksRecursive.ToList(),
 
