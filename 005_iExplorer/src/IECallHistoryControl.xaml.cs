@@ -45,6 +45,7 @@ namespace iExplorer
 
                 _callHistoryFSI = value;
                 OnPropertyChanged(nameof(AllCalls));
+                OnPropertyChanged(nameof(CallHistoryGroups));
                 OnPropertyChanged(nameof(ExportAllText));
                 OnPropertyChanged(nameof(NoCallHistoryAvailable));
                 OnPropertyChanged(nameof(DatabaseLoadingFinished));
@@ -101,6 +102,8 @@ namespace iExplorer
             }
         }
         public List<IECallHistoryItem> AllCalls => CallHistoryFSI?.CallHistoryDatabase?.CallHistoryItems;
+        // The groups list binds here: the root holds its database in a field, which a binding can't read.
+        public List<IECallHistoryGroup> CallHistoryGroups => CallHistoryFSI?.CallHistoryDatabase?.CallHistoryGroups;
 
         public string ExportCallsText => $"Export {"Selected Call".ToQuantityNumericOrNone(SelectedCalls?.Count)}";
         public string ExportGroupText => $"Export Selected Group{SelectedGroup?.CHContact.ToQuotedOrEmpty()}";

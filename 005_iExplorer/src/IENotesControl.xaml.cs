@@ -63,8 +63,11 @@ namespace iExplorer
 
                 _notesFSI = value;
                 OnPropertyChanged(nameof(NotesFSI));
+                OnPropertyChanged(nameof(Folders));
             }
         }
+        // The folders list binds here: the root holds its database in a field, which a binding can't read.
+        public System.Collections.Generic.IEnumerable<NoteFolder> Folders => NotesFSI?.NotesDatabase?.Folders;
 
         public override string SearchBoxPlaceholderText => "Search Selected Note";
         public override bool SearchEnabled => true;
