@@ -1,0 +1,66 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using iExplorer.Database_Parsing.Backups.Calendar;
+using iExplorer.Tasks.UserActionTasks.Calendar;
+using Xunit;
+
+namespace iExplorer.Tests
+{
+    /// <summary>
+    /// The calendar reader on Calendar.sqlitedb (at ReadCalendarDB: BeginParsing asks the backup
+    /// item, which does not load under Mono), then the ICS export of what it read, behind its
+    /// registration check and folder dialog.
+    /// </summary>
+    public class CalendarIcsExportTests
+    {
+        static IECalendarDatabase Read(string sql)
+        {
+            var reader = new IECalendarDatabase(null);
+            typeof(IECalendarDatabase).GetMethod("ReadCalendarDB", BindingFlags.Instance | BindingFlags.NonPublic)
+                .Invoke(reader, new object[] { SafariExportTests.Database("Calendar.sqlitedb", sql) });
+            return reader;
+        }
+
+        [Fact]
+        public void CalendarsExportOneIcsFileEach()
+        {
+            // Start and end are seconds since 2001-01-01 UTC; no Location, Recurrence or Alarm table.
+            var reader = Read(
+                "CREATE TABLE Calendar (ROWID INTEGER PRIMARY KEY, title TEXT, display_order INTEGER);" +
+                "CREATE TABLE CalendarItem (ROWID INTEGER PRIMARY KEY, summary TEXT, description TEXT, start_date REAL, end_date REAL, all_day INTEGER, calendar_id INTEGER, entity_type INTEGER, has_recurrences INTEGER, url TEXT);" +
+                "INSERT INTO Calendar VALUES (1, 'Work', 0), (2, 'Unused', 1);" +
+                "INSERT INTO CalendarItem VALUES (1, 'Dentist', NULL, 600000000, 600003600, 0, 1, 2, 0, NULL), (2, 'File taxes', NULL, 600086400, NULL, 0, 1, 3, 0, NULL);");
+
+            // A calendar without items is dropped.
+            var work = Assert.Single(reader.CalendarGroups);
+            Assert.Equal(new DateTime(2020, 1, 6, 10, 40, 0), reader.CalendarItems[0].DateStart);
+
+            var folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "ie-cal-" + Guid.NewGuid().ToString("N"))).FullName;
+            var task = (UserActionExportCalendar)Activator.CreateInstance(typeof(UserActionExportCalendar), true);
+            typeof(UserActionExportCalendar).GetProperty("Calendars").SetValue(task, new List<IECalendar> { work });
+            typeof(UserActionExportCalendar).GetProperty("TargetDirectory").SetValue(task, folder);
+            task.Start();
+            task.Wait();
+
+            var ics = File.ReadAllText(Path.Combine(folder, "Work.ics"));
+            Assert.Contains("X-WR-CALNAME:Work", ics);
+            Assert.Contains("BEGIN:VEVENT", ics);
+            Assert.Contains("SUMMARY:Dentist", ics);
+            Assert.Contains("DTSTART:20200106T104000Z", ics);
+            Assert.Contains("BEGIN:VTODO", ics);
+            Assert.Contains("SUMMARY:File taxes", ics);
+        }
+
+        [Fact]
+        public void DatabaseWithoutTablesReadsNoCalendars()
+        {
+            var reader = Read("CREATE TABLE _SqliteDatabaseProperties (key TEXT, value TEXT);");
+
+            Assert.Empty(reader.CalendarItems);
+            Assert.Empty(reader.CalendarGroups);
+        }
+    }
+}
