@@ -1,0 +1,23 @@
+using System;
+using System.Runtime.CompilerServices;
+
+namespace iExplorer.Tests
+{
+    /// <summary>
+    /// Under Mono a class whose field names a class that has already failed to load (FileSystemItem
+    /// and the other WPF-holding classes) fails too, while laid out before that failure it loads.
+    /// The task base that every export derives from holds a FileSystemItem field, and the readers
+    /// touch the backup item, so the task base is laid out when this assembly loads.
+    /// </summary>
+    static class MonoLoadOrder
+    {
+        [ModuleInitializer]
+        internal static void LayOutTaskBase() => RuntimeHelpers.RunClassConstructor(typeof(Tasks.IETask).TypeHandle);
+    }
+}
+
+namespace System.Runtime.CompilerServices
+{
+    [AttributeUsage(AttributeTargets.Method, Inherited = false)]
+    sealed class ModuleInitializerAttribute : Attribute { }
+}
