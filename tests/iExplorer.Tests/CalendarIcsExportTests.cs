@@ -16,7 +16,7 @@ namespace iExplorer.Tests
     /// </summary>
     public class CalendarIcsExportTests
     {
-        static IECalendarDatabase Read(string sql)
+        internal static IECalendarDatabase Read(string sql)
         {
             var reader = new IECalendarDatabase(null);
             typeof(IECalendarDatabase).GetMethod("ReadCalendarDB", BindingFlags.Instance | BindingFlags.NonPublic)
