@@ -74,6 +74,21 @@ namespace iExplorer.Tests
             Assert.Equal("3", history[0].VisitsString);
         }
 
+        [Fact]
+        public void EmptyHistoryGivesAnEmptyHistoryNode()
+        {
+            var path = Database("History.db",
+                "CREATE TABLE history_items (id INTEGER PRIMARY KEY, url TEXT, visit_count INTEGER);" +
+                "CREATE TABLE history_visits (id INTEGER PRIMARY KEY, history_item INTEGER, visit_time REAL, title TEXT);");
+            var reader = new IESafariDatabase(null);
+            var items = (List<IESafariHistoryObject>)Call(reader, "AppendIOS8SafariHistory", path, new List<IESafariHistoryObject>());
+
+            var root = (IESafariBookmarkObject)Call(reader, "GroupHistoryItemsByDate", items);
+
+            Assert.Equal("History", root.Name);
+            Assert.Empty(root.Children);
+        }
+
         [Theory]
         [InlineData(SafariExportType.Csv, "\"Page Title\",\"URL\",\"Visits\",\"Last Visited\"", "\"Page A\",\"https://example.org/a\",\"3\",")]
         [InlineData(SafariExportType.Txt, "Page Title  URL                    Visits  Last Visited", "Page A      https://example.org/a  3       ")]
