@@ -7,10 +7,8 @@ using Xunit;
 
 namespace iExplorer.Tests
 {
-    // Left out of the build (iExplorer.Tests.csproj) while it fails: an Event table without the
-    // entity_type column (optional: the older reader, IECalendarDatabase.2.cs, reads it inside a
-    // try) makes CalendarItem.EntityType throw KeyNotFoundException (IECalendarDatabase.cs,
-    // DBRow["entity_type"]), so ActivityType throws and the ICS export writes no file.
+    // entity_type is optional (the older reader read it inside a try): an Event table without it
+    // still exports, its items counting as appointments.
     public class CalendarOptionalColumnTests
     {
         [Fact]

@@ -4,10 +4,8 @@ using Xunit;
 
 namespace iExplorer.Tests
 {
-    // Left out of the build (iExplorer.Tests.csproj) while it fails: the reader stores a NULL
-    // bookmark title as "" (ParserUtilities.ConvertSQLToString), and the HTML export falls back to
-    // the URL only on null (UserActionExportSafari.WriteBookmarkItem: bo.Name ?? bo.Url), so an
-    // untitled bookmark is written as a link with no text.
+    // The reader stores a NULL bookmark title as ""; the HTML export writes such a bookmark with
+    // its URL as the link text.
     public class SafariUntitledBookmarkTests
     {
         [Fact]

@@ -341,7 +341,7 @@ namespace iExplorer.Database_Parsing.Backups.Calendar
                 return IsRepeating == true ? "Yes" : "No";
             }
         }
-        public long? EntityType { get { return SQLiteHelper.SqlLong(DBRow["entity_type"]); } }
+        public long? EntityType { get { return DBRow.ContainsKey("entity_type") ? SQLiteHelper.SqlLong(DBRow["entity_type"]) : null; } }
 
         public CalendarRecurrence RecurrenceObj { get; set; }
         public CalendarLocation LocationObj { get; set; }

@@ -299,7 +299,7 @@ namespace iExplorer.Tasks.UserActionTasks.Safari
                 // text.
                 if(bo.Url == null) return;
                 // HtmlEncode escapes quotes, so a URL cannot close the HREF attribute early.
-                writer.WriteLine($@"<DT><A HREF=""{System.Net.WebUtility.HtmlEncode(bo.Url)}"">{SanitizeStringForHTML(bo.Name ?? bo.Url)}</A>");
+                writer.WriteLine($@"<DT><A HREF=""{System.Net.WebUtility.HtmlEncode(bo.Url)}"">{SanitizeStringForHTML(string.IsNullOrEmpty(bo.Name) ? bo.Url : bo.Name)}</A>");
             }
         }
 
