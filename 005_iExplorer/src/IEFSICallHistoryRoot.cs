@@ -28,6 +28,13 @@ namespace iExplorer
 		//
 		// properties overriden from IEFileSystemItem
 		//
+		// The view reads the database: it is parsed when the item's children load, once the backup is ready.
+		internal override System.Collections.Generic.List<FileSystemItem> _RefreshChildren()
+		{
+			if (ParentBackupFSI?.Backup.BackupIsReady == true) CallHistoryDatabase.LoadDatabaseTask.StartAndWait(false);
+			return null;
+		}
+
 		public override IECenterAreaViewMode CenterAreaViewMode
 		{
 			get { return IECenterAreaViewMode.CallHistory; }

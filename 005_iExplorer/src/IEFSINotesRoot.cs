@@ -19,6 +19,13 @@ namespace iExplorer
             NotesDatabase = new IENotesDatabase(BackupRootFSI);
         }
         
+        // The view reads the database: it is parsed when the item's children load, once the backup is ready.
+        internal override System.Collections.Generic.List<FileSystemItem> _RefreshChildren()
+        {
+            if (ParentBackupFSI?.Backup.BackupIsReady == true) NotesDatabase.LoadDatabaseTask.StartAndWait(false);
+            return null;
+        }
+
         override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.Notes; } }
         override public IENavbarIconType NavbarIcon { get { return IENavbarIconType.Notes; } }
         

@@ -21,6 +21,13 @@ namespace iExplorer
             smsDatabase = new IESMSDatabase(BackupRootFSI);
         }
         
+        // The view reads the database: it is parsed when the item's children load, once the backup is ready.
+        internal override System.Collections.Generic.List<FileSystemItem> _RefreshChildren()
+        {
+            if (ParentBackupFSI?.Backup.BackupIsReady == true) smsDatabase.LoadDatabaseTask.StartAndWait(false);
+            return null;
+        }
+
         override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.SMS; } }
         override public IENavbarIconType NavbarIcon { get { return IENavbarIconType.SMS; } }
 

@@ -19,6 +19,13 @@ namespace iExplorer
             SafariDatabase = new IESafariDatabase(BackupRootFSI);
         }
 
+        // The view reads the database: it is parsed when the item's children load, once the backup is ready.
+        internal override System.Collections.Generic.List<FileSystemItem> _RefreshChildren()
+        {
+            if (ParentBackupFSI?.Backup.BackupIsReady == true) SafariDatabase.LoadDatabaseTask.StartAndWait(false);
+            return null;
+        }
+
         override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.Safari; } }
         override public IENavbarIconType NavbarIcon { get { return IENavbarIconType.Safari; } }
 

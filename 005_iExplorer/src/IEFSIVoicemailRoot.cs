@@ -18,6 +18,13 @@ namespace iExplorer
             // BackupRootFSI.
             VoicemailDatabase = new IEVoicemailDatabase(parentBackupFSI);
         }
+        // The view reads the database: it is parsed when the item's children load, once the backup is ready.
+        internal override System.Collections.Generic.List<FileSystemItem> _RefreshChildren()
+        {
+            if (ParentBackupFSI?.Backup.BackupIsReady == true) VoicemailDatabase.LoadDatabaseTask.StartAndWait(false);
+            return null;
+        }
+
         override public IECenterAreaViewMode CenterAreaViewMode { get { return IECenterAreaViewMode.Voicemail; } }
         override public IENavbarIconType NavbarIcon { get { return IENavbarIconType.VoiceMail; } }
 
