@@ -58,6 +58,7 @@ namespace iExplorer
             // current directory, replacing the initial text.
             var mountMI = newMenuItem("Mount as Disk", "miEnabledDiskMounting");
             mountMI.SetBinding(MenuItem.HeaderProperty, new System.Windows.Data.Binding("miMountHeader"));
+            mountMI.Click += (s, e) => this.selectedFSIOrParentDir?.ToggleMoutedDisk();
 
         }
 
