@@ -170,7 +170,7 @@ namespace iExplorer.Tasks.UserActionTasks.Contacts
 
         public override string CompletionSnack => Task.IsCanceled ? "Contacts export cancelled" : "Contacts export complete";
 
-        public override string Description => "Exporting Call History: ";
+        public override string Description => "Exporting Contacts: ";
         public override bool HasFiniteProgress => true;
 
         #endregion
