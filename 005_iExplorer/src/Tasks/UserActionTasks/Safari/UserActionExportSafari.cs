@@ -223,11 +223,12 @@ namespace iExplorer.Tasks.UserActionTasks.Safari
         {
             // Widths start at the header lengths: 10, 3, 6 and 12.
             var widths = Headers.Select(s => s.Length);
-            // widths stays a deferred query. Each ForEach wraps it in one more Zip, so every later
-            // enumeration, once per output row, re-walks all items. Zip stops at the shorter side,
-            // so both sides must stay four long. For example, a 40-character URL makes column two
-            // 40 wide.
-            HistoryItems.ForEach(hi => { widths = GetColumnValues(hi).Zip(widths, MeasureColumnWidth); });
+            // Each pass keeps the wider of the current width and this item's value, evaluated at
+            // once (as the call history export does): a chain of deferred Zips, one per item,
+            // would be re-walked for every row and nest as deep as the history is long. Zip stops
+            // at the shorter side, so both sides must stay four long. For example, a 40-character
+            // URL makes column two 40 wide.
+            HistoryItems.ForEach(hi => { widths = GetColumnValues(hi).Zip(widths, MeasureColumnWidth).ToList(); });
             // Adds two spaces of gap, so the 40-wide URL column above becomes 42. The last column
             // is padded too.
             widths = widths.Select(w => w + 2);
