@@ -271,7 +271,7 @@ namespace iExplorer.Tasks
             var i = 0;
             while(targetFSI.ContainsChildNamed(rtn))
             {
-                rtn = $"{Path.GetFileNameWithoutExtension(rtn)} {rtn}{++i}";
+                rtn = $"{Path.GetFileNameWithoutExtension(filename)} {++i}{Path.GetExtension(filename)}";
             }
             return rtn;
         }
