@@ -389,7 +389,9 @@ namespace iExplorer
 
         public virtual string PathFromDeviceRoot
         {
-            get { return FullPath; }
+            // The item's display path below its device ("/Media/DCIM/100APPLE"), as the bookmarks
+            // root resolves the saved bookmarks.
+            get { return DeviceRootFSI == null ? FullPath : DisplayPath.Substring(DeviceRootFSI.DisplayPath.Length); }
         }
 
         #endregion
@@ -556,7 +558,8 @@ namespace iExplorer
 
         public virtual bool HandlesContextMenu_ToggleBookmark
         {
-            get { return false; }
+            // The older items (device paths) tell it as HandlesContextMenu_AddBookmark.
+            get { return HandlesContextMenu_AddBookmark; }
         }
 
         public virtual bool ToggleBookmarkWillAdd
