@@ -303,6 +303,8 @@ namespace iExplorer
 
             task.ContinueWith(x =>
             {
+                // The backup has ended, however it ended (nothing else clears the flag).
+                IsPerformingBackup = false;
                 // Only a successful run reports completion. A faulted run is left for OverlayMode
                 // and BackupError to show through PerformBackupTask.
                 if (x.Status != TaskStatus.RanToCompletion) return;
