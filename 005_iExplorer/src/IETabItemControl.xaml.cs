@@ -286,6 +286,9 @@ namespace iExplorer {
                 centerViewArea.Children.Clear();
                 centerViewArea.Children.Add(newCenterControl);
                 UpdateWithPhotoExportControlsIfNeeded(fsi, newCenterControl);
+                // A backup that still needs its password shows the password entry over the view.
+                if (fsi.BackupRootFSI?.Backup?.OverlayMode == BackupOverlayMode.EncryptedBackup)
+                    centerViewArea.Children.Add(new Main_Window.Special_Views.Backup.Backup_State_Controls.EncryptedBackupControl { DataContext = fsi.BackupRootFSI });
 
                 _centerAreaControlFSI = fsi;
                 newCenterControl.SetCurrentParentFSI(fsi);

@@ -86,7 +86,12 @@ namespace iExplorer.Main_Window.Special_Views.Backup.Backup_State_Controls{
             try{
 
                 System.Threading.Tasks.Task.Factory.StartNew(() => {
-                    return LocalBackupFSI.Backup.VerifyPassword(pw);
+                    // A right password lists the backup again and takes this entry off the view.
+                    var fsi = LocalBackupFSI;
+                    if (!fsi.Backup.VerifyPassword(pw)) return false;
+                    this.Dispatcher.Invoke(() => (this.Parent as Panel)?.Children.Remove(this));
+                    fsi.fsi_BackupExplorer.RefreshChildren();
+                    return true;
                 });
             } catch (Exception ex){
                 Snack.QueueMessage(ex, true);
