@@ -16,8 +16,15 @@ namespace iExplorer
         {
         }
 
+        /// <summary>
+        /// The tab and the parsers' refresh hand the item on in this older form; the newer views
+        /// read it through CurrentParentFSI, so it is handed on anew (also the same item, whose
+        /// data may have loaded since the view appeared).
+        /// </summary>
         public virtual void SetCurrentParentFSI(IEFileSystemItem fsi)
         {
+            CurrentParentFSI = null;
+            CurrentParentFSI = fsi;
         }
 
         public delegate void SetLoadingMessageDelegate(string message);

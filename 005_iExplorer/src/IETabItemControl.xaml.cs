@@ -34,6 +34,7 @@ namespace iExplorer {
         private IESafariControl _safariControl;
         private VoiceMemosControl _voiceMemosControl;
         private Main_Window.Special_Views.Backups.BackupTableControl _backupTableControl;
+        private IECenterViewAreaUserControl _welcomeControl;
 
         IEFileSystemItem _centerAreaControlFSI;
 
@@ -256,6 +257,9 @@ namespace iExplorer {
 
                 case IECenterAreaViewMode.VoiceMemos:
                     return _voiceMemosControl ?? (_voiceMemosControl = new VoiceMemosControl());
+
+                case IECenterAreaViewMode.Welcome:
+                    return _welcomeControl ?? (_welcomeControl = new IECenterViewAreaUserControl { Content = new Main_Window.Special_Views.WelcomeTab() });
 
                 case IECenterAreaViewMode.Backups:
                     return _backupTableControl ?? (_backupTableControl = new Main_Window.Special_Views.Backups.BackupTableControl(this));
