@@ -34,6 +34,7 @@ namespace iExplorer {
         private IESafariControl _safariControl;
         private VoiceMemosControl _voiceMemosControl;
         private Main_Window.Special_Views.Backups.BackupTableControl _backupTableControl;
+        private IECenterViewAreaUserControl _welcomeControl;
 
         IEFileSystemItem _centerAreaControlFSI;
 
@@ -257,6 +258,9 @@ namespace iExplorer {
                 case IECenterAreaViewMode.VoiceMemos:
                     return _voiceMemosControl ?? (_voiceMemosControl = new VoiceMemosControl());
 
+                case IECenterAreaViewMode.Welcome:
+                    return _welcomeControl ?? (_welcomeControl = new IECenterViewAreaUserControl { Content = new Main_Window.Special_Views.WelcomeTab() });
+
                 case IECenterAreaViewMode.Backups:
                     return _backupTableControl ?? (_backupTableControl = new Main_Window.Special_Views.Backups.BackupTableControl(this));
 
@@ -286,6 +290,9 @@ namespace iExplorer {
                 centerViewArea.Children.Clear();
                 centerViewArea.Children.Add(newCenterControl);
                 UpdateWithPhotoExportControlsIfNeeded(fsi, newCenterControl);
+                // A backup that still needs its password shows the password entry over the view.
+                if (fsi.BackupRootFSI?.Backup?.OverlayMode == BackupOverlayMode.EncryptedBackup)
+                    centerViewArea.Children.Add(new Main_Window.Special_Views.Backup.Backup_State_Controls.EncryptedBackupControl { DataContext = fsi.BackupRootFSI });
 
                 _centerAreaControlFSI = fsi;
                 newCenterControl.SetCurrentParentFSI(fsi);
