@@ -1,0 +1,53 @@
+using System;
+using System.IO;
+using System.Linq;
+using iExplorer.Disk_Mounting;
+using Xunit;
+
+namespace iExplorer.Tests
+{
+    /// <summary>
+    /// The host programs the C# program starts (the backup tool and the driver installer), run through the
+    /// program's own calls: their stand-ins are copied beside the program by its build.
+    /// </summary>
+    public class HostProgramTests
+    {
+        static string TempFolder() => Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "ie-tests-" + Guid.NewGuid().ToString("N"))).FullName;
+
+        [Fact]
+        public void NewBackupOfTheDeviceIsListedByTheBackupReader()
+        {
+            const string id = "0123456789abcdef0123456789abcdef89abcdef";
+            var temp = TempFolder();
+            var device = Path.Combine(temp, "devices", "MyPhone");
+            Directory.CreateDirectory(Path.Combine(device, "Media", "Recordings"));
+            File.WriteAllText(Path.Combine(device, "Media", "Recordings", "Recordings.db"), "memo");
+            File.WriteAllText(Path.Combine(device, "Device.info"), "UniqueDeviceID=" + id);
+            var root = Directory.CreateDirectory(Path.Combine(temp, "backups")).FullName;
+            Environment.SetEnvironmentVariable("IDEVICE_DEVICES_DIR", Path.Combine(temp, "devices"));
+
+            var absent = new MPDeviceBackup("0123456789abcdef0123456789abcdef00000000", Path.Combine(root, "x"), true, false);
+            var failed = absent.StartNewPerformBackupTask(root).Task;
+            Assert.Contains("No device found", Assert.Throws<AggregateException>(() => failed.Wait()).InnerException.Message);
+
+            new MPDeviceBackup(id, Path.Combine(root, id), true, false).StartNewPerformBackupTask(root).Wait();
+
+            var backup = new MPDeviceBackup(id, Path.Combine(root, id), true, false);
+            Assert.True(backup.BackupIsReady);
+            var media = backup.DomainRoots.Single(d => d.DomainName == "MediaDomain");
+            var db = media.Children.Single().Children.Single().Children.Single();
+            Assert.Equal("Recordings.db", db.Name);
+            Assert.Equal(4, db.fileSize);
+            Assert.Equal("memo", File.ReadAllText(db.CachedPath));
+        }
+
+        [Fact]
+        public void DriverInstallerMarksTheDriverInstalled()
+        {
+            Environment.SetEnvironmentVariable("CALLBACKFS_STATE_DIR", TempFolder());
+            Assert.False(DiskMount.IsCBFSInstalled());
+            CBFSInstaller.Install();
+            Assert.True(DiskMount.IsCBFSInstalled());
+        }
+    }
+}
