@@ -199,8 +199,8 @@ namespace iExplorer
 		/// <summary>
 		/// The SQLite library can keep recent changes in its -wal and -shm companions. SQLite only
 		/// finds them under the database's own name plus "-wal" and "-shm", so they are moved
-		/// beside the cached copy. If either is missing on the device, this returns false even
-		/// though the main file is already cached.
+		/// beside the cached copy. A companion that is not on the device is skipped: a database
+		/// at rest needs neither.
 		/// </summary>
 		private bool LoadIOS5TypeMediaLibrary()
 		{
@@ -218,14 +218,12 @@ namespace iExplorer
 
 			var fsiFile_shm = DeviceRootFSI.FSIMedia.ChildWithPath(mediaLibraryPath + "-shm");
 			var fsiFile_wal = DeviceRootFSI.FSIMedia.ChildWithPath(mediaLibraryPath + "-wal");
-			if (fsiFile_shm == null || fsiFile_wal == null)
-				return false;
 
-			fsiFile_shm.CacheFile().Wait();
-			fsiFile_wal.CacheFile().Wait();
+			fsiFile_shm?.CacheFile().Wait();
+			fsiFile_wal?.CacheFile().Wait();
 
-			var shmPath = fsiFile_shm.CachedFilePath;
-			var walPath = fsiFile_wal.CachedFilePath;
+			var shmPath = fsiFile_shm?.CachedFilePath;
+			var walPath = fsiFile_wal?.CachedFilePath;
 
 			// Each companion is moved only when no file already sits at the destination, since
 			// File.Move throws when the destination exists.
