@@ -2,6 +2,7 @@
 
 using System;
 using System.ComponentModel;
+using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
@@ -90,7 +91,13 @@ namespace iExplorer.Main_Window.Special_Views.Backup.Backup_State_Controls{
                     var fsi = LocalBackupFSI;
                     if (!fsi.Backup.VerifyPassword(pw)) return false;
                     this.Dispatcher.Invoke(() => (this.Parent as Panel)?.Children.Remove(this));
+                    // The data items (contacts, messages, ...) that loaded while the backup was
+                    // locked read nothing: they load again when next opened, the shown one now.
+                    foreach (var item in fsi.Children.ToList()) item.ChildrenLoadingStatus = IEFSIChildrenLoadingStatus.NotLoaded;
                     fsi.fsi_BackupExplorer.RefreshChildren();
+                    var shown = FileSystemItem.ActiveFSI;
+                    shown?.LoadChildrenIfNeeded();
+                    this.Dispatcher.BeginInvoke((Action)(() => MainTabControl.SharedInstance?.updateCenterContentAreaWithFSI(shown)));
                     return true;
                 });
             } catch (Exception ex){
