@@ -4,12 +4,13 @@ namespace iExplorer
 	public partial class IEMainWindow
 	{
 		/// <summary>
-		/// The folder shown: the active item.
+		/// The folder shown: the active item. Its children start loading first without waiting
+		/// (the navbar and the overview buttons pick it this way; the views follow the load).
 		/// </summary>
 		public FileSystemItem SelectedFSIDirectory
 		{
 			get => FileSystemItem.ActiveFSI;
-			set => FileSystemItem.ActiveFSI = value;
+			set { value?.LoadChildrenTask?.Start(); FileSystemItem.ActiveFSI = value; }
 		}
 
 		/// <summary>
