@@ -985,7 +985,12 @@ namespace iExplorer
         {
             // The newer items load their children through _RefreshChildren in LoadChildrenTask.
             ChildrenLoadingStatus = IEFSIChildrenLoadingStatus.NotLoaded;
-            LoadChildrenTask?.StartAndWait(false);
+            // On the UI thread the task is only started: its navbar refresh waits on that thread,
+            // and the views take the children when the load ends.
+            if (System.Windows.Application.Current?.Dispatcher.CheckAccess() == true)
+                LoadChildrenTask?.Start();
+            else
+                LoadChildrenTask?.StartAndWait(false);
         }
 
         public void RecurseRefreshAllChildren(Func<bool> shouldCancel = null)
