@@ -150,7 +150,7 @@ namespace iExplorer.Tasks.Messages
 
             var fileName = messageParts.FirstOrDefault().MessageItem.Parent.ParticipantsString.SanitizeFilename();
             fileName = fileName.IncrementFilePathIfNeeded();
-            fileName = System.IO.Path.ChangeExtension($"Chat with {fileName}", FileExtension(exportType));
+            fileName = $"Chat with {fileName}" + FileExtension(exportType);
 
             // save dialog
             var saveDialog = new System.Windows.Forms.SaveFileDialog()
@@ -382,7 +382,7 @@ namespace iExplorer.Tasks.Messages
                 else
                 {
                     var filenameWithoutExtension = dirName;
-                    var fileName = System.IO.Path.ChangeExtension(filenameWithoutExtension, FileExtension(ExportType));
+                    var fileName = filenameWithoutExtension + FileExtension(ExportType);
                     // Chats with the same participants get incremented file names rather than
                     // overwriting each other.
                     ExportMessagesAction(Path.Combine(targetDirectory, fileName).IncrementFilePathIfNeeded(), x);
@@ -456,7 +456,7 @@ namespace iExplorer.Tasks.Messages
                 // not overwrite each other.
                 var finalPath = Path.Combine(targetDir, targetFilename ?? fileName).IncrementFilePathIfNeeded();
                 attachment.FSI.CopyFileToPath(finalPath, CancelToken);
-            }, $"Exporting {attachment.FSI.DisplayName}") { CancelToken = CancelToken };
+            }, $"Exporting {attachment.FSI?.DisplayName}") { CancelToken = CancelToken };
             ChildTasks.Push(t);
             t.StartAndWait(true);
         }

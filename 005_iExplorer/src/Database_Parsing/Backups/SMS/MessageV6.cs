@@ -86,7 +86,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
 
         public List<Message> TabBackMessages => AssociatedMessages.Where(x => x.IsTapback).ToList();
 
-        public override string BalloonBundleID => SqlData["balloon_bundle_id"].ToString();
+        public override string BalloonBundleID => SqlData.ValueOrDefault("balloon_bundle_id")?.ToString();
 
         public override byte[] Payload => SqlData["payload_data"] as byte[];
 
@@ -162,6 +162,11 @@ namespace iExplorer.Database_Parsing.Backups.SMS
         public override string SenderFirstName => !IsFromMe ? Sender?.FirstName ?? "[Unknown Contact]" : OwnFirstName;
 
         public override ABPerson SenderPerson => !IsFromMe ? Sender?.Person : OwnPerson;
+
+        /// <summary>
+        /// The chat's attachments that belong to this message.
+        /// </summary>
+        public override List<Attachment> Attachments => ParentV6.Attachments?.FindAll(a => a.MessageId == ID);
 
         public override List<IEBackupPathFSI> AttachmentFSIs => Attachments?.Select(a => a.FSI)?.ToList().Compact().ToList();
 

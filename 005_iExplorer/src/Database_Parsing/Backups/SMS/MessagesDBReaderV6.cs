@@ -174,7 +174,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
 
         public List<MessageV6> MessagesForChat(ChatV6 chat)
         {
-            var key = string.Format("iExplorer.Database_Parsing.Backups.SMS.MessagesDBReaderV6.MessagesForChat_{0}", chat);
+            var key = string.Format("iExplorer.Database_Parsing.Backups.SMS.MessagesDBReaderV6.MessagesForChat_{0}", chat.RowId);
 
             if (Cache.Contains(key))
             {

@@ -37,6 +37,15 @@ namespace iExplorer
 
 		List<MessagePart> SelectedMessageParts => lb_Messages.SelectedItems.Cast<MessagePart>().ToList();
 
+		/// <summary>
+		/// A chat's messages are read when it is selected; the messages list shows them once read.
+		/// </summary>
+		void lb_Chats_SelectionChanged(object sender, SelectionChangedEventArgs e)
+		{
+			if (SelectedChat != null)
+				Tasks.IETask.StartNew("Loading messages", SelectedChat.Populate);
+		}
+
 		void lb_Messages_SelectionChanged(object sender, SelectionChangedEventArgs e)
 			=> titleBar.SelectedMessageParts = SelectedMessageParts;
 
