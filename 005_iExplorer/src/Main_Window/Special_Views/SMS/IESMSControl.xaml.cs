@@ -35,7 +35,8 @@ namespace iExplorer
 
 		Chat SelectedChat => lb_Chats.SelectedItem as Chat;
 
-		List<MessagePart> SelectedMessageParts => lb_Messages.SelectedItems.Cast<MessagePart>().ToList();
+		// In the conversation's order, whatever the order they were picked in.
+		List<MessagePart> SelectedMessageParts => lb_Messages.SelectedItems.Cast<MessagePart>().OrderBy(lb_Messages.Items.IndexOf).ToList();
 
 		/// <summary>
 		/// A chat's messages are read when it is selected; the messages list shows them once read.
