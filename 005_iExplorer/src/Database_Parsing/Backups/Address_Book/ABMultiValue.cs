@@ -43,14 +43,14 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
                     // table.
                     if (b_isMultiValueLabelEntry)
                     {
-                        if (label != 0 && label < _parentAddressBookDatabase.multiValueEntryLabels.Count)
+                        if (label != 0 && label <= _parentAddressBookDatabase.multiValueEntryLabels.Count)
                         {
                             formatedKey = _parentAddressBookDatabase.multiValueEntryLabels[label];
                         }
                     }
                     else
                     {
-                        if (label != 0 && label < _parentAddressBookDatabase.multiValueLabels.Count)
+                        if (label != 0 && label <= _parentAddressBookDatabase.multiValueLabels.Count)
                         {
                             formatedKey = _parentAddressBookDatabase.multiValueLabels[label];
                         }

@@ -298,7 +298,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
             foreach (ABMultiValue mV in _multiValue)
             {
-                if (mV.multiEntries == null && mV.label != 0 && mV.label < _parentAddressBookDatabase.multiValueLabels.Count)
+                if (mV.multiEntries == null && mV.label != 0 && mV.label <= _parentAddressBookDatabase.multiValueLabels.Count)
                 {
                     String lowerCaseValue = _parentAddressBookDatabase.multiValueLabels[mV.label];
                     int lbl = 0;
@@ -451,7 +451,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
         {
             String rc = "";
 
-            if ((mv.label != 0) && (mv.label < _parentAddressBookDatabase.multiValueLabels.Count))
+            if ((mv.label != 0) && (mv.label <= _parentAddressBookDatabase.multiValueLabels.Count))
             {
                 String lblStr = _parentAddressBookDatabase.multiValueLabels[mv.label].ToUpper();
 

@@ -121,7 +121,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
                             // spaces into Street2.
                             var lines = multi.Value.Split(new char[] { '\n' });
                             Street = lines[0];
-                            if (Street.Length > 1) Street2 = string.Join(" ", lines.Skip(1).ToArray());
+                            if (lines.Length > 1) Street2 = string.Join(" ", lines.Skip(1).ToArray());
                             break;
                         case "ZIP":
                             PostalCode = multi.Value;

@@ -88,7 +88,7 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 			}
 			catch (Exception ex)
 			{
-				throw new ApplicationException("Error parsing voicemail database.  " + ex.ToString());
+				throw new ApplicationException("Error parsing call history database.  " + ex.ToString());
 			}
 		}
 
@@ -144,16 +144,14 @@ namespace iExplorer.Database_Parsing.Backups.Call_History
 
 				dbConnection.Close();
 
-				// Groups are built from the new rows only, and this replaces the groups built from
-				// the older database. historyList still gets both sets.
-				loadCHGroupList(tmpList);
+				// The groups are built anew from both sets (the older database's rows and the new ones).
+				historyList.AddRange(tmpList);
+				loadCHGroupList(historyList);
 			}
 			catch (Exception ex)
 			{
-				throw new ApplicationException("Error parsing voicemail database.  " + ex.ToString());
+				throw new ApplicationException("Error parsing call history database.  " + ex.ToString());
 			}
-
-			historyList.AddRange(tmpList);
 		}
 
 		/// <summary>

@@ -44,6 +44,8 @@ namespace iExplorer.Database_Parsing.Backups.Voice_Memos
         {
             List<VoiceMemo> memos = new List<VoiceMemo>();
 
+            // A source the backup lacks (null path) gives no memos.
+            if (plistPath == null) return new List<IEFSIVoiceMemoItem>();
             var root = Plist.readPlist(plistPath) as Dictionary<string, object>;
             // A plist whose root is not a dictionary yields no memos.
             if (root == null) return new List<IEFSIVoiceMemoItem>();
@@ -63,6 +65,7 @@ namespace iExplorer.Database_Parsing.Backups.Voice_Memos
         private List<IEFSIVoiceMemoItem> ReadVoiceMemosFromCloudDB(string dbPath)
         {
             List<VoiceMemo> memos = new List<VoiceMemo>();
+            if (dbPath == null) return new List<IEFSIVoiceMemoItem>();
 
             // Opened through the pooled read-only connection string from SQLiteHelper.
             using (var connection = new SQLiteConnection(SQLiteHelper.GetPooledROConnString(dbPath)))
@@ -86,6 +89,7 @@ namespace iExplorer.Database_Parsing.Backups.Voice_Memos
         private List<IEFSIVoiceMemoItem> ReadVoiceMemosFromDB(string dbPath)
         {
             List<VoiceMemo> memos = new List<VoiceMemo>();
+            if (dbPath == null) return new List<IEFSIVoiceMemoItem>();
 
             using (var connection = new SQLiteConnection(SQLiteHelper.GetPooledROConnString(dbPath)))
             {
