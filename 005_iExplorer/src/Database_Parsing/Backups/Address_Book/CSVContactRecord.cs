@@ -73,13 +73,17 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
         public List<string> WorkPhones => Person.Phones?.Where(x => x.Key.ToUpper().In("WORK")).Select(x => x.Value).ToList().Compact().ToList();
         public List<string> AllPhones => Person.Phones?.Where(x => x.Key.ToUpper().In("WORK", "HOME", "CELL", "MOBILE", "IPHONE", "OTHER")).Select(x => x.Value).ToList().Compact().ToList();
         public List<string> AllEmails => Person.Emails?.Select(x => x.Value).ToList();
-        public Address HomeAddress => Person.Addresses?.FirstOrDefault(x => x.Key.ToUpper() == "HOME").Value;
-        public Address BusinessAddress => Person.Addresses?.FirstOrDefault(x => x.Key.ToUpper() == "WORK").Value;
+        // The person's addresses are built anew on each read: the row reads them once, so the Other
+        // address can tell the Home and Business ones apart (it took the Home address again).
+        private List<KeyValuePair<string, Address>> _addresses;
+        private List<KeyValuePair<string, Address>> Addresses => _addresses ?? (_addresses = Person.Addresses);
+        public Address HomeAddress => Addresses?.FirstOrDefault(x => x.Key.ToUpper() == "HOME").Value;
+        public Address BusinessAddress => Addresses?.FirstOrDefault(x => x.Key.ToUpper() == "WORK").Value;
         /// <summary>
         /// The first address that is neither the home nor the business one. If there is none, the
         /// Other address columns export empty.
         /// </summary>
-        public Address OtherAddress => Person.Addresses?.FirstOrDefault(x => !x.Value.In(HomeAddress, BusinessAddress)).Value;
+        public Address OtherAddress => Addresses?.FirstOrDefault(x => !x.Value.In(HomeAddress, BusinessAddress)).Value;
         #endregion
         /// <summary>
         /// Column headings must stay aligned one for one with the values in ToString.
