@@ -149,7 +149,8 @@ namespace iExplorer
 
         public DateTime? ExpirationDate => GetSqlDate("expiration");
 
-        public DateTime? TrashedDate => GetSqlDate("trashed_date");
+        // trashed_date counts seconds since 2001 (the older reader read it so), unlike date and expiration.
+        public DateTime? TrashedDate => MPUtilities.GetSqlDate2001("trashed_date", SqlData);
 
         private DateTime? GetSqlDate(string colName)
         {

@@ -64,11 +64,12 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
         /// </summary>
         public List<string> MobilePhones => Person.Phones?.Where(x => x.Key.ToUpper().In("CELL", "MOBILE", "IPHONE")).Select(x => x.Value).ToList().Compact().ToList();
         /// <summary>
-        /// Only the plain "FAX" label counts as a home fax. "WORKFAX" goes to the business fax.
+        /// The "FAX" and "HOMEFAX" labels (the device's home fax label is HomeFAX) count as a home fax.
+        /// "WORKFAX" goes to the business fax.
         /// </summary>
-        public List<string> HomeFaxes => Person.Phones?.Where(x => x.Key.ToUpper().In("FAX")).Select(x => x.Value).ToList().Compact().ToList();
+        public List<string> HomeFaxes => Person.Phones?.Where(x => x.Key.ToUpper().In("FAX", "HOMEFAX")).Select(x => x.Value).ToList().Compact().ToList();
         public List<string> WorkFaxes => Person.Phones?.Where(x => x.Key.ToUpper().In("WORKFAX")).Select(x => x.Value).ToList().Compact().ToList();
-        public List<string> AllFaxes => Person.Phones?.Where(x => x.Key.ToUpper().In("FAX", "WORKFAX")).Select(x => x.Value).ToList().Compact().ToList();
+        public List<string> AllFaxes => Person.Phones?.Where(x => x.Key.ToUpper().In("FAX", "HOMEFAX", "WORKFAX", "OTHERFAX")).Select(x => x.Value).ToList().Compact().ToList();
         public List<string> HomePhones => Person.Phones?.Where(x => x.Key.ToUpper().In("HOME")).Select(x => x.Value).ToList().Compact().ToList();
         public List<string> WorkPhones => Person.Phones?.Where(x => x.Key.ToUpper().In("WORK")).Select(x => x.Value).ToList().Compact().ToList();
         public List<string> AllPhones => Person.Phones?.Where(x => x.Key.ToUpper().In("WORK", "HOME", "CELL", "MOBILE", "IPHONE", "OTHER")).Select(x => x.Value).ToList().Compact().ToList();
