@@ -356,7 +356,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
             // Ticks equal to 0 is the DateTime default, which means no birthday is set.
             if (_birthday.Ticks != 0)
-                rc = rc + "BDAY;value=date:" + _birthday.ToLocalTime().ToString("yyyy-MM-%d") + "\r\n";
+                rc = rc + "BDAY;value=date:" + _birthday.ToLocalTime().ToString("yyyy-MM-dd") + "\r\n";
 
             // dump mvs
             foreach (ABMultiValue _mv in _multiValue)
