@@ -298,7 +298,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
             foreach (ABMultiValue mV in _multiValue)
             {
-                if (mV.multiEntries == null && mV.label != 0 && mV.label < _parentAddressBookDatabase.multiValueLabels.Count)
+                if (mV.multiEntries == null && mV.label != 0 && mV.label <= _parentAddressBookDatabase.multiValueLabels.Count)
                 {
                     String lowerCaseValue = _parentAddressBookDatabase.multiValueLabels[mV.label];
                     int lbl = 0;
@@ -356,7 +356,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
             // Ticks equal to 0 is the DateTime default, which means no birthday is set.
             if (_birthday.Ticks != 0)
-                rc = rc + "BDAY;value=date:" + _birthday.ToLocalTime().ToString("yyyy-MM-%d") + "\r\n";
+                rc = rc + "BDAY;value=date:" + _birthday.ToLocalTime().ToString("yyyy-MM-dd") + "\r\n";
 
             // dump mvs
             foreach (ABMultiValue _mv in _multiValue)
@@ -451,7 +451,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
         {
             String rc = "";
 
-            if ((mv.label != 0) && (mv.label < _parentAddressBookDatabase.multiValueLabels.Count))
+            if ((mv.label != 0) && (mv.label <= _parentAddressBookDatabase.multiValueLabels.Count))
             {
                 String lblStr = _parentAddressBookDatabase.multiValueLabels[mv.label].ToUpper();
 
