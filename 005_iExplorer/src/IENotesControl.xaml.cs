@@ -159,6 +159,8 @@ namespace iExplorer
             }));
 
             var note = CurrentNote;
+            // A locked note is read once its password is given (the unlock card covers it until then).
+            if (ShowsUnlockNoteCard) return;
             note?.LoadNoteContent();
 
             fdsvNote?.Dispatcher.BeginInvoke((Action) (() =>

@@ -12,7 +12,13 @@ namespace iExplorer.Tests
     static class MonoLoadOrder
     {
         [ModuleInitializer]
-        internal static void LayOutTaskBase() => RuntimeHelpers.RunClassConstructor(typeof(Tasks.IETask).TypeHandle);
+        internal static void LayOutTaskBase()
+        {
+            RuntimeHelpers.RunClassConstructor(typeof(Tasks.IETask).TypeHandle);
+            // The notes readers hold the backup item too.
+            RuntimeHelpers.RunClassConstructor(typeof(Database_Parsing.Backups.Notes.DB_Reader.IOS9DbReader).TypeHandle);
+            RuntimeHelpers.RunClassConstructor(typeof(Database_Parsing.Backups.Notes.DB_Reader.IOS4DbReader).TypeHandle);
+        }
     }
 }
 

@@ -140,14 +140,14 @@ namespace iExplorer.Tests
             return BitConverter.GetBytes(ProtectionClass).Concat(Wrap(ClassKey, fileKey)).ToArray();
         }
 
-        static byte[] Wrap(byte[] kek, byte[] key)
+        internal static byte[] Wrap(byte[] kek, byte[] key)
         {
             var engine = new Rfc3394WrapEngine(new AesEngine());
             engine.Init(true, new KeyParameter(kek));
             return engine.Wrap(key, 0, key.Length);
         }
 
-        static byte[] Random(int length)
+        internal static byte[] Random(int length)
         {
             var bytes = new byte[length];
             using (var rng = RandomNumberGenerator.Create()) rng.GetBytes(bytes);

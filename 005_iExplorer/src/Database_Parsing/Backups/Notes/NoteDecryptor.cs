@@ -162,8 +162,8 @@ namespace iExplorer.Database_Parsing.Backups.Notes {
                             var bytesRead = reader.ReadBytes(defaultBufferSize);
                             while (bytesRead.Length != 0) {
                                 buffer = new byte[cipher.GetOutputSize(bytesRead.Length)];
-                                cipher.ProcessBytes(bytesRead, 0, bytesRead.Length, buffer, 0);
-                                writer.Write(buffer);
+                                var written = cipher.ProcessBytes(bytesRead, 0, bytesRead.Length, buffer, 0);
+                                writer.Write(buffer, 0, written); // the cipher keeps back the last tag-length bytes of what it was given
 
                                 bytesRead = reader.ReadBytes(defaultBufferSize);
                             }
@@ -171,15 +171,15 @@ namespace iExplorer.Database_Parsing.Backups.Notes {
                             // We must also write the the auth tag for GCM based block ciphers (AES used in iOS 9 encryption is an example)
                             buffer = new byte[cipher.GetOutputSize(authTag.Length)];
                             // Fed last so that DoFinal can verify it against everything before it.
-                            cipher.ProcessBytes(authTag, 0, authTag.Length, buffer, 0);
-                            writer.Write(buffer);
+                            var tagWritten = cipher.ProcessBytes(authTag, 0, authTag.Length, buffer, 0);
+                            writer.Write(buffer, 0, tagWritten);
                             
                             try {
                                 buffer = new byte[cipher.GetOutputSize(0)];
                                 // The bytes written above stay in outputPath even when this check
                                 // fails. Callers must discard the file when false is returned.
-                                cipher.DoFinal(buffer, 0);
-                                writer.Write(buffer);
+                                var finalWritten = cipher.DoFinal(buffer, 0);
+                                writer.Write(buffer, 0, finalWritten);
                             } catch (InvalidCipherTextException) {
                                 return false;
                             }
