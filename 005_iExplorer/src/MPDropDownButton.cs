@@ -31,10 +31,12 @@ namespace iExplorer
 
         /// <summary>
         /// Replaces the toggle behaviour: a click only opens the menu, and IsChecked changes
-        /// through the binding. With no DropDown set, a click does nothing.
+        /// through the binding. With no DropDown (or ContextMenu) set, a click does nothing.
         /// </summary>
         protected override void OnClick()
         {
+            // The views give the button its menu as its ContextMenu.
+            if (DropDown == null) DropDown = ContextMenu;
             if (DropDown != null)
             {
                 DropDown.PlacementTarget = this;
