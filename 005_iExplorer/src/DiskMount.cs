@@ -246,14 +246,15 @@ namespace iExplorer
 
             /// <summary>
             /// Scans E through Y only. A letter counts as taken when any DriveInfo root starts with
-            /// it. Throws when all of them are in use.
+            /// it or a mount of this program holds it. Throws when all of them are in use.
             /// </summary>
             public static char GetFirstAvailableDriveLetter()
             {
                     var driveInfos = DriveInfo.GetDrives();
                     for (var rtn = 'E'; rtn < 'Z'; rtn++)
                     {
-                            if (driveInfos.Any(x => x.RootDirectory.ToString().ToUpper()[0] == rtn))
+                            if (driveInfos.Any(x => x.RootDirectory.ToString().ToUpper()[0] == rtn) ||
+                                MountedDriveLetters.Contains(rtn))
                                     continue;
 
                             return rtn;
@@ -273,6 +274,8 @@ namespace iExplorer
                             throw new Exception("Mount has already been mounted");
 
                     Status = MountStatus.Mounting;
+                    // A remount of an item is listed again (Unmount took it out of ActiveMounts).
+                    ActiveMounts.TryAdd(Fsi.DisplayPath, this);
 
                     // With no argument, a path like "E:" is built from the first free letter.
                     mountPoint = mountPoint ?? $"{GetFirstAvailableDriveLetter()}:";
@@ -975,7 +978,9 @@ namespace iExplorer
                             // The indexer throws KeyNotFoundException when the handle was never
                             // registered by CbFsOpenFile or CbFsCreateFile.
                             var fsi = FileHandleLookup[FileHandleContext.ToInt64()];
-                            var bytes = fsi.ReadBytes(Position, BytesToRead);
+                            // The item's own read: the older two-argument form gives nothing for
+                            // backup, photo and local items.
+                            var bytes = fsi.ReadBytes(Position, BytesToRead, true);
                             // Data is copied to the start of Buffer. A null result reports zero
                             // bytes read.
                             bytes?.CopyTo(Buffer, 0);
@@ -1000,7 +1005,7 @@ namespace iExplorer
                     {
                             var fsi = Fsi.FindMountableDecendantWithPath(FileInfo.FileName);
 
-                            BytesWritten = fsi?.WriteBytes(Position, Buffer) ?? 0;
+                            BytesWritten = fsi?.WriteBytes(Position, Buffer, true) ?? 0;
                     }
             }
 

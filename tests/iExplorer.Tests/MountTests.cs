@@ -1,0 +1,60 @@
+using System.Collections.Specialized;
+using System.Linq;
+using iExplorer.Disk_Mounting;
+using iExplorer.Properties;
+using Xunit;
+
+namespace iExplorer.Tests
+{
+    // Mounting itself (DiskMount.MountFSI, the driver callbacks, a read through a mounted item) and
+    // AutoDiskMount.LoadAutoMountItems/SetAutoMount need a FileSystemItem, which does not load under
+    // Mono; what runs here is the free-mode quota and the stored auto-mount list.
+    public class MountTests
+    {
+        [Fact]
+        public void UnregisteredCopyIsRefusedOnceTheStoredFreeModeCountReachesTheQuota()
+        {
+            var before = DiskMount.FreeModeBytesTransferred;
+            try
+            {
+                Assert.False(RegistrationManager.AppIsRegistered);
+                Assert.Equal(150 * 1024 * 1024, DiskMount.FreeModeMaxBytes);
+
+                DiskMount.FreeModeBytesTransferred = DiskMount.FreeModeMaxBytes - 1;
+                Assert.False(DiskMount.HasExceededDemoByteUsage);
+                DiskMount.FreeModeBytesTransferred += 1;
+                Assert.True(DiskMount.HasExceededDemoByteUsage);
+                // The count is kept in the settings, so a restart doesn't give the quota back.
+                Assert.Equal((ulong)DiskMount.FreeModeMaxBytes, Settings.Default.DiskMountFreeModeByteCount);
+            }
+            finally
+            {
+                DiskMount.FreeModeBytesTransferred = before;
+            }
+        }
+
+        [Fact]
+        public void AutoMountEntryRemovedInPreferencesIsNoLongerMountedOnConnect()
+        {
+            var before = Settings.Default.AutoMountItems;
+            try
+            {
+                Settings.Default.AutoMountItems = new StringCollection { "dev-1\t\\Media\\DCIM", "dev-2\t\\Media\\Books" };
+
+                // The Disk Mounting page lists and removes through IEAutoMountItem; a device that
+                // connects mounts what AutoDiskMount reads from the same setting.
+                var items = IEAutoMountItem.GetAllItems().ToList();
+                Assert.Equal(new[] { "dev-1", "dev-2" }, items.Select(x => x.DeviceID));
+                Assert.Equal(new[] { "\\Media\\DCIM", "\\Media\\Books" }, items.Select(x => x.Path));
+
+                IEAutoMountItem.RemoveItem(items[0]);
+                Assert.Equal(new[] { "dev-2\t\\Media\\Books" }, AutoDiskMount.AutoMountItemStrings);
+            }
+            finally
+            {
+                Settings.Default.AutoMountItems = before;
+                Settings.Default.Save();
+            }
+        }
+    }
+}
