@@ -348,8 +348,9 @@ namespace iExplorer
                     Task<Alert.Result> promptTask = promptForAutomount ? PromptUserForAlwaysAutomounting(fsi) : null;
                     // A null prompt means no question was asked, and mounting goes ahead without
                     // changing auto-mount. The Other button enables auto-mount, Confirm disables
-                    // it, and Cancel aborts.
-                    promptTask?.Wait();
+                    // it, and Cancel aborts. Awaited: a wait would hold the UI thread (the Mount
+                    // menu item's) that the question is answered on.
+                    if (promptTask != null) await promptTask;
                     if (promptTask?.Result == Alert.Result.OtherButton)
                             AutoDiskMount.SetAutoMount(fsi, true);
 

@@ -70,11 +70,14 @@ namespace iExplorer
         private void chbx_autoMount_Click(object sender, RoutedEventArgs e)
         {
             UpdateEnabling();
+            // The settings panel has no Save button: a choice is kept when it is made.
+            SavePreferences();
         }
 
         private void chbx_allowIExplorerInBackground_Click(object sender, RoutedEventArgs e)
         {
             UpdateEnabling();
+            SavePreferences();
         }
 
         private void UpdateEnabling()
