@@ -424,12 +424,13 @@ namespace iExplorer
             // *** we are gonna export all recognized photo albums + anything not contained in an album (but checks that the item isn't in the list already)
             var photosRoot = CurrentParentFSI.NearestAncestorOfType(FSItemType.PhotosRoot);
             Ensure.That(photosRoot).IsNotNull();
-            // The result holds every album, then each root child that no album contains. Example:
-            // albums A{x} and B{y} with root children x, y and w give A, B, w.
+            // The result holds every album, then each root child that is not one of them and that
+            // no album contains. Example: albums A{x} and B{y} with root children A, B, x, y and w
+            // give A, B, w.
             var rtn = photosRoot.NavbarChildren.ToList();
 
             rtn.AddRange(
-                photosRoot.Children.Where(x => !rtn.Any(a => a.Children.Contains(x))).ToList()
+                photosRoot.Children.Where(x => !rtn.Contains(x) && !rtn.Any(a => a.Children.Contains(x))).ToList()
             );
 
             // ExportItems sanitizes this name before using it as the new folder under the chosen

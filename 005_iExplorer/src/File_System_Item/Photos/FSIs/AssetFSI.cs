@@ -185,6 +185,15 @@ namespace iExplorer.File_System_Item.Photos.FSIs
         }
 
         /// <summary>
+        /// The referenced file copies itself (a device file's reads come in whole buffers, so a copy
+        /// chunked through ReadBytes above would not find its end).
+        /// </summary>
+        public override void CopyFileToPath(string path, System.Threading.CancellationToken cancelToken)
+        {
+            FSIRef.CopyFileToPath(path, cancelToken);
+        }
+
+        /// <summary>
         /// Null unless both dimensions are present and positive. Width 4032 and height 3024 gives
         /// "4032 x 3024".
         /// </summary>
