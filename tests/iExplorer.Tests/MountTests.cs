@@ -11,6 +11,15 @@ namespace iExplorer.Tests
     // Mono; what runs here is the free-mode quota and the stored auto-mount list.
     public class MountTests
     {
+        // DiskMount and IEAutoMountItem hold a FileSystemItem field: laid out before any test
+        // touches one (see MonoLoadOrder).
+        [System.Runtime.CompilerServices.ModuleInitializer]
+        internal static void LayOutMountClasses()
+        {
+            System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(typeof(DiskMount).TypeHandle);
+            System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(typeof(IEAutoMountItem).TypeHandle);
+        }
+
         [Fact]
         public void UnregisteredCopyIsRefusedOnceTheStoredFreeModeCountReachesTheQuota()
         {
