@@ -39,7 +39,7 @@ namespace iExplorer
             {
                 // The contact name has characters that are invalid in file names removed, then
                 // gets a ".vcf" extension.
-                return Path.ChangeExtension(_abperson.DisplayName.RemoveInvalidFilenameChars(), ".vcf");
+                return _abperson.DisplayName.RemoveInvalidFilenameChars() + ".vcf";
             }
         }
 

@@ -173,7 +173,7 @@ namespace iExplorer
 
                     // Colons and slashes become dots and dashes before the remaining invalid
                     // characters are stripped, so the date keeps visible separators in the name.
-                    vmFileName = Path.ChangeExtension(MPUtilities.RemoveInvalidFilenameChars((vm.ContactName + " " + vm.DateCreated).Replace(":", ".").Replace("/", "-")), ".amr");
+                    vmFileName = MPUtilities.RemoveInvalidFilenameChars((vm.ContactName + " " + vm.DateCreated).Replace(":", ".").Replace("/", "-")) + ".amr";
                     if (vmFileName.Length == 0)
                         vmFileName = "Exported Voicemail";
 

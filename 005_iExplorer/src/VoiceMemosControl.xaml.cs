@@ -171,7 +171,7 @@ namespace iExplorer
 
 					// ':' becomes '.' and '/' becomes '-' before invalid characters are stripped,
 					// so time and date separators survive, e.g. "10:30" becomes "10.30".
-					exportedFile = Path.ChangeExtension(MPUtilities.RemoveInvalidFilenameChars(voiceMemo.ExportTitle.Replace(":", ".").Replace("/", "-")), ".m4a");
+					exportedFile = MPUtilities.RemoveInvalidFilenameChars(voiceMemo.ExportTitle.Replace(":", ".").Replace("/", "-")) + ".m4a";
 
 					// This is a fallback for when the title is stripped to nothing.
 					if (exportedFile.Length == 0)

@@ -31,7 +31,7 @@ namespace iExplorer.Tests
             var reader = Read(
                 "CREATE TABLE Calendar (ROWID INTEGER PRIMARY KEY, title TEXT, display_order INTEGER);" +
                 "CREATE TABLE CalendarItem (ROWID INTEGER PRIMARY KEY, summary TEXT, description TEXT, start_date REAL, end_date REAL, all_day INTEGER, calendar_id INTEGER, entity_type INTEGER, has_recurrences INTEGER, url TEXT);" +
-                "INSERT INTO Calendar VALUES (1, 'Work', 0), (2, 'Unused', 1);" +
+                "INSERT INTO Calendar VALUES (1, 'Work v1.2', 0), (2, 'Unused', 1);" +
                 "INSERT INTO CalendarItem VALUES (1, 'Dentist', NULL, 600000000, 600003600, 0, 1, 2, 0, NULL), (2, 'File taxes', NULL, 600086400, NULL, 0, 1, 3, 0, NULL);");
 
             // A calendar without items is dropped.
@@ -45,8 +45,9 @@ namespace iExplorer.Tests
             task.Start();
             task.Wait();
 
-            var ics = File.ReadAllText(Path.Combine(folder, "Work.ics"));
-            Assert.Contains("X-WR-CALNAME:Work", ics);
+            // The extension is appended: a name with a dot keeps its tail.
+            var ics = File.ReadAllText(Path.Combine(folder, "Work v1.2.ics"));
+            Assert.Contains("X-WR-CALNAME:Work v1.2", ics);
             Assert.Contains("BEGIN:VEVENT", ics);
             Assert.Contains("SUMMARY:Dentist", ics);
             Assert.Contains("DTSTART:20200106T104000Z", ics);

@@ -632,9 +632,8 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
                 if (name == null || name.Length <= 0)
                     name = "Unnamed Contact";
 
-                // ChangeExtension replaces anything after the last dot in the name. For example,
-                // "J. Smith" becomes "J.vcf".
-                String filePath = Path.Combine(Path.GetTempPath(), Path.ChangeExtension(name, ".vcf"));
+                // The extension is appended, so "J. Smith" becomes "J. Smith.vcf".
+                String filePath = Path.Combine(Path.GetTempPath(), name + ".vcf");
                 filePath = MPUtilities.IncrementFilePathIfNeeded(filePath);
 
                 string vCardString = this.parseVCardText();
@@ -665,7 +664,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
             if (name == null || name.Length <= 0)
                 name = "Unnamed Contact";
 
-            String filePath = Path.Combine(dirPath, Path.ChangeExtension(name, ".vcf"));
+            String filePath = Path.Combine(dirPath, name + ".vcf");
             filePath = MPUtilities.IncrementFilePathIfNeeded(filePath);
 
             try

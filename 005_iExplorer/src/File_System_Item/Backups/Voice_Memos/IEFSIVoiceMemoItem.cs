@@ -131,7 +131,7 @@ namespace iExplorer.File_System_Item.Backups.Voice_Memos
         {
             // Colons and slashes in the title are replaced before the extension is set, so the
             // title stays one file name. The extension is taken from the memo's own path.
-            get { return MPUtilities.RemoveInvalidFilenameChars(Path.ChangeExtension(ExportTitle.Replace(":", ".").Replace("/", "-"), Path.GetExtension(Memo.Path))); }
+            get { return MPUtilities.RemoveInvalidFilenameChars(ExportTitle.Replace(":", ".").Replace("/", "-") + Path.GetExtension(Memo.Path)); }
         }
 
         #region Memo

@@ -113,9 +113,9 @@ namespace iExplorer.Tasks.UserActionTasks.Calendar
 				return;
 			}
 
-			// The extension is swapped before sanitizing, so "Work" suggests "Work.ics" and the
+			// The extension is appended before sanitizing, so "Work" suggests "Work.ics" and the
 			// default name becomes "iExplorer - Exported Calendar Items.ics".
-			var targetFilePath = PromptForFilePath(Ext.SanitizeFilename(Path.ChangeExtension(name ?? "iExplorer - Exported Calendar Items", FileExtension)));
+			var targetFilePath = PromptForFilePath(Ext.SanitizeFilename((name ?? "iExplorer - Exported Calendar Items") + FileExtension));
 
 			if(targetFilePath == null)
 				return;
@@ -223,7 +223,7 @@ namespace iExplorer.Tasks.UserActionTasks.Calendar
 			{
 				// Calendars whose names sanitize to the same file name go through
 				// IncrementFilePathIfNeeded rather than sharing one path.
-				var calendarFilePath = Ext.IncrementFilePathIfNeeded(Path.Combine(TargetDirectory, Path.ChangeExtension(Ext.SanitizeFilename(cal.Name), FileExtension)));
+				var calendarFilePath = Ext.IncrementFilePathIfNeeded(Path.Combine(TargetDirectory, Ext.SanitizeFilename(cal.Name) + FileExtension));
 				ExportCalendarToICS(calendarFilePath, cal.Children, cal.Name);
 			}
 		}

@@ -114,8 +114,8 @@ namespace iExplorer.Tasks.UserActionTasks.Notes
 				return;
 			}
 
-			// ChangeExtension replaces any dot-suffix in the title, so "v1.2" becomes "v1.txt".
-			var fileName = Path.ChangeExtension(Ext.SanitizeFilename(note.TitleForExport), FileExtension(exportType));
+			// The extension is appended, so "v1.2" becomes "v1.2.txt".
+			var fileName = Ext.SanitizeFilename(note.TitleForExport) + FileExtension(exportType);
 			var dialog = new SaveFileDialog
 			{
 				Title = "Save As",
@@ -405,7 +405,7 @@ namespace iExplorer.Tasks.UserActionTasks.Notes
 					if (skipLockedNotes && note.IsEncrypted)
 						continue;
 
-					var fileName = Path.ChangeExtension(Ext.SanitizeFilename(note.TitleForExport), FileExtension(ExportType));
+					var fileName = Ext.SanitizeFilename(note.TitleForExport) + FileExtension(ExportType);
 					var initialPath = Path.Combine(folderPath, fileName);
 					// Sanitised titles can collide within one folder, so the path goes through
 					// IncrementFilePathIfNeeded first.
