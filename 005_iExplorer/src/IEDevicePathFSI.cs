@@ -56,10 +56,10 @@ namespace iExplorer
         {
             if (!string.IsNullOrEmpty(newName))
             {
+                // Renamed on the device from its current path (set first, RelativePath would have
+                // made FullPath the new one); the parent then lists it under the new name.
+                this.MoveToParent(ParentNode as IEDevicePathFSI, newName);
                 this.RelativePath = newName;
-                // RelativePath is set before the move so the node shows the new name even though
-                // MoveWithNewFullPath looks up the renamed node afresh.
-                this.MoveWithNewFullPath(ParentNode.FullPath + "/" + newName);
             }
         }
 

@@ -228,8 +228,10 @@ namespace iExplorer
 
 
 
-			// Sorted by FSITypeRank to fix the navbar order.
-			var test = Children.OrderBy(x => x.FSITypeRank).ToList();
+			// Sorted by FSITypeRank to fix the navbar order. The items made above do not list
+			// themselves in this one: they are its children from here.
+			var test = new FileSystemItem[] { FSIJailbreakRoot, FSIMedia, FSIMediaLibrary, FSIPhotosRoot, FSIApps, FSIBackup, FSIBooks, FSIBookmarks }
+				.Where(x => x != null).OrderBy(x => x.FSITypeRank).ToList();
 
 			return test;
 		}

@@ -241,9 +241,9 @@ namespace iExplorer
 		{
 			cancelToken.ThrowIfCancellationRequested();
 
-			// The source's own drag name wins. The passed name is used only when the source gives
-			// null.
-			targetFilename = sourceFSI.FileNameForDragging ?? targetFilename;
+			// The passed name (the one picked in the Save As dialog) wins; without it the source's
+			// own drag name is used.
+			targetFilename = targetFilename ?? sourceFSI.FileNameForDragging;
 			targetFilename = MPUtilities.RemoveInvalidFilenameChars(targetFilename);
 			var destFile = Path.Combine(FullPath, MPUtilities.restrictFileNameTo150Chars(targetFilename));
 

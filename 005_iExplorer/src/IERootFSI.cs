@@ -103,6 +103,8 @@ namespace iExplorer
                 {
                     IsExpandedInNavbar = true
                 };
+                // The item does not list itself in its parent: the root takes it here.
+                Children = new ConcurrentBag<FileSystemItem>(Children.Append(dev_fsi));
                 // Children are loaded fully inside this background task before the directory is
                 // activated.
                 dev_fsi.LoadChildrenTask.StartAndWait();
@@ -118,6 +120,8 @@ namespace iExplorer
                 {
                     IsExpandedInNavbar = true
                 };
+                // The item does not list itself in its parent: the root takes it here.
+                Children = new ConcurrentBag<FileSystemItem>(Children.Append(dev_fsi));
                 dev_fsi.LoadChildrenTask.StartAndWait();
                 dev_fsi.ActivateDirectory();
                 // Auto-mount items are restored only after the device's children have loaded, and
@@ -145,6 +149,11 @@ namespace iExplorer
                 return false;
             }
         }
+        // Display paths begin with the root crumb's name ("/iExplorer/<device>/Media/..."), as
+        // the path control and the lookups by display path read them (the name "/" alone
+        // made no part of the path).
+        internal override string DisplayPath => "/iExplorer";
+
         public override bool IsTopMostType
         {
             get

@@ -1,4 +1,5 @@
 using System;
+using System.Runtime.CompilerServices;
 using System.Threading;
 using System.Threading.Tasks;
 
@@ -17,11 +18,17 @@ namespace iExplorer.Tasks
         public override string Description => $"Creating folder {NewFolderName}...";
 
         public IEActionNewFolder(string newFolderName, FileSystemItem targetParentFSI, CancellationToken cancelToken)
+            : this(newFolderName, targetParentFSI, cancelToken, new StrongBox<IEActionNewFolder>()) { }
+
+        // The base puts the task on the task stack, which watches its Task, so the Task is made
+        // before this object is and reaches StartAction through the holder.
+        private IEActionNewFolder(string newFolderName, FileSystemItem targetParentFSI, CancellationToken cancelToken, StrongBox<IEActionNewFolder> self)
+            : base(() => self.Value.StartAction())
         {
+            self.Value = this;
             NewFolderName = newFolderName;
             TargetParentFSI = targetParentFSI;
             CancelToken = cancelToken;
-            Task = new Task(StartAction);
         }
 
         public void StartAction()
