@@ -325,6 +325,8 @@ namespace iExplorer
 
 			var newChild = new IELocalFSI(this, folderName, false);
 
+			// Listed at once, as a copied file is (the next New Folder then picks another name).
+			Children.Add(newChild);
 			Children = new System.Collections.Concurrent.ConcurrentBag<FileSystemItem>(Children);
 
 			return newChild;

@@ -344,6 +344,18 @@ namespace IDeviceLibrary
             return total;
         }
 
+        internal int FileRefRead(string path, string service, byte[] buffer, int count)
+        {
+            lock (openFiles)
+                return OpenLocal(LocalPath(path, service), false).Read(buffer, 0, count);
+        }
+
+        internal void FileRefSeek(string path, string service, long offset)
+        {
+            lock (openFiles)
+                OpenLocal(LocalPath(path, service), false).Position = offset;
+        }
+
         /// <summary>The bytes of a file from offset on, at most count of them (fewer at its end).</summary>
         public byte[] copyBytesFromDevice(string path, long offset, uint count, string service)
         {

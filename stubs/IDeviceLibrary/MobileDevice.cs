@@ -121,20 +121,14 @@ namespace IDeviceLibrary
             return buffer;
         }
 
-        private long position;
-
         public string FileName => Filename;
 
-        /// <summary>Reads up to count bytes at the file's position into buffer and moves the position past them.</summary>
-        public uint FileRefRead(byte[] buffer, uint count)
-        {
-            int read = Device.ReadBytesFromFile(FullPath, Service, position, (int)count, buffer, false);
-            position += read;
-            return (uint)read;
-        }
+        /// <summary>Reads up to count bytes at the position of the device's open reference to the file (opened
+        /// at its start) into buffer and moves that position past them; every DeviceFile of the path shares it.</summary>
+        public uint FileRefRead(byte[] buffer, uint count) => (uint)Device.FileRefRead(FullPath, Service, buffer, (int)count);
 
-        /// <summary>Moves the file's position (opening it for the mode's reads or writes).</summary>
-        public void FileRefSeek(long offset, OpenMode mode) => position = offset;
+        /// <summary>Moves the position of the device's open reference to the file (opening it).</summary>
+        public void FileRefSeek(long offset, OpenMode mode) => Device.FileRefSeek(FullPath, Service, offset);
 
         public void FileRefClose() => Device.CloseFile(FullPath, Service);
     }
