@@ -86,14 +86,16 @@ namespace iExplorer
         }
 
         /// <summary>
-        /// Reacts only to the current parent; when it is selected in the nav bar, the list is
-        /// rebound to its children.
+        /// Reacts only to the current parent; when it is selected in the nav bar or is the active
+        /// item, the list is rebound to its children.
         /// </summary>
         private void PropertyChangedEventHandler(object sender, PropertyChangedEventArgs e)
         {
             if (sender == _currentParentFSI)
             {
-                if (_currentParentFSI.IsSelectedInNavbar)
+                // A folder opened from the list is the active item, not selected in the nav bar;
+                // its children load after it is shown, into a new collection.
+                if (_currentParentFSI.IsSelectedInNavbar || _currentParentFSI == FileSystemItem.ActiveFSI)
                 {
                     Console.WriteLine("Refreshing parent!!");
                     this.iEExplorerDetailsControl1.iEFileSystemItemListView.ItemsSource = _currentParentFSI.Children;
