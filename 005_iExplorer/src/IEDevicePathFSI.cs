@@ -756,10 +756,12 @@ namespace iExplorer
         {
             if (!IsDirectory)
             {
-                // The buffer is always dataLength long, even if the device returns fewer bytes
-                // near the end of the file. Folders return null.
+                // Only the bytes the device gave back (fewer near the end of the file, so a
+                // chunked copy sees the end). Folders return null.
                 byte[] bytes = new byte[dataLength];
-                Device.ReadBytesFromFile(FullPath, Service, dataOffset, dataLength, bytes, autoclose);
+                int read = Device.ReadBytesFromFile(FullPath, Service, dataOffset, dataLength, bytes, autoclose);
+                if (read < dataLength)
+                    Array.Resize(ref bytes, read);
                 return bytes;
             }
             return null;
@@ -780,9 +782,7 @@ namespace iExplorer
 
 
         /// <summary>
-        /// Copies the file from the device to path in one device transfer (ReadBytes always gives
-        /// whole buffers, so the base's chunked copy can't tell the end of the file); a failed copy
-        /// throws.
+        /// Copies the file from the device to path in one device transfer; a failed copy throws.
         /// </summary>
         public override void CopyFileToPath(string path, CancellationToken cancelToken)
         {
