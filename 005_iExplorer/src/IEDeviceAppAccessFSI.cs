@@ -132,7 +132,9 @@ namespace iExplorer
                 if (FSIAwesomeFilesRoot?.AccessType == AppAccessType.Documents)
                     return FSIAwesomeFilesRoot;
 
-                FSIAwesomeFilesRoot?.LoadChildrenTask?.StartAndWait(false);
+                // Asked on the UI thread (the overview's button), the load is only started: it
+                // waits on that thread.
+                FSIAwesomeFilesRoot?.LoadChildrenIfNeeded();
 
                 return FSIAwesomeFilesRoot?.Children.FirstOrDefault(x => x.DisplayName == "Documents") as IEDevicePathFSI;
             }

@@ -286,8 +286,9 @@ namespace iExplorer
         public override IETransferActionType GetTransferActionTypeWithFSI(IEFileSystemItem fsi, bool wantsCopy)
         {
             // Children are loaded first so the Contains check below sees the real contents of this
-            // folder.
-            LoadChildrenTask?.StartAndWait();
+            // folder (asked on the UI thread by a drag, the load is only started: it waits on
+            // that thread).
+            LoadChildrenIfNeeded();
 
             // If the item to drop is already in us?  Do nothing!
             if (Children.Contains(fsi))

@@ -296,7 +296,7 @@ namespace iExplorer
 
 
 		/// <summary>
-		/// Created lazily. Media's children are loaded synchronously, and "Documents" is looked up
+		/// Created lazily. Media's children are loaded if they were not, and "Documents" is looked up
 		/// by display name and created if absent. Errors are shown as a snack and leave the result
 		/// null.
 		/// </summary>
@@ -309,7 +309,9 @@ namespace iExplorer
 
 				try
 				{
-					FSIMedia.LoadChildrenTask?.StartAndWait();
+					// Asked on the UI thread (the overview's button), the load is only started: it
+					// waits on that thread.
+					FSIMedia.LoadChildrenIfNeeded();
 
 					_fsiDocuments = FSIMedia.Children?.FirstOrDefault(x => x.DisplayName == "Documents") as IEDevicePathFSI;
 					if (_fsiDocuments == null)
