@@ -56,10 +56,10 @@ namespace iExplorer
         {
             if (!string.IsNullOrEmpty(newName))
             {
+                // Renamed on the device from its current path (set first, RelativePath would have
+                // made FullPath the new one); the parent then lists it under the new name.
+                this.MoveToParent(ParentNode as IEDevicePathFSI, newName);
                 this.RelativePath = newName;
-                // RelativePath is set before the move so the node shows the new name even though
-                // MoveWithNewFullPath looks up the renamed node afresh.
-                this.MoveWithNewFullPath(ParentNode.FullPath + "/" + newName);
             }
         }
 
@@ -286,8 +286,9 @@ namespace iExplorer
         public override IETransferActionType GetTransferActionTypeWithFSI(IEFileSystemItem fsi, bool wantsCopy)
         {
             // Children are loaded first so the Contains check below sees the real contents of this
-            // folder.
-            LoadChildrenTask?.StartAndWait();
+            // folder (asked on the UI thread by a drag, the load is only started: it waits on
+            // that thread).
+            LoadChildrenIfNeeded();
 
             // If the item to drop is already in us?  Do nothing!
             if (Children.Contains(fsi))
@@ -756,10 +757,12 @@ namespace iExplorer
         {
             if (!IsDirectory)
             {
-                // The buffer is always dataLength long, even if the device returns fewer bytes
-                // near the end of the file. Folders return null.
+                // Only the bytes the device gave back (fewer near the end of the file, so a
+                // chunked copy sees the end). Folders return null.
                 byte[] bytes = new byte[dataLength];
-                Device.ReadBytesFromFile(FullPath, Service, dataOffset, dataLength, bytes, autoclose);
+                int read = Device.ReadBytesFromFile(FullPath, Service, dataOffset, dataLength, bytes, autoclose);
+                if (read < dataLength)
+                    Array.Resize(ref bytes, read);
                 return bytes;
             }
             return null;
@@ -780,9 +783,7 @@ namespace iExplorer
 
 
         /// <summary>
-        /// Copies the file from the device to path in one device transfer (ReadBytes always gives
-        /// whole buffers, so the base's chunked copy can't tell the end of the file); a failed copy
-        /// throws.
+        /// Copies the file from the device to path in one device transfer; a failed copy throws.
         /// </summary>
         public override void CopyFileToPath(string path, CancellationToken cancelToken)
         {
