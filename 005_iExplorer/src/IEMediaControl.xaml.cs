@@ -376,7 +376,7 @@ namespace iExplorer
             {
                 playlists = null;
             }
-            else if (currentMediaPlaylist.Playlist.categoryPlaylistType == MPMediaPlaylistType.None)
+            else if (!currentMediaPlaylist.Playlist.isCategoryPlaylistType)
             {
                 playlists.Add(currentMediaPlaylist);
             }

@@ -71,6 +71,7 @@ namespace iExplorer
                     availablePlaylists.Add(playlist);
                     CheckBox newCB = new CheckBox();
                     newCB.IsChecked = true;
+                    playlist.Playlist.willCopyPlaylistInAutoTransfer = true;
                     newCB.Content = playlist.Playlist.name;
                     newCB.Click += CheckedPlaylistsChanged;
                     lv_PlaylistsToTransfer.Items.Add(newCB);

@@ -1,7 +1,8 @@
 // Stand-in for the iTunes COM server (the iTunesLib types 005's C# program calls), which can't be had here: no iTunes
 // and no COM. iTunesApp keeps the library it is given in memory, shared by every iTunesApp of the process as one
-// running iTunes would be: AddFile adds a track for an existing file (once per file), CreatePlaylist adds a user
-// playlist, AddTrack puts a library track into it; tracks are found again by their persistent IDs. The interfaces
+// running iTunes would be: it starts with the tracks of the library file at LibraryXMLPath (when there is one),
+// AddFile adds a track for an existing file (once per file), CreatePlaylist adds a user playlist, AddTrack puts a
+// library track into it; tracks are found again by their persistent IDs and keep the ratings and play counts set. The interfaces
 // that 005_iExplorer/src/iTunesLib/iTunesLib.cs already declares (IITTrack, IITTrackCollection,
 // IITPlaylistCollection) are that file's, not written again here; these are the ones it lacks.
 using System;
@@ -9,6 +10,8 @@ using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Globalization;
+using System.Xml;
 
 namespace iTunesLib
 {
@@ -39,7 +42,7 @@ namespace iTunesLib
 
     public class iTunesApp
     {
-        static readonly StandInLibrary library = new StandInLibrary();
+        static readonly StandInLibrary library = new StandInLibrary(LibraryFilePath());
 
         public bool ForceToForegroundOnDialog { get; set; }
 
@@ -48,7 +51,9 @@ namespace iTunesLib
         public IITSource LibrarySource => library;
 
         /// <summary>Where iTunes keeps its library file: $ITUNES_LIBRARY_XML, else the user's music folder.</summary>
-        public string LibraryXMLPath =>
+        public string LibraryXMLPath => LibraryFilePath();
+
+        static string LibraryFilePath() =>
             Environment.GetEnvironmentVariable("ITUNES_LIBRARY_XML")
             ?? Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyMusic), "iTunes", "iTunes Music Library.xml");
 
@@ -77,12 +82,15 @@ namespace iTunesLib
     sealed class StandInTrack : StandInObject, IITTrack
     {
         public StandInTrack(int id, string location)
+            : this(id, location, id, StringComparer.OrdinalIgnoreCase.GetHashCode(location)) { }
+
+        public StandInTrack(int id, string location, int persistentHigh, int persistentLow)
         {
             trackID = id;
             Location = location;
             Name = Path.GetFileNameWithoutExtension(location);
-            PersistentHigh = id;
-            PersistentLow = StringComparer.OrdinalIgnoreCase.GetHashCode(location);
+            PersistentHigh = persistentHigh;
+            PersistentLow = persistentLow;
         }
 
         public string Location { get; }
@@ -184,6 +192,56 @@ namespace iTunesLib
             }
             return new StandInOperationStatus(new List<StandInTrack> { track });
         }
+
+        /// <summary>Reads the tracks of the library file (a plist whose "Tracks" dict holds a dict per track, with
+        /// its "Persistent ID" as 16 hex digits and its "Location" as a file URL, file://localhost/C:/… on Windows).</summary>
+        public void LoadLibraryFile(string xmlPath)
+        {
+            if (xmlPath == null || !File.Exists(xmlPath))
+                return;
+            var doc = new XmlDocument();
+            try
+            {
+                using (var reader = XmlReader.Create(xmlPath, new XmlReaderSettings { DtdProcessing = DtdProcessing.Ignore, XmlResolver = null }))
+                    doc.Load(reader);
+            }
+            catch (XmlException)
+            {
+                return; // a damaged library file: iTunes starts with an empty library
+            }
+            if (!(doc.SelectSingleNode("/plist/dict") is XmlElement top) || !Pairs(top).TryGetValue("Tracks", out var all))
+                return;
+            foreach (var entry in Pairs(all).Values)
+            {
+                var values = Pairs(entry);
+                string Text(string key) => values.TryGetValue(key, out var e) ? e.InnerText : null;
+                int Number(string key) => int.TryParse(Text(key), out var n) ? n : 0;
+                string persistentID = Text("Persistent ID");
+                if (persistentID == null || persistentID.Length < 16)
+                    continue;
+                string location = Text("Location");
+                if (location != null)
+                    location = new Uri(location.Replace("file://localhost/", "")).LocalPath;
+                var track = new StandInTrack(Number("Track ID"), location,
+                    int.Parse(persistentID.Substring(0, 8), NumberStyles.HexNumber), int.Parse(persistentID.Substring(8, 8), NumberStyles.HexNumber))
+                {
+                    Name = Text("Name"), Artist = Text("Artist"), Album = Text("Album"), Genre = Text("Genre"),
+                    PlayedCount = Number("Play Count"), Rating = Number("Rating"),
+                };
+                tracks.Add(track);
+                lastTrackID = Math.Max(lastTrackID, track.trackID);
+            }
+        }
+
+        /// <summary>A plist dict's entries: each key element and the element after it.</summary>
+        static Dictionary<string, XmlElement> Pairs(XmlElement dict)
+        {
+            var items = dict.ChildNodes.OfType<XmlElement>().ToList();
+            var pairs = new Dictionary<string, XmlElement>();
+            for (int i = 0; i + 1 < items.Count; i += 2)
+                pairs[items[i].InnerText] = items[i + 1];
+            return pairs;
+        }
     }
 
     sealed class StandInOperationStatus : IITOperationStatus
@@ -202,9 +260,10 @@ namespace iTunesLib
     {
         readonly List<StandInPlaylist> playlists = new List<StandInPlaylist>();
 
-        public StandInLibrary()
+        public StandInLibrary(string libraryFile)
         {
             Main = new StandInLibraryPlaylist();
+            Main.LoadLibraryFile(libraryFile);
             playlists.Add(Main);
         }
 

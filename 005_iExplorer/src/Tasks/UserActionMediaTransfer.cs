@@ -208,10 +208,7 @@ namespace iExplorer.Tasks
             {
                 if ( transferLimit >= 0 )
                 {
-                    if ( counter >= transferLimit || x.TrackStatus == MPMediaTrackStatus.FailedCount )
-                    {
-                        return counter++ < transferLimit;
-                    }
+                    return counter++ < transferLimit;
                 }
 
                 return true;
