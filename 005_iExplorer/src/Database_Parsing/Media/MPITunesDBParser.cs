@@ -104,7 +104,8 @@ namespace iExplorer.Database_Parsing.Media
                 uint visible = br.ReadUInt32();
                 uint filetype = br.ReadUInt32();
                 byte[] skipthis = br.ReadBytes(3);
-                fsiMediaTrack.rating = br.ReadByte();
+                // Stored as 20 per star; tracks keep whole stars, as the other library readers give them.
+                fsiMediaTrack.rating = br.ReadByte() / 20u;
                 uint lastModified = br.ReadUInt32();
                 fsiMediaTrack.byteSize = br.ReadUInt32();
                 fsiMediaTrack.timeInMillis = br.ReadUInt32();
