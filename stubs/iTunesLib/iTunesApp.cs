@@ -2,7 +2,8 @@
 // and no COM. iTunesApp keeps the library it is given in memory, shared by every iTunesApp of the process as one
 // running iTunes would be: it starts with the tracks of the library file at LibraryXMLPath (when there is one),
 // AddFile adds a track for an existing file (once per file), CreatePlaylist adds a user playlist, AddTrack puts a
-// library track into it; tracks are found again by their persistent IDs and keep the ratings and play counts set. The interfaces
+// library track into it; tracks are found again by their persistent IDs and keep the ratings and play counts set
+// (the library file is not written back). The interfaces
 // that 005_iExplorer/src/iTunesLib/iTunesLib.cs already declares (IITTrack, IITTrackCollection,
 // IITPlaylistCollection) are that file's, not written again here; these are the ones it lacks.
 using System;
@@ -216,14 +217,14 @@ namespace iTunesLib
                 var values = Pairs(entry);
                 string Text(string key) => values.TryGetValue(key, out var e) ? e.InnerText : null;
                 int Number(string key) => int.TryParse(Text(key), out var n) ? n : 0;
-                string persistentID = Text("Persistent ID");
-                if (persistentID == null || persistentID.Length < 16)
+                string persistentID = Text("Persistent ID") ?? "";
+                if (persistentID.Length < 16
+                    || !int.TryParse(persistentID.Substring(0, 8), NumberStyles.HexNumber, null, out int high)
+                    || !int.TryParse(persistentID.Substring(8, 8), NumberStyles.HexNumber, null, out int low))
                     continue;
-                string location = Text("Location");
-                if (location != null)
-                    location = new Uri(location.Replace("file://localhost/", "")).LocalPath;
-                var track = new StandInTrack(Number("Track ID"), location,
-                    int.Parse(persistentID.Substring(0, 8), NumberStyles.HexNumber), int.Parse(persistentID.Substring(8, 8), NumberStyles.HexNumber))
+                // a track without a file (a remote one) has no location
+                string location = Uri.TryCreate(Text("Location")?.Replace("file://localhost/", ""), UriKind.Absolute, out Uri url) ? url.LocalPath : null;
+                var track = new StandInTrack(Number("Track ID"), location, high, low)
                 {
                     Name = Text("Name"), Artist = Text("Artist"), Album = Text("Album"), Genre = Text("Genre"),
                     PlayedCount = Number("Play Count"), Rating = Number("Rating"),
