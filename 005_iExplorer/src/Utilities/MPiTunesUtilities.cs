@@ -250,7 +250,6 @@ namespace iExplorer.Utilities
             if (result != null)
             {
                 result = Path.Combine(result, "iTunes Media");
-                result = Path.GetDirectoryName(result);
             }
 
             return result;
