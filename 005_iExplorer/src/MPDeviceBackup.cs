@@ -669,9 +669,11 @@ namespace iExplorer
             // the faulted task.
             var error = new Regex("ERROR:(.*?)$", RegexOptions.Multiline).Match(proc.StandardError.ReadToEnd());
             if (error.Success)
-                throw new Exception($"An error occurred while backing up: {error.Groups[1].Value}.\n\n{1}");
+                throw new Exception($"An error occurred while backing up: {error.Groups[1].Value}.");
 
             LowDiskSpaceMonitor.SharedInstance.UpdateAvailableDiskSpace();
+            // The backup is read again from its folder (a new one had no metadata or readers).
+            Initialize(true, false);
 
             return rootPath;
         }

@@ -30,9 +30,9 @@ namespace iExplorer.Tests
             var failed = absent.StartNewPerformBackupTask(root).Task;
             Assert.Contains("No device found", Assert.Throws<AggregateException>(() => failed.Wait()).InnerException.Message);
 
-            new MPDeviceBackup(id, Path.Combine(root, id), true, false).StartNewPerformBackupTask(root).Wait();
-
+            // The backup item the run was started on reads the new backup.
             var backup = new MPDeviceBackup(id, Path.Combine(root, id), true, false);
+            backup.StartNewPerformBackupTask(root).Wait();
             Assert.True(backup.BackupIsReady);
             var media = backup.DomainRoots.Single(d => d.DomainName == "MediaDomain");
             var db = media.Children.Single().Children.Single().Children.Single();

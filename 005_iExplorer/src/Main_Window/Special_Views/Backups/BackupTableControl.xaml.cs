@@ -40,7 +40,8 @@ namespace iExplorer.Main_Window.Special_Views.Backups {
             completionDelegate(true);
         }
 
-        public override void SetCurrentParentFSI(IEFileSystemItem fsi) { }
+        // The tab hands its item on here (nothing calls StartLoading): the table lists its backups.
+        public override void SetCurrentParentFSI(IEFileSystemItem fsi) { StartLoading(fsi, null, delegate { }); }
 
         private void btnReveal_Click(object sender, RoutedEventArgs e) {
             // The button's DataContext is its row item. Explorer is started only for a folder that

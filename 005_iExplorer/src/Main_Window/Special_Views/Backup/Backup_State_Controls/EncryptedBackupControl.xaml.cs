@@ -89,7 +89,7 @@ namespace iExplorer.Main_Window.Special_Views.Backup.Backup_State_Controls{
                 System.Threading.Tasks.Task.Factory.StartNew(() => {
                     // A right password lists the backup again and takes this entry off the view.
                     var fsi = LocalBackupFSI;
-                    if (!fsi.Backup.VerifyPassword(pw)) return false;
+                    if (!fsi.Backup.VerifyPassword(pw)) { InvalidPasswordTextIsVisibile = true; return false; }
                     this.Dispatcher.Invoke(() => (this.Parent as Panel)?.Children.Remove(this));
                     // The data items (contacts, messages, ...) that loaded while the backup was
                     // locked read nothing: they load again when next opened, the shown one now.
