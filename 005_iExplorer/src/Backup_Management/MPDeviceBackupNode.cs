@@ -161,9 +161,9 @@ namespace iExplorer.Backup_Management
 
         /// <summary>
         /// Only direct children match. For parent "Library", "Library/Preferences" is a child and
-        /// "Library/Preferences/x.plist" is not.
+        /// "Library/Preferences/x.plist" is not, nor is the sibling "Library.old".
         /// </summary>
-        public bool IsChildNode( MPDeviceBackupNode n ) => !object.Equals( (object)n, (object)this ) && n.domain == this.domain && n.relativePath.StartsWith( this.relativePath ) && !n.relativePath.Substring( this.relativePath.Length + 1 ).Contains( '/' );
+        public bool IsChildNode( MPDeviceBackupNode n ) => !object.Equals( (object)n, (object)this ) && n.domain == this.domain && ( this.relativePath == "" || n.relativePath.StartsWith( this.relativePath + "/" ) ) && !n.relativePath.Substring( this.relativePath.Length + 1 ).Contains( '/' );
 
         public bool IsFolder { get; }
 
