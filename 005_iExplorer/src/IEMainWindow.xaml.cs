@@ -125,6 +125,7 @@ namespace iExplorer
                     return;
                 var before = this.SettingsIsOpen;
                 this.settingsIsOpen = value;
+                if (!value) IEPreferences.SharedInstance?.SavePreferences();
                 OnSettingsIsOpenChanged();
 
                 var after = this.SettingsIsOpen;

@@ -47,7 +47,7 @@ namespace iExplorer
         }
 
         /// <summary>
-        /// Only changes the controls; nothing is persisted until SavePreferences runs from OK.
+        /// Only changes the controls; nothing is persisted until SavePreferences runs when the settings panel closes.
         /// </summary>
         public void RestoreDefaults()
         {

@@ -72,6 +72,18 @@ namespace iExplorer
 			deviceBackupsTab.RestoreDefaults();
 		}
 
+		/// <summary>
+		/// The older tabs keep their choices in their controls until their SavePreferences runs:
+		/// the main window calls this when the panel closes.
+		/// </summary>
+		public void SavePreferences()
+		{
+			generalTab.SavePreferences();
+			iTunesTab.SavePreferences();
+			metadataTab.SavePreferences();
+			dataExportingTab.SavePreferences();
+		}
+
 		private void btnClose_Click(object sender, RoutedEventArgs e)
 		{
 			IEMainWindow.ActiveWindow.SettingsIsOpen = false;
