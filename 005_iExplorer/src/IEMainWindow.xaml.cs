@@ -517,6 +517,7 @@ namespace iExplorer
             // Cleared before anything else so ShowAnyWindow and InvokeOnActiveOrNow stop targeting
             // the closing window.
             ActiveWindow = null;
+            SettingsIsOpen = false;
             CloseWindowAndExitAppIfNoDisksAreMounted();
 
         }

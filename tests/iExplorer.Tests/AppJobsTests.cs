@@ -1,15 +1,19 @@
+using System;
 using System.Collections.Generic;
-using System.ComponentModel;
+using System.Diagnostics;
+using System.IO;
 using Humanizer;
 using iExplorer.Lib;
 using iExplorer.ReleaseNotes;
+using iExplorer.Utilities;
 using Newtonsoft.Json;
+using SharpRaven.Data;
 using Xunit;
 
 namespace iExplorer.Tests
 {
     /// <summary>
-    /// The rules the release notes page and the low disk space warning rest on.
+    /// The rules the release notes page, the low disk space warning and error reporting rest on.
     /// </summary>
     public class AppJobsTests
     {
@@ -51,6 +55,24 @@ namespace iExplorer.Tests
 
             monitor.AvailableDiskSpace = 2.Gigabytes();
             Assert.False(monitor.DiskSpaceIsLow);
+        }
+
+        [Fact]
+        public void AnErrorReportReachesTheLogWithItsLevel()
+        {
+            var log = new StringWriter();
+            var listener = new TextWriterTraceListener(log);
+            Trace.Listeners.Add(listener);
+            try
+            {
+                new InvalidOperationException("device went away").CaptureException(ErrorLevel.Warning);
+                BugTracker.CaptureException(new IOException("disk"), "Copy failed", ErrorLevel.Error, "file.txt");
+                listener.Flush();
+            }
+            finally { Trace.Listeners.Remove(listener); }
+
+            Assert.Contains("[Warning] System.InvalidOperationException: device went away", log.ToString());
+            Assert.Contains("[Error] Copy failed: System.IO.IOException: disk file.txt", log.ToString());
         }
     }
 }
