@@ -125,6 +125,7 @@ namespace iExplorer
                     return;
                 var before = this.SettingsIsOpen;
                 this.settingsIsOpen = value;
+                if (!value) IEPreferences.SharedInstance?.SavePreferences();
                 OnSettingsIsOpenChanged();
 
                 var after = this.SettingsIsOpen;
@@ -516,6 +517,7 @@ namespace iExplorer
             // Cleared before anything else so ShowAnyWindow and InvokeOnActiveOrNow stop targeting
             // the closing window.
             ActiveWindow = null;
+            SettingsIsOpen = false;
             CloseWindowAndExitAppIfNoDisksAreMounted();
 
         }
