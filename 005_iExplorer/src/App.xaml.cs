@@ -103,7 +103,8 @@ namespace iExplorer
                 _logger = new FileLogger(System.IO.Path.Combine(dir, "iExplorer-" + DateTime.Now.ToString("yyyyMMddTHHmmss") + ".log"));
             }
             // At this point _silentMode_commandLine is still false, so only the silentmode file
-            // can trigger this. These settings are not saved here.
+            // can trigger this. The OnLoginStartupDontOpenWindow it sets is then folded into
+            // _silentMode_commandLine below. These settings are not saved here.
             if (IsSilentMode)
             {
                 //make sure background mode is on, so we close silently and cleanly
@@ -113,8 +114,8 @@ namespace iExplorer
 
             //Check command line for silent mode
             //Note: at this time, app doesn't have a dispatcher, so can't show message boxes
-            // A start at login ("/background") is silent; the setting OnLoginStartupDontOpenWindow made every start silent, so it is not read here.
-            _silentMode_commandLine = e.Args.Any(x => x.In("/background", "background", "/b", "/silent"));
+            _silentMode_commandLine = e.Args.Any(x => x.In("/background", "background", "/b", "/silent")) ||
+                                      iExplorer.Properties.Settings.Default.OnLoginStartupDontOpenWindow;
 
             // Runs only after silent mode is fully resolved, so a silent start shows no splash.
             ShowSplashIfNeeded();
