@@ -15,7 +15,7 @@ Public Class EventLogger
 
             ' Opened in append mode, so the desktop log grows across runs; any write failure is
             ' silently ignored.
-            writeTextHere = New StreamWriter(My.Computer.FileSystem.SpecialDirectories.Desktop & "\iPhoneExplorerLog.txt", True)
+            writeTextHere = New StreamWriter(Path.Combine(My.Computer.FileSystem.SpecialDirectories.Desktop, "iPhoneExplorerLog.txt"), True)
 
             writeTextHere.WriteLine(DateTime.Now.ToLongTimeString() & " - " & thisString)
 

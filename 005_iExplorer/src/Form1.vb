@@ -126,6 +126,7 @@ Public Class Form1
     ''' UnhandledException. Both show the crash reporter and close the form.
     ''' </summary>
     Private Sub Form1_Load(sender As Object, e As System.EventArgs) Handles Me.Load
+        TorriVo.CrashReporter.BugReportURI = My.Settings.crashReportURL
         AddHandler Application.ThreadException, AddressOf Application_ThreadException
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf CurrentDomain_UnhandledException
     End Sub
@@ -1088,12 +1089,15 @@ jump2:
         End Try
     End Sub
     Private Sub TreeView1_AfterLabelEdit(ByVal sender As Object, ByVal e As System.Windows.Forms.NodeLabelEditEventArgs) Handles TreeView1.AfterLabelEdit
-        If thisPreLabelText = Nothing Then Exit Sub
+        If thisPreLabelText = Nothing Or e.Label Is Nothing Then Exit Sub
         Dim currentNode As String = currentFolderPath
         Dim folderPath As String = getPathStringWithoutRootNodes(currentNode)
         Dim device As iPhone = iphoneFromFullPath(currentNode)
         Dim bundleID As String = bundleIDFromFullPath(currentNode)
         device.Rename(thisPreLabelParentNode + thisPreLabelText, thisPreLabelParentNode + e.Label, bundleID)
+        ' The list and currentFolderPath follow the folder to its new name (drops went to the old path).
+        e.Node.Text = e.Label
+        updateListView(e.Node)
         thisPreLabelText = Nothing
         thisPreLabelParentNode = Nothing
     End Sub

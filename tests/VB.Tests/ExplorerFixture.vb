@@ -95,6 +95,7 @@ Public Class ExplorerFixture
         My.Settings.allowAFC2 = True
         My.Settings.hideJBwarning = False
         My.Settings("updateCheckURL") = Server.Url
+        My.Settings("crashReportURL") = Server.Url.Replace("upgrade.txt", "report")
 
         Dim shown As New ManualResetEvent(False)
         Dim ui As New Thread(Sub()

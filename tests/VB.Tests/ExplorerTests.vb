@@ -114,9 +114,13 @@ Public Class ExplorerTests
         fx.Go("Phone/Media/Names/OldDir")
         Dim node As TreeNode = fx.Ui(Function() fx.Form.TreeView1.SelectedNode)
         fx.Handler("TreeView1_BeforeLabelEdit", fx.Form.TreeView1, New NodeLabelEditEventArgs(node))
+        fx.Handler("TreeView1_AfterLabelEdit", fx.Form.TreeView1, New NodeLabelEditEventArgs(node))
+        Assert.True(Directory.Exists(fx.OnPhone("Names/OldDir")))
+        fx.Handler("TreeView1_BeforeLabelEdit", fx.Form.TreeView1, New NodeLabelEditEventArgs(node))
         fx.Handler("TreeView1_AfterLabelEdit", fx.Form.TreeView1, New NodeLabelEditEventArgs(node, "NewDir"))
         Assert.True(Directory.Exists(fx.OnPhone("Names/NewDir")))
         Assert.False(Directory.Exists(fx.OnPhone("Names/OldDir")))
+        Assert.Equal("Phone/Media/Names/NewDir", fx.Ui(Function() fx.Form.currentFolderPath))
     End Sub
 
     <Fact>
@@ -294,5 +298,6 @@ Public Class ExplorerTests
         fx.Ui(Sub() main.Application_ThreadException(Nothing, New ThreadExceptionEventArgs(New InvalidOperationException("device went away"))))
         answered.Wait()
         Assert.Contains("device went away", shownText)
+        Assert.Equal(fx.Server.Url.Replace("upgrade.txt", "report"), TorriVo.CrashReporter.BugReportURI)
     End Sub
 End Class

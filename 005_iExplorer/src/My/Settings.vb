@@ -20,5 +20,15 @@ Namespace My
                 Return CType(Me("updateCheckURL"), String)
             End Get
         End Property
+        ''' <summary>
+        ''' Where the crash dialog's Send posts the report; iExplorer.exe.config sets it (a local receiver).
+        ''' </summary>
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://www.crashreports.example/crashreportform.php")> _
+        Public ReadOnly Property crashReportURL() As String
+            Get
+                Return CType(Me("crashReportURL"), String)
+            End Get
+        End Property
     End Class
 End Namespace
