@@ -27,7 +27,7 @@ namespace TorriVo
 
         /// <summary>Where Send uploads the report; a caller may point it at another report server.</summary>
         public static String BugReportURI = "http://www.crashreports.example/crashreportform.php";
-        private readonly String ErrorDirectory = String.Format("{0}\\Errors", Environment.CurrentDirectory);
+        private readonly String ErrorDirectory = Path.Combine(Environment.CurrentDirectory, "Errors");
         private String strErrorLog = "";
         private static CrashReporter sharedInstanceObject = null;
 
@@ -106,13 +106,13 @@ namespace TorriVo
             // 1 Secs.
             lv_General.Items.Add(new ListViewItem(new String[] {
 			"System Uptime",
-			String.Format("{0} Days {1} Hours {2} Mins {3} Secs", Math.Round((GetTickCount() / 86400000m)), Math.Round((GetTickCount() / 3600000m) % 24), Math.Round((GetTickCount() / 60000m) % 60), Math.Round((GetTickCount() / 1000m) % 60))
+			String.Format("{0} Days {1} Hours {2} Mins {3} Secs", Math.Floor((GetTickCount() / 86400000m)), Math.Floor((GetTickCount() / 3600000m) % 24), Math.Floor((GetTickCount() / 60000m) % 60), Math.Floor((GetTickCount() / 1000m) % 60))
 		}));
             // This is processor time used by this process, not wall-clock time since start; Exec.
             // Date/Time above gives the start.
             lv_General.Items.Add(new ListViewItem(new String[] {
 			"Program Uptime",
-			String.Format("{0} hours {1} mins {2} secs", processorTime.TotalHours.ToString("0"), processorTime.TotalMinutes.ToString("0"), processorTime.TotalSeconds.ToString("0"))
+			String.Format("{0} hours {1} mins {2} secs", Math.Floor(processorTime.TotalHours), processorTime.Minutes, processorTime.Seconds)
 		}));
             lv_General.Items.Add(new ListViewItem(new String[] {
 			"PID",
@@ -183,7 +183,7 @@ namespace TorriVo
             // The log name is the Errors folder plus the current time to the second, in the
             // pattern yyyy_MM_dd_HHmmss.txt. Two reports written within the same second get the
             // same name, and File.CreateText then replaces the earlier file.
-            strErrorLog = String.Format(@"{0}\{1:yyyy}_{1:MM}_{1:dd}_{1:HH}{1:mm}{1:ss}.txt", ErrorDirectory, System.DateTime.Now);
+            strErrorLog = Path.Combine(ErrorDirectory, String.Format("{0:yyyy}_{0:MM}_{0:dd}_{0:HH}{0:mm}{0:ss}.txt", System.DateTime.Now));
                      
         }
         //--------------------------------------------------------------------------

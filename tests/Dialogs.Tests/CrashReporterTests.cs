@@ -26,10 +26,7 @@ namespace Dialogs.Tests
         public void Dispose()
         {
             Environment.CurrentDirectory = savedDirectory;
-            // Under Mono without MONO_IOMAP the "dir\Errors" folder is a sibling named so.
-            foreach (string dir in new[] { workDirectory, workDirectory + "\\Errors" })
-                if (Directory.Exists(dir))
-                    Directory.Delete(dir, true);
+            Directory.Delete(workDirectory, true);
             server.Dispose();
         }
 
@@ -55,6 +52,7 @@ namespace Dialogs.Tests
         {
             LogViewer.LogEvent("**Device connected**");
             Exception ex = Thrown();
+            long bootSecs = (uint)Environment.TickCount / 1000;
 
             var dialog = new CrashReporter(ex);
 
@@ -65,6 +63,11 @@ namespace Dialogs.Tests
             Assert.Equal("disk gone", Row(dialog, "lv_Exception", "Message #1"));
             Assert.Equal(ex.StackTrace, Find<TextBox>(dialog, "textBoxStackTrace").Text);
             Assert.Contains("**Device connected**", Find<TextBox>(dialog, "textBoxEventLog").Text);
+            // Uptimes are given in whole units, none rounded up.
+            var up = Regex.Match(Row(dialog, "lv_General", "System Uptime"), @"^(\d+) Days (\d+) Hours (\d+) Mins (\d+) Secs$").Groups.Cast<Group>().Skip(1).Select(g => long.Parse(g.Value)).ToArray();
+            Assert.InRange(((up[0] * 24 + up[1]) * 60 + up[2]) * 60 + up[3], bootSecs, (uint)Environment.TickCount / 1000);
+            var cpu = Regex.Match(Row(dialog, "lv_General", "Program Uptime"), @"^(\d+) hours (\d+) mins (\d+) secs$").Groups.Cast<Group>().Skip(1).Select(g => long.Parse(g.Value)).ToArray();
+            Assert.True(cpu[1] < 60 && cpu[2] < 60 && (cpu[0] * 60 + cpu[1]) * 60 + cpu[2] <= System.Diagnostics.Process.GetCurrentProcess().TotalProcessorTime.TotalSeconds);
         }
 
         [Fact]
@@ -82,7 +85,8 @@ namespace Dialogs.Tests
             Assert.StartsWith("multipart/form-data; boundary=", server.PostContentType);
             Assert.Contains("name=\"applicationName\";\r\n\r\nTorriVo", post);
             string file = Regex.Match(post, "name=\"crashLog\"; filename=\"([^\"]+)\"").Groups[1].Value;
-            Assert.Matches(@"Errors\\\d{4}_\d\d_\d\d_\d{6}\.txt$", file);
+            Assert.Matches(@"^\d{4}_\d\d_\d\d_\d{6}\.txt$", Path.GetFileName(file));
+            Assert.Equal(Path.Combine(workDirectory, "Errors"), Path.GetDirectoryName(file));
             string log = File.ReadAllText(file);
             Assert.StartsWith("User's name: Ann", log);
             Assert.Contains("Message #1: disk gone", log);
@@ -111,7 +115,7 @@ namespace Dialogs.Tests
             Assert.Equal(DialogResult.Cancel, dialog.ShowDialog());
 
             Assert.Empty(server.Posts);
-            Assert.False(Directory.Exists(workDirectory + "\\Errors") || Directory.Exists(Path.Combine(workDirectory, "Errors")));
+            Assert.False(Directory.Exists(Path.Combine(workDirectory, "Errors")));
         }
 
         [Fact]
