@@ -54,6 +54,7 @@ namespace BriviTor_WPF
             { 
                 // error message when link to new version is incorrect
                 MessageBox.Show(LocalizedResources.txtErrorDownloadingFileUpdate);
+                Close();
                 return false; 
             }
 
@@ -61,6 +62,7 @@ namespace BriviTor_WPF
             if (newVersionFile == null) 
             {
                 MessageBox.Show(LocalizedResources.txtErrorExtractingUpdate); 
+                Close();
                 return false; 
             }
 

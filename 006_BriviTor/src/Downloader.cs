@@ -25,6 +25,7 @@ namespace BriviTor {
             if (downloadedFile == null)
             {
                 MessageBox.Show(LocalizedResources.txtErrorDownloadingFileUpdate);
+                Close();
                 return false;
             }
 
@@ -32,6 +33,7 @@ namespace BriviTor {
             if (newVersionFile == null)
             {
                 MessageBox.Show(LocalizedResources.txtErrorExtractingUpdate);
+                Close();
                 return false;
             }
 

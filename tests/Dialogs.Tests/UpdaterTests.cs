@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
 using BriviTor;
@@ -177,6 +178,7 @@ namespace Dialogs.Tests
             Assert.Contains("404", messages[0]);
             Assert.Equal("Failed downloading update file.Check internet connection!", messages[1]);
             Assert.False(updater.shouldCloseProgram);
+            Assert.DoesNotContain(Application.OpenForms.Cast<Form>(), form => form is Downloader);
         }
     }
 }
