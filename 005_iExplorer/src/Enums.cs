@@ -54,8 +54,10 @@ namespace iExplorer
 
     public enum IEOverViewButtonType
     {
-        Root, MediaFolder, Apps, Documents, AwesomeFilesDocs, Bookmarks, MountDevice, Music, AutoTransfer, PhotosAndVideo,
-        Backups, BackupExplorer, Contacts, Messages, Calendar, CallHistory, Notes, Safari, Voicemail, VoiceMemos
+        // The overview's button manager lists the types from Music up to 18 (its tabs by category): Music comes
+        // first, the 19 buttons it shows follow, BackupExplorer (no button there) last.
+        Music, AutoTransfer, PhotosAndVideo, VoiceMemos, Messages, Voicemail, Contacts, CallHistory, Notes, Safari, Calendar,
+        AwesomeFilesDocs, Documents, MediaFolder, Apps, Backups, MountDevice, Root, Bookmarks, BackupExplorer
     }
 
     /// <summary>

@@ -166,8 +166,9 @@ namespace iExplorer
 					//add to view hierarchy
 					this.grid_buttonArea.Children.Add(dobi);
 
-					//register in namescope
-					this.RegisterName(dobi.Name, dobi);
+					//register in namescope (once: the timer after each tab switch lays out buttons already registered)
+					if(this.FindName(dobi.Name) == null)
+						this.RegisterName(dobi.Name, dobi);
 
 					//update margin
 					double marginTemp = (btnMargin + btnWidth) * col;

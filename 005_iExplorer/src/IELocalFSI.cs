@@ -99,6 +99,7 @@ namespace iExplorer
 		#region UI Visuals
 
 		public override string FullPath => FullLocalPath;
+		public override string LocalPath => FullLocalPath;
 
 		public override DateTime? DateModified
 		{

@@ -47,7 +47,9 @@ namespace iExplorer.Controls
 
             try
             {
-                treeViewNavbar.ItemsSource = IERootFSI.SharedInstance.Children;
+                // The root replaces its Children with each device added or removed: the tree follows
+                // its NavbarChildren (a device connected after start was never listed).
+                treeViewNavbar.SetBinding(ItemsControl.ItemsSourceProperty, new System.Windows.Data.Binding(nameof(IERootFSI.NavbarChildren)) { Source = IERootFSI.SharedInstance });
                 this.ContextMenu = IEContextMenuManager.SharedFSIContextMenu;
                 if (IELocalRootFSI.SharedInstance != null)
                 {

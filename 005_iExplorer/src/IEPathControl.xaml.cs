@@ -28,6 +28,8 @@ namespace iExplorer
         public IEPathControl()
         {
             InitializeComponent();
+            // The root crumb lists the root's items (devices, backups, this computer) as the navbar does.
+            bar.RootItem.SetBinding(ItemsControl.ItemsSourceProperty, new System.Windows.Data.Binding(nameof(IERootFSI.NavbarChildren)) { Source = IERootFSI.SharedInstance });
 
             lock (IEPathControl._allInstances)
             {
@@ -54,7 +56,7 @@ namespace iExplorer
 
         /// <summary>
         /// The root crumb's trace value is checked, and it is left empty here because its children
-        /// are added by AddLocalRootFSI and AddRootItemWithDevice.
+        /// are the root's navbar items, bound in the constructor.
         /// </summary>
         private static void PopulateFolders(BreadcrumbItem item)
         {
