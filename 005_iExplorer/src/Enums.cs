@@ -19,9 +19,11 @@ namespace iExplorer
     public enum IETransferActionType { Nothing, Copy, Move, MakeAlias, CreateBookmark }
 
     /// <summary>
-    /// The small status icon drawn over an item while its contents load.
+    /// Where an item's own picture (thumbnail, album art, app icon) stands. Its first state is named
+    /// Unknown, Default, NotChecked or NotLoaded by the different callers (the thumbnail queue, the
+    /// converters, DisplayImage): one value, so each of them queues a new item's thumbnail.
     /// </summary>
-    public enum IESpecialIconStatus { Default, Unknown, NotChecked, NotLoaded, Loading, Loaded, NotAvailable, Error }
+    public enum IESpecialIconStatus { Unknown, Default = Unknown, NotChecked = Unknown, NotLoaded = Unknown, Loading, Loaded, NotAvailable, Error }
 
     /// <summary>
     /// An item is a file until it is made a folder (the leaf items' constructor sets neither).

@@ -220,7 +220,10 @@ namespace iExplorer
 				&& _currentFSI.FileLength > 0)
 			{
 				String filePath = _currentFSI.CachedFilePath;
-				this.PreviewFSI(_currentFSI);
+				// A file that could not be cached is not previewed again (each try started this
+				// thread anew, without end).
+				if (filePath != null)
+					this.PreviewFSI(_currentFSI);
 			}
 		}
 
