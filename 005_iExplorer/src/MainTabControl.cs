@@ -19,10 +19,12 @@ namespace iExplorer
 		{
 			SharedInstance = this;
 			Snackbar1.MessageQueue = new SnackbarMessageQueue();
-			// The centre area and path follow the active item (set from any thread).
+			// The centre area, path and navbar follow the active item (set from any thread; the
+			// navbar kept its old selection, so clicking that item again did nothing).
 			FileSystemItem.ActiveFSIChanged += (s, e) => Dispatcher.BeginInvoke(new Action(() =>
 			{
 				updateCenterContentAreaWithFSI(s as FileSystemItem);
+				navbarControl.SelectFSI(s as FileSystemItem);
 				OnPropertyChanged(nameof(ActiveFSI));
 			}));
 			tb_Search.TextChanged += (s, e) => OnPropertyChanged(nameof(SearchBoxText));
