@@ -122,6 +122,10 @@ namespace iExplorer
 
         private void FileSystemItem_ActiveFSIChildrenChanged1(object sender, EventArgs e)
         {
+            // The load that parses the database ends here: the lists read from it are read again.
+            OnPropertyChanged(nameof(CallHistoryGroups));
+            OnPropertyChanged(nameof(AllCalls));
+            OnPropertyChanged(nameof(ExportAllText));
             OnPropertyChanged(nameof(SelectedCallHistoryIsEmpty));
             OnPropertyChanged(nameof(NoCallHistoryAvailable));
         }

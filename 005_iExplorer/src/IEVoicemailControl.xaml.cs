@@ -129,6 +129,7 @@ namespace iExplorer
         private void FileSystemItem_ActiveFSIChildrenChanged1(object sender, EventArgs e)
         {
             OnPropertyChanged(nameof(Voicemails));
+            OnPropertyChanged(nameof(miExportAllText));
             OnPropertyChanged(nameof(CountAndDurationString));
             OnPropertyChanged(nameof(NoVoicemailFound));
         }

@@ -57,6 +57,8 @@ namespace iExplorer
             string pathRec = _parentDDM.DeviceRootFSI.DisplayPath.UriCombine("Media", "Recordings", "Recordings.db");
 
             FileSystemItem fsiRecordingsDB = FileSystemItem.FileSystemItemWithDisplayPath(pathRec);
+            // A device without the database (iOS 7 and below) has only the manifest's memos.
+            if (fsiRecordingsDB == null) return voiceMemoList;
             fsiRecordingsDB?.CacheFile().Wait();
 
             string localFilePath = fsiRecordingsDB?.CachedFilePath;
@@ -85,8 +87,8 @@ namespace iExplorer
 
             string recordingsDBPath = fsiRecordingsDB?.CachedFilePath ?? "";
 
-            // A missing database throws, and the exception passes out of GetVoiceMemos, so the
-            // manifest results are lost too.
+            // A database on the device that couldn't be copied here throws, and the exception
+            // passes out of GetVoiceMemos, so the manifest results are lost too.
             if (!File.Exists(recordingsDBPath))
                 throw new System.Exception("Error loading voice memo database - local path = " + recordingsDBPath);
 

@@ -126,6 +126,7 @@ namespace iExplorer
 		void FileSystemItem_ActiveFSIChildrenChanged1(object sender, EventArgs e)
 		{
 			OnPropertyChanged(nameof(VoiceMemos));
+			OnPropertyChanged(nameof(miExportAllText));
 			OnPropertyChanged(nameof(CountAndDurationString));
 			OnPropertyChanged(nameof(NoVoiceMemosFound));
 		}
