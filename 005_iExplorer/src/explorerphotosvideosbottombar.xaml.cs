@@ -73,35 +73,34 @@ namespace iExplorer
                 return;
             }
 
-            List<IEFSIPhotoAlbum> albums = new List<IEFSIPhotoAlbum>();
-            List<IEFSIPhoto> loosePhotos = new List<IEFSIPhoto>();
+            List<IEFileSystemItem> albums = new List<IEFileSystemItem>();
+            List<IEFileSystemItem> loosePhotos = new List<IEFileSystemItem>();
 
-            // At the root, Children holds the photos and NavbarChildren holds the albums. Any
-            // other item is an album whose parent is the root. A child of a different type makes
-            // the cast throw.
+            // At the root, Children holds the photos and NavbarChildren holds the folders
+            // (categories, albums). Any other item is an album somewhere under the root.
             if (_isRoot == true) //get all of the children, albums or just loose photos
             {
                 foreach (IEFileSystemItem fsi in _currentFSI.Children)
-                    loosePhotos.Add((IEFSIPhoto)fsi);
+                    loosePhotos.Add(fsi);
                 foreach (IEFileSystemItem album in _currentFSI.NavbarChildren)
-                    albums.Add((IEFSIPhotoAlbum)album);
+                    albums.Add(album);
             }
             else //get all of the children of the root | albums/photos
             {
-                foreach (IEFileSystemItem fsi in _currentFSI.ParentNode.Children)
-                    loosePhotos.Add((IEFSIPhoto)fsi);
-                foreach (IEFileSystemItem album in _currentFSI.ParentNode.NavbarChildren)
-                    albums.Add((IEFSIPhotoAlbum)album);
+                foreach (IEFileSystemItem fsi in _currentFSI.NearestAncestorOfType(FSItemType.PhotosRoot).Children)
+                    loosePhotos.Add(fsi);
+                foreach (IEFileSystemItem album in _currentFSI.NearestAncestorOfType(FSItemType.PhotosRoot).NavbarChildren)
+                    albums.Add(album);
             }
 
-            // Photos that belong to an album are dropped here so each one is exported once, into
-            // its album folder.
+            // Photos that belong to an album, and the root's folders (also among its children),
+            // are dropped here so each one is exported once, into its album folder.
             for (int i = 0; i < loosePhotos.Count; i++) //filter our photos that are in albums
             {
-                IEFSIPhoto photo = loosePhotos[i];
-                foreach (IEFSIPhotoAlbum album in albums)
+                IEFileSystemItem photo = loosePhotos[i];
+                foreach (IEFileSystemItem album in albums)
                 {
-                    if (album.Children.Contains(photo))
+                    if (album == photo || album.Children.Contains(photo))
                     {
                         loosePhotos.RemoveAt(i);
                         // RemoveAt shifts the next photo into index i, so i is stepped back to
@@ -193,7 +192,7 @@ namespace iExplorer
         /// <summary>
         /// Copies a list of albums to a folder that the user is prompted to browse for.
         /// </summary>
-        private void CopyAlbums(List<IEFSIPhotoAlbum> albums, List<IEFSIPhoto> loosePhotos)
+        private void CopyAlbums(List<IEFileSystemItem> albums, List<IEFileSystemItem> loosePhotos)
         {
             Forms.FolderBrowserDialog saveDialog = new Forms.FolderBrowserDialog();
 
@@ -212,7 +211,7 @@ namespace iExplorer
                 string cleansedFileName;
                 string newSavePath;
 
-                foreach (IEFSIPhotoAlbum album in albums)
+                foreach (IEFileSystemItem album in albums)
                 {
                     // Album names can contain characters that are not allowed in paths, so the
                     // name is converted before it is used as a folder name.
@@ -221,8 +220,15 @@ namespace iExplorer
                     // Items are exported into the path this returns, not the one built above.
                     newSavePath = MPUtilities.CreateAndIncrementFolder(newSavePath);
 
-                    foreach (IEFileSystemItem item in album.Children)
-                        item.Action_ExportToDestination(newSavePath);
+                    // A folder not opened yet is listed first, off the UI thread (its load's navbar
+                    // refresh waits on that thread); its children were empty, so nothing was exported.
+                    var albumSavePath = newSavePath;
+                    System.Threading.Tasks.Task.Run(() =>
+                    {
+                        album.LoadChildrenTask?.StartAndWait(false);
+                        foreach (IEFileSystemItem item in album.Children)
+                            item.Action_ExportToDestination(albumSavePath);
+                    });
                 }
 
                 // Loose photos go into the base folder, beside the album folders.
@@ -243,8 +249,7 @@ namespace iExplorer
             // If children are not loaded yet, the count stays 0 and the label is left blank.
             if (this._currentFSI._childrenAreLoaded == IEFSIChildrenLoadingStatus.Loaded)
             {
-                // Every non-root item is treated as an album, and the cast throws for any other
-                // type.
+                // Every non-root item is treated as an album (the older or the newer album item).
                 if ((bool)this._isRoot)
                 {
                     IEFSIPhotosRoot root = (IEFSIPhotosRoot)this._currentFSI;
@@ -253,9 +258,9 @@ namespace iExplorer
                 }
                 else //is album | no other options right now
                 {
-                    IEFSIPhotoAlbum album = (IEFSIPhotoAlbum)this._currentFSI;
+                    IEFileSystemItem album = this._currentFSI;
                     itemCount = album.Children.Count;
-                    totalSizes = album.AggregateFileSize;
+                    totalSizes = (ulong)(album.AggregateFileSize?.Bytes ?? 0);
                 }
             }
             
