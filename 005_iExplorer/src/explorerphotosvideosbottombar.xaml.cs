@@ -221,7 +221,7 @@ namespace iExplorer
                     newSavePath = MPUtilities.CreateAndIncrementFolder(newSavePath);
 
                     // A folder not opened yet is listed first, off the UI thread (its load's navbar
-                    // refresh waits on that thread); its children were empty, so nothing was exported.
+                    // refresh waits on that thread), so its items are exported too.
                     var albumSavePath = newSavePath;
                     System.Threading.Tasks.Task.Run(() =>
                     {

@@ -157,9 +157,10 @@ namespace iExplorer
         /// </summary>
         public static object ValueForColumn(this SQLiteDataReader reader, int index, Type type)
         {
-            // A date column holds seconds since 2001 (declared TIMESTAMP, which the reader can't take as a date).
+            // A date column holds seconds since 2001 (declared TIMESTAMP, which the reader can't take as a date),
+            // read as a local time, as the other readers' dates are (moment days and years follow it).
             if ((Nullable.GetUnderlyingType(type) ?? type) == typeof(DateTime))
-                return reader.IsDBNull(index) ? null : (object)Utilities.MPUtilities.ConvertSecondsFrom2001ToDateTime(reader.GetDouble(index));
+                return reader.IsDBNull(index) ? null : (object)Utilities.MPUtilities.ConvertSecondsFrom2001ToDateTime(reader.GetDouble(index)).ToLocalTime();
             var value = reader.GetValue(index);
             if (value == null || value is DBNull) return null;
             var target = Nullable.GetUnderlyingType(type) ?? type;
