@@ -185,11 +185,13 @@ namespace iExplorer
                 {
                     if (realVal.FSIType == FSItemType.Photo)
                     {
+                        // The library's newer photo items (AssetFSI) are no IEFSIPhoto: their picture is
+                        // the thumbnail file's, read below from SpecialImage or SpecialIconPath.
                         var tempPhotoVal = realVal as IEFSIPhoto;
                         // This branch runs whenever the status is Loaded, re-encoding the GDI
                         // bitmap to PNG even if SpecialImage is already set. OnLoad decodes the
                         // whole stream during EndInit.
-                        if (!tempPhotoVal.IsIOS5Photo && tempPhotoVal._bitmapThumbnail != null)
+                        if (tempPhotoVal?.IsIOS5Photo == false && tempPhotoVal._bitmapThumbnail != null)
                         {
                             System.IO.MemoryStream ms = new System.IO.MemoryStream();
                             tempPhotoVal._bitmapThumbnail.Save(ms, System.Drawing.Imaging.ImageFormat.Png);
