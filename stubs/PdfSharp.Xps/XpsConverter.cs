@@ -1,7 +1,8 @@
 // Stand-in for PDFsharp's XPS converter (PdfSharp.Xps, not served here): turns the pages of an
 // XPS document (the zip package WPF writes) into a PDF with PDFsharp. It draws what the program's
 // pages hold: the text runs (Glyphs), the images (ImageBrush fills) and solid rectangles, placed
-// by their Canvas offsets; other vector shapes are drawn as their bounding boxes.
+// by the RenderTransform of each element and its Canvases; other vector shapes are drawn as their
+// bounding boxes (outlined where they have a Stroke).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -34,7 +35,10 @@ namespace PdfSharp.Xps
                     pdfPage.Width = XUnit.FromPoint(Number(page, "Width", 816) * 0.75);
                     pdfPage.Height = XUnit.FromPoint(Number(page, "Height", 1056) * 0.75);
                     using (var gfx = XGraphics.FromPdfPage(pdfPage))
-                        DrawChildren(gfx, zip, pagePart, page, 0, 0);
+                    {
+                        gfx.ScaleTransform(0.75); // XPS units are 1/96 inch, PDF points 1/72
+                        DrawChildren(gfx, zip, pagePart, page);
+                    }
                 }
                 if (pdf.PageCount == 0) pdf.AddPage();
                 pdf.Save(pdfFilename);
@@ -59,39 +63,46 @@ namespace PdfSharp.Xps
                 .Select(e => Resolve(document, (string)e.Attribute("Source"))).ToList();
         }
 
-        static void DrawChildren(XGraphics gfx, ZipArchive zip, string part, XElement parent, double dx, double dy)
+        /// <summary>
+        /// Draws each Canvas, Glyphs and Path under parent in the space of its own RenderTransform
+        /// (an attribute or a MatrixTransform property element), inside its parents' transforms.
+        /// </summary>
+        static void DrawChildren(XGraphics gfx, ZipArchive zip, string part, XElement parent)
         {
             foreach (var e in parent.Elements())
             {
+                gfx.Save();
+                gfx.MultiplyTransform(Matrix(e, "RenderTransform"));
                 switch (e.Name.LocalName)
                 {
                     case "Canvas":
-                        var offset = Offset((string)e.Attribute("RenderTransform"));
-                        DrawChildren(gfx, zip, part, e, dx + offset.X, dy + offset.Y);
+                        DrawChildren(gfx, zip, part, e);
                         break;
                     case "Glyphs":
                         var text = (string)e.Attribute("UnicodeString");
                         if (string.IsNullOrEmpty(text)) break;
                         if (text.StartsWith("{}")) text = text.Substring(2);
-                        var size = Math.Max(1, Number(e, "FontRenderingEmSize", 12) * 0.75);
-                        var style = ((string)e.Attribute("StyleSimulations") ?? "").Contains("Bold") ? XFontStyle.Bold : XFontStyle.Regular;
-                        gfx.DrawString(text, new XFont("Arial", size, style), new XSolidBrush(Color((string)e.Attribute("Fill"))),
-                            new XPoint((dx + Number(e, "OriginX", 0)) * 0.75, (dy + Number(e, "OriginY", 0)) * 0.75), XStringFormats.BaseLineLeft);
+                        var size = Math.Max(1, Number(e, "FontRenderingEmSize", 12));
+                        var simulations = (string)e.Attribute("StyleSimulations") ?? "";
+                        var style = (simulations.Contains("Bold") ? XFontStyle.Bold : XFontStyle.Regular) | (simulations.Contains("Italic") ? XFontStyle.Italic : XFontStyle.Regular);
+                        gfx.DrawString(text, new XFont("Arial", size, style), new XSolidBrush(Color(Brush(e, "Fill"))),
+                            new XPoint(Number(e, "OriginX", 0), Number(e, "OriginY", 0)), XStringFormats.BaseLineLeft);
                         break;
                     case "Path":
-                        DrawPath(gfx, zip, part, e, dx, dy);
+                        DrawPath(gfx, zip, part, e);
                         break;
                 }
+                gfx.Restore();
             }
         }
 
-        static void DrawPath(XGraphics gfx, ZipArchive zip, string part, XElement path, double dx, double dy)
+        static void DrawPath(XGraphics gfx, ZipArchive zip, string part, XElement path)
         {
-            var points = Points((string)path.Attribute("Data"));
-            var image = path.Descendants().FirstOrDefault(x => x.Name.LocalName == "ImageBrush");
-            if (image != null)
+            var points = Points((string)path.Attribute("Data") ?? (string)Property(path, "Data")?.Attribute("Figures"));
+            var image = Property(path, "Fill");
+            if (image?.Name.LocalName == "ImageBrush")
             {
-                var viewport = ((string)image.Attribute("Viewport") ?? "").Split(',').Select(v => double.Parse(v, CultureInfo.InvariantCulture)).ToArray();
+                var viewport = ((string)image.Attribute("Viewport") ?? "").Split(new[] { ',', ' ' }, StringSplitOptions.RemoveEmptyEntries).Select(v => double.Parse(v, CultureInfo.InvariantCulture)).ToArray();
                 var source = Resolve(part, (string)image.Attribute("ImageSource"));
                 if (!ImageCache.TryGetValue(source, out var bytes))
                 {
@@ -101,15 +112,39 @@ namespace PdfSharp.Xps
                         ImageCache[source] = bytes = ms.ToArray();
                     }
                 }
+                if (points.Count > 0) gfx.IntersectClip(Bounds(points)); // the image fills the path's area only
+                gfx.MultiplyTransform(Matrix(image, "Transform"));
                 if (viewport.Length == 4)
                     using (var img = XImage.FromStream(new MemoryStream(bytes)))
-                        gfx.DrawImage(img, (dx + viewport[0]) * 0.75, (dy + viewport[1]) * 0.75, viewport[2] * 0.75, viewport[3] * 0.75);
+                        gfx.DrawImage(img, viewport[0], viewport[1], viewport[2], viewport[3]);
                 return;
             }
-            var fill = (string)path.Attribute("Fill");
-            if (fill == null || points.Count == 0) return;
-            double x0 = points.Min(p => p.X), y0 = points.Min(p => p.Y), x1 = points.Max(p => p.X), y1 = points.Max(p => p.Y);
-            gfx.DrawRectangle(new XSolidBrush(Color(fill)), (dx + x0) * 0.75, (dy + y0) * 0.75, (x1 - x0) * 0.75, (y1 - y0) * 0.75);
+            if (points.Count == 0) return;
+            var fill = Brush(path, "Fill");
+            if (fill != null) gfx.DrawRectangle(new XSolidBrush(Color(fill)), Bounds(points));
+            var stroke = Brush(path, "Stroke");
+            if (stroke != null) gfx.DrawRectangle(new XPen(Color(stroke), Number(path, "StrokeThickness", 1)), Bounds(points));
+        }
+
+        static XRect Bounds(List<XPoint> points)
+        {
+            double x0 = points.Min(p => p.X), y0 = points.Min(p => p.Y);
+            return new XRect(x0, y0, points.Max(p => p.X) - x0, points.Max(p => p.Y) - y0);
+        }
+
+        /// <summary>
+        /// The property element "Parent.name" of an element (e.g. &lt;Path.Fill&gt;), if it has one.
+        /// </summary>
+        static XElement Property(XElement e, string name)
+            => e.Elements().FirstOrDefault(x => x.Name.LocalName == e.Name.LocalName + "." + name)?.Elements().FirstOrDefault();
+
+        /// <summary>
+        /// A brush's colour, given as an attribute ("#FF000000") or as a SolidColorBrush property element.
+        /// </summary>
+        static string Brush(XElement e, string name)
+        {
+            var brush = Property(e, name);
+            return (string)e.Attribute(name) ?? (brush?.Name.LocalName == "SolidColorBrush" ? (string)brush.Attribute("Color") : null);
         }
 
         /// <summary>
@@ -124,12 +159,15 @@ namespace PdfSharp.Xps
             return points;
         }
 
-        static XPoint Offset(string matrix)
+        /// <summary>
+        /// An element's transform ("m11,m12,m21,m22,offsetX,offsetY" as an attribute or a
+        /// MatrixTransform property element); identity when it has none.
+        /// </summary>
+        static XMatrix Matrix(XElement e, string name)
         {
-            var m = (matrix ?? "").Split(',');
-            return m.Length == 6
-                ? new XPoint(double.Parse(m[4], CultureInfo.InvariantCulture), double.Parse(m[5], CultureInfo.InvariantCulture))
-                : new XPoint(0, 0);
+            var m = ((string)e.Attribute(name) ?? (string)Property(e, name)?.Attribute("Matrix") ?? "")
+                .Split(new[] { ',', ' ' }, StringSplitOptions.RemoveEmptyEntries).Select(v => double.Parse(v, CultureInfo.InvariantCulture)).ToArray();
+            return m.Length == 6 ? new XMatrix(m[0], m[1], m[2], m[3], m[4], m[5]) : XMatrix.Identity;
         }
 
         static XColor Color(string value)

@@ -66,7 +66,8 @@ namespace iExplorer.Main_Window.Special_Views.Backup.SMS {
 				// enumerator moves past it.
 				if (overflow) {
 					// The message is too tall for the page (even if empty), so we break it up into smaller pieces
-					OverflowPages = SplitLongMessage(mp);
+					// Split from the chat's own part, so each piece's original is found in the export's list (its progress)
+					OverflowPages = SplitLongMessage(MessagePartsEnumerator.Current);
 					if (!MessagePartsEnumerator.MoveNext())
 						NoMoreMessageParts = true;
 
