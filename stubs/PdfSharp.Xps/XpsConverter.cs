@@ -9,6 +9,7 @@ using System.Globalization;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
+using System.Text.RegularExpressions;
 using System.Xml.Linq;
 using PdfSharp.Drawing;
 using PdfSharp.Pdf;
@@ -148,14 +149,41 @@ namespace PdfSharp.Xps
         }
 
         /// <summary>
-        /// The coordinates of a path's data ("M 0,0 L 10,0 …"), letters dropped.
+        /// The end and control points of a path's data ("F1 M 0,0 L 10,0 H 20 V 5 C … A … z"), each
+        /// command read with its own number of values (a lower-case one relative to the current point),
+        /// the fill rule ("F0"/"F1") dropped; their bounds hold the shape.
         /// </summary>
         static List<XPoint> Points(string data)
         {
-            var numbers = (data ?? "").Split(new[] { ' ', ',', 'M', 'L', 'H', 'V', 'C', 'Q', 'A', 'Z', 'z', 'F', 'm', 'l' }, StringSplitOptions.RemoveEmptyEntries)
-                .Select(s => double.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, out var v) ? v : double.NaN).Where(v => !double.IsNaN(v)).ToList();
             var points = new List<XPoint>();
-            for (var i = 0; i + 1 < numbers.Count; i += 2) points.Add(new XPoint(numbers[i], numbers[i + 1]));
+            var arity = new Dictionary<char, int> { ['M'] = 2, ['L'] = 2, ['T'] = 2, ['H'] = 1, ['V'] = 1, ['C'] = 6, ['Q'] = 4, ['S'] = 4, ['A'] = 7 };
+            XPoint current = new XPoint(0, 0), start = current;
+            var command = 'M';
+            var args = new List<double>();
+            foreach (Match token in Regex.Matches(Regex.Replace(data ?? "", @"^\s*F\s*[01]", ""), @"[A-Za-z]|[-+]?(\d+\.?\d*|\.\d+)([eE][-+]?\d+)?"))
+            {
+                if (char.IsLetter(token.Value[0]))
+                {
+                    command = token.Value[0];
+                    if (char.ToUpper(command) == 'Z') current = start;
+                    args.Clear();
+                    continue;
+                }
+                args.Add(double.Parse(token.Value, NumberStyles.Float, CultureInfo.InvariantCulture));
+                var upper = char.ToUpper(command);
+                if (!arity.TryGetValue(upper, out var n) || args.Count < n) continue;
+                var origin = command == upper ? new XPoint(0, 0) : current;
+                if (upper == 'H') current = new XPoint(origin.X + args[0], current.Y);
+                else if (upper == 'V') current = new XPoint(current.X, origin.Y + args[0]);
+                else
+                {
+                    for (var i = upper == 'A' ? 5 : 0; i + 1 < n; i += 2) points.Add(new XPoint(origin.X + args[i], origin.Y + args[i + 1]));
+                    current = points[points.Count - 1];
+                }
+                if (upper == 'M') start = current;
+                points.Add(current);
+                args.Clear();
+            }
             return points;
         }
 
