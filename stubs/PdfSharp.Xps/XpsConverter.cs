@@ -1,8 +1,9 @@
 // Stand-in for PDFsharp's XPS converter (PdfSharp.Xps, not served here): turns the pages of an
 // XPS document (the zip package WPF writes) into a PDF with PDFsharp. It draws what the program's
-// pages hold: the text runs (Glyphs), the images (ImageBrush fills) and solid rectangles, placed
-// by the RenderTransform of each element and its Canvases; other vector shapes are drawn as their
-// bounding boxes (outlined where they have a Stroke).
+// pages hold: the text runs (Glyphs, in Arial, bold or italic as their embedded font is), the
+// images (ImageBrush fills) and solid rectangles, placed by the RenderTransform of each element
+// and its Canvases; other vector shapes are drawn as their bounding boxes (outlined where they
+// have a Stroke).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -19,6 +20,7 @@ namespace PdfSharp.Xps
     public static class XpsConverter
     {
         static readonly Dictionary<string, byte[]> ImageCache = new Dictionary<string, byte[]>();
+        static readonly Dictionary<string, XFontStyle> FontStyleCache = new Dictionary<string, XFontStyle>();
 
         /// <summary>
         /// Writes page by page the document at docIndex of the XPS file to a PDF file.
@@ -46,7 +48,11 @@ namespace PdfSharp.Xps
             }
         }
 
-        public static void ClearImageCache() => ImageCache.Clear();
+        public static void ClearImageCache()
+        {
+            ImageCache.Clear();
+            FontStyleCache.Clear();
+        }
 
         /// <summary>
         /// The page parts of one document, in order: sequence (.fdseq) → document (.fdoc) → pages.
@@ -85,7 +91,8 @@ namespace PdfSharp.Xps
                         if (text.StartsWith("{}")) text = text.Substring(2);
                         var size = Math.Max(1, Number(e, "FontRenderingEmSize", 12));
                         var simulations = (string)e.Attribute("StyleSimulations") ?? "";
-                        var style = (simulations.Contains("Bold") ? XFontStyle.Bold : XFontStyle.Regular) | (simulations.Contains("Italic") ? XFontStyle.Italic : XFontStyle.Regular);
+                        var style = FontStyle(zip, part, (string)e.Attribute("FontUri"))
+                            | (simulations.Contains("Bold") ? XFontStyle.Bold : XFontStyle.Regular) | (simulations.Contains("Italic") ? XFontStyle.Italic : XFontStyle.Regular);
                         gfx.DrawString(text, new XFont("Arial", size, style), new XSolidBrush(Color(Brush(e, "Fill"))),
                             new XPoint(Number(e, "OriginX", 0), Number(e, "OriginY", 0)), XStringFormats.BaseLineLeft);
                         break;
@@ -125,6 +132,35 @@ namespace PdfSharp.Xps
             if (fill != null) gfx.DrawRectangle(new XSolidBrush(Color(fill)), Bounds(points));
             var stroke = Brush(path, "Stroke");
             if (stroke != null) gfx.DrawRectangle(new XPen(Color(stroke), Number(path, "StrokeThickness", 1)), Bounds(points));
+        }
+
+        /// <summary>
+        /// Bold and italic as the run's embedded font gives them (its 'head' table's macStyle; WPF
+        /// writes a bold or italic face as its own font, simulating neither). An obfuscated font
+        /// (.odttf) has its first 32 bytes XORed with the GUID of its part name, as the XPS spec says.
+        /// </summary>
+        static XFontStyle FontStyle(ZipArchive zip, string part, string fontUri)
+        {
+            if (string.IsNullOrEmpty(fontUri)) return XFontStyle.Regular;
+            var source = Resolve(part, fontUri.Split('#')[0]);
+            if (FontStyleCache.TryGetValue(source, out var style)) return style;
+            byte[] font;
+            using (var ms = new MemoryStream())
+            {
+                Entry(zip, source).Open().CopyTo(ms);
+                font = ms.ToArray();
+            }
+            var guid = Path.GetFileNameWithoutExtension(source).Trim('{', '}').Replace("-", "");
+            if (source.EndsWith(".odttf", StringComparison.OrdinalIgnoreCase) && guid.Length == 32 && font.Length >= 32)
+                for (var i = 0; i < 32; i++) font[i] ^= System.Convert.ToByte(guid.Substring((15 - i % 16) * 2, 2), 16);
+            style = XFontStyle.Regular;
+            for (var record = 12; record + 16 <= font.Length && record < 12 + 16 * (font[4] << 8 | font[5]); record += 16)
+            {
+                if (System.Text.Encoding.ASCII.GetString(font, record, 4) != "head") continue;
+                var offset = font[record + 8] << 24 | font[record + 9] << 16 | font[record + 10] << 8 | font[record + 11];
+                if (offset >= 0 && offset + 46 <= font.Length) style = (XFontStyle)(font[offset + 45] & 3); // macStyle: bit 0 bold, bit 1 italic
+            }
+            return FontStyleCache[source] = style;
         }
 
         static XRect Bounds(List<XPoint> points)
