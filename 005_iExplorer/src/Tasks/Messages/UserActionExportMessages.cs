@@ -477,7 +477,7 @@ namespace iExplorer.Tasks.Messages
             var paginator = new MessagesPaginator(messageParts);
             IEnumerable<MessagePart> msgPartsForPage = null;
             ProgressMax = messageParts.Count;
-            // The loop ends only when the paginator returns null. That last pass still creates a
+            // The loop ends when the paginator returns null (or fails). That last pass still creates a
             // "Writing page" child that does nothing.
             do
             {
@@ -485,7 +485,9 @@ namespace iExplorer.Tasks.Messages
 
                 // create xps and pdf pages on an STA thread
                 var task = StaTask.CreateNew(() => {
-                    // create xps pages
+                    // create xps pages (a page that fails to lay out ends the export with its error;
+                    // the last page kept would have been asked for again without end)
+                    msgPartsForPage = null;
                     msgPartsForPage = paginator.GetNextPage();
                     if (msgPartsForPage == null) return;
                     // IndexOf gives -1 if the page's first part is not found in the list.
