@@ -51,18 +51,13 @@ namespace iExplorer
 			=> titleBar.SelectedMessageParts = SelectedMessageParts;
 
 		/// <summary>
-		/// The menus name the formats in capitals ("TXT"), the exports read them in lower case
-		/// (the list's context menu exports the attachments).
+		/// The menus name the formats in capitals ("TXT"), the exports read them in lower case.
 		/// </summary>
 		static MessageExportType ExportType(object sender)
 			=> UserActionExportMessages.MessageExportTypeWithString(((sender as FrameworkElement)?.Tag as string)?.ToLowerInvariant());
 
 		public void mi_ExportSelectedMessages_Click(object sender, RoutedEventArgs e)
-		{
-			// The export names its file after the first part's chat: nothing selected, nothing to export.
-			if (SelectedMessageParts.Any())
-				UserActionExportMessages.ExportMessages(SelectedMessageParts, ExportType(sender));
-		}
+			=> UserActionExportMessages.ExportMessages(SelectedMessageParts, ExportType(sender));
 
 		public void mi_ExportChat_Click(object sender, RoutedEventArgs e)
 		{
