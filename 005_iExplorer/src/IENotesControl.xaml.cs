@@ -262,6 +262,13 @@ namespace iExplorer
 
         }
 
+        // The load that parses the notes database ends here: the folders read from it are read again.
+        protected override void FileSystemItem_ActiveFSIChildrenChanged(object sender, EventArgs e)
+        {
+            base.FileSystemItem_ActiveFSIChildrenChanged(sender, e);
+            OnPropertyChanged(nameof(Folders));
+        }
+
         public void ClearBindings()
         {
             BindingOperations.ClearAllBindings(fdsvNote);

@@ -364,8 +364,11 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
                 rc = rc + parseVCardProperty(_mv);
             }
 
-            if (_imageBytes != null)
-                rc = rc + "PHOTO;BASE64:" + Convert.ToBase64String(_imageBytes) + "\r\n";
+            // The newer reader keeps no image bytes on the person: its picture is read from the images database.
+            var imageBytes = _imageBytes;
+            try { imageBytes = imageBytes ?? _parentAddressBookDatabase?.ImageWithRecordID(ID, false); } catch (Exception) { }
+            if (imageBytes != null)
+                rc = rc + "PHOTO;BASE64:" + Convert.ToBase64String(imageBytes) + "\r\n";
 
             rc = rc + "END:VCARD\r\n";
 
