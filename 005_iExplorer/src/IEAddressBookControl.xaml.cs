@@ -234,10 +234,9 @@ namespace iExplorer {
 			if( AddressBookFSI?.AddressBookDatabase.Groups?.Count > 0 )
 				dgGroups.SelectedIndex = 0;
 
-			// Where is lazy and FilterText is read through this, so the filter uses the text
-			// current when the grid enumerates.
-			dgContacts.ItemsSource = AddressBookFSI?.AddressBookDatabase.Groups?.FirstOrDefault()?.Members.
-				Where( x => x.MatchesFilterText( FilterText ) );
+			// The grid's view is filtered: its ItemsSource stays bound to the selected group's members
+			// (set here, it replaced that binding, so picking a group no longer changed the contacts shown).
+			dgContacts.Items.Filter = x => ( x as ABPerson )?.MatchesFilterText( FilterText ) == true;
 		}
 
 		#endregion
