@@ -287,21 +287,26 @@ namespace IDeviceLibrary
 
         // MARK: --- Reads and writes ---
 
-        FileStream OpenLocal(string local, bool forWriting)
+        // The device's open reference to a file (FileRef*) is its own handle, apart from the one the reads and
+        // writes by path keep open: their positions are not shared.
+        const string FileRefKey = "\0ref:";
+
+        FileStream OpenLocal(string local, bool forWriting, string key = null)
         {
+            key = key ?? local;
             lock (openFiles)
             {
-                if (openFiles.TryGetValue(local, out FileStream stream))
+                if (openFiles.TryGetValue(key, out FileStream stream))
                 {
                     if (!forWriting || stream.CanWrite)
                         return stream;
                     stream.Dispose();
-                    openFiles.Remove(local);
+                    openFiles.Remove(key);
                 }
                 stream = forWriting
                     ? new FileStream(local, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite | FileShare.Delete)
                     : new FileStream(local, FileMode.Open, FileAccess.Read, FileShare.ReadWrite | FileShare.Delete);
-                openFiles[local] = stream;
+                openFiles[key] = stream;
                 return stream;
             }
         }
@@ -310,10 +315,13 @@ namespace IDeviceLibrary
         {
             lock (openFiles)
             {
-                if (openFiles.TryGetValue(local, out FileStream stream))
+                foreach (string key in new[] { local, FileRefKey + local })
                 {
-                    stream.Dispose();
-                    openFiles.Remove(local);
+                    if (openFiles.TryGetValue(key, out FileStream stream))
+                    {
+                        stream.Dispose();
+                        openFiles.Remove(key);
+                    }
                 }
             }
         }
@@ -346,14 +354,16 @@ namespace IDeviceLibrary
 
         internal int FileRefRead(string path, string service, byte[] buffer, int count)
         {
+            string local = LocalPath(path, service);
             lock (openFiles)
-                return OpenLocal(LocalPath(path, service), false).Read(buffer, 0, count);
+                return OpenLocal(local, false, FileRefKey + local).Read(buffer, 0, count);
         }
 
         internal void FileRefSeek(string path, string service, long offset)
         {
+            string local = LocalPath(path, service);
             lock (openFiles)
-                OpenLocal(LocalPath(path, service), false).Position = offset;
+                OpenLocal(local, false, FileRefKey + local).Position = offset;
         }
 
         /// <summary>The bytes of a file from offset on, at most count of them (fewer at its end).</summary>
