@@ -454,7 +454,12 @@ namespace iExplorer
             }
 
 
-            if (Device.CopyFromComputerToDevice(srcPath, destPath, Service))
+            bool copied;
+            // Cancelling stops the transfer in progress.
+            using (cancelToken.Register(CancelOperation))
+                copied = Device.CopyFromComputerToDevice(srcPath, destPath, Service);
+            cancelToken.ThrowIfCancellationRequested();
+            if (copied)
             {
 
 
@@ -474,6 +479,14 @@ namespace iExplorer
             IEFileSystemItem retVal = null;
 
             string destPath = MPUtilities.CombineDevicePath(FullPath, folderName);
+
+            // A folder of that name already listed is the one given (a folder copied onto one of the
+            // same name merges into it; a second item of the name was listed twice, on every refresh).
+            retVal = Children?.OfType<IEDevicePathFSI>().FirstOrDefault(x => x.IsDirectory && x.RelativePath == folderName);
+            if (retVal != null)
+            {
+                return retVal;
+            }
 
             if (Device.CreateDirectory(destPath, Service))
             {
@@ -784,12 +797,17 @@ namespace iExplorer
 
         /// <summary>
         /// Copies the file from the device to path in one device transfer; a failed copy throws.
+        /// Cancelling stops the transfer in progress.
         /// </summary>
         public override void CopyFileToPath(string path, CancellationToken cancelToken)
         {
             cancelToken.ThrowIfCancellationRequested();
-            if (!Device.CopyFromDeviceToComputer(FullPath, path, Service))
+            bool copied;
+            using (cancelToken.Register(CancelOperation))
+                copied = Device.CopyFromDeviceToComputer(FullPath, path, Service);
+            if (!copied)
             {
+                cancelToken.ThrowIfCancellationRequested();
                 throw new IOException("Could not copy " + FullPath + " from the device");
             }
         }
