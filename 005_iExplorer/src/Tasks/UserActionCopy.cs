@@ -403,6 +403,10 @@ namespace iExplorer.Tasks
             // any failure faults the main task itself.
             if (SrcFSI?.IsDirectory == false)
             {
+                // A file of the name already there is asked about as in a folder's copy (Add Files:
+                // the target gave nothing back, so nothing was copied and the transfer said complete).
+                if (FileExistsAction == FileExistsBehavior.abort && TargetParentFSI.ContainsChildNamed(TargetFilename ?? SrcFSI.FileNameForDragging))
+                    ShowFileExistsPrompt(SrcFSI);
                 var ffsiOrFile = this.TargetParentFSI.CopyFileNodeIntoChildren(
                     this.SrcFSI,
                     IETransferActionType.Copy,
