@@ -18,6 +18,8 @@ namespace iExplorer
 			SharedInstance = this;
 			setupAsFileOrFolder(isDirectory:true);
 			_displayName = "Computer";
+			// Lists a folder bookmarked from the menus or by a drop (nothing listed it until the next start).
+			IEBookmarks.BookmarksChanged += (s, e) => RefreshChildren();
 		}
 
 		internal override List<FileSystemItem> _RefreshChildren()

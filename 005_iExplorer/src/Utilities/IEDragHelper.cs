@@ -261,6 +261,10 @@ namespace iExplorer.Utilities
                 case IETransferActionType.Move:
                     IEAction.AddCopyActionWithSourceArray(draggedFSIs, targetFSI);
                     break;
+                case IETransferActionType.CreateBookmark:
+                    // A folder dropped on Bookmarks or Computer is bookmarked there.
+                    IEAction.AddTransferActionWithSourceArray(draggedFSIs, targetFSI, actionType);
+                    break;
                 default:
                     break;
             }
