@@ -706,7 +706,7 @@ namespace iExplorer
         public override bool HandlesContextMenu_Duplicate { get { return true; } }
         public override bool HandlesContextMenu_Delete { get { return this.RelativePath != "/"; } }
         public override bool HandlesContextMenu_NewFolder { get { return (_fileOrFolder == IEFileSystemItemFolderOrFile.Folder); } }
-        public override bool HandlesContextMenu_AddFiles { get { return true; } }
+        public override bool HandlesContextMenu_AddFiles { get { return IsDirectory; } } // files are added into a folder, as on this computer
         public override bool HandlesContextMenu_ExportToDestination { get { return true; } }
         public override bool HandlesContextMenu_ViewInExplorer { get { return false; } }
 
