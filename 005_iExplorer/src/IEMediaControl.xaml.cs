@@ -244,7 +244,7 @@ namespace iExplorer
             // and preview are refreshed for any sender.
             if (sender == currentMediaParent) //its our model
             {
-                this.iEMediaDetailsControl1.iEFSIMediaTrackListView.ItemsSource = currentMediaParent.Children;
+                this.iEMediaDetailsControl1.iEFSIMediaTrackListView.ItemsSource = currentMediaParent.Children.Reverse().ToList();
                 this.iEMediaDetailsControl1.iEFSIMediaTrackListView.Items.Refresh();
                 GetBottomBarMediaStats();
                 // Pending actions from the device overview run once the root's children report
@@ -319,10 +319,18 @@ namespace iExplorer
                     }
 
                     currentMediaParent.PropertyChanged += new PropertyChangedEventHandler(PropertyChangedEventHandler);
-                    this.iEMediaDetailsControl1.iEFSIMediaTrackListView.ItemsSource = fsi.Children;
+                    // The children are a ConcurrentBag, which lists the last added first: reversed, they are in
+                    // the library's or the playlist's order; as a list, the columns can sort them.
+                    this.iEMediaDetailsControl1.iEFSIMediaTrackListView.ItemsSource = fsi.Children.Reverse().ToList();
                     this.iEMediaDetailsControl1.iEFSIMediaTrackListView.Items.Refresh();
                     UpdateMenuItemsEnabledStatus();
                     GetBottomBarMediaStats();
+                }
+                // The device overview's Auto Transfer on a library already loaded: no end of a load will come to
+                // open the recover window, so it opens now (the flag is read only then, as reading it clears it).
+                if (currentMediaRoot?._childrenAreLoaded == IEFSIChildrenLoadingStatus.Loaded && IEDeviceOverviewControl.iTunesRecoverActionIsPending)
+                {
+                    Dispatcher.BeginInvoke((Action)iTunesRecoverAllItems);
                 }
             }
 
@@ -492,23 +500,22 @@ namespace iExplorer
         public override void FilterTextChanged(string filterTxt)
         {
             // The filter is case-insensitive because both sides are upper-cased. Every child is
-            // cast to IEFSIMediaTrack, so the list is assumed to hold only tracks.
+            // cast to IEFSIMediaTrack, so the list is assumed to hold only tracks; a missing value matches nothing.
             filterTxt = filterTxt.ToUpper();
             IEnumerable<IEFileSystemItem> filteredChildren1 =
-            from x in currentMediaParent.Children
+            from x in currentMediaParent.Children.Reverse()
             where x.DisplayName.ToUpper().Contains(filterTxt) ||
-            x.TypeString.ToUpper().Contains(filterTxt) ||
-                ((IEFSIMediaTrack)x).Artist.ToUpper().Contains(filterTxt) ||
-                ((IEFSIMediaTrack)x).Title.ToUpper().Contains(filterTxt) ||
-                ((IEFSIMediaTrack)x).Genre.ToUpper().Contains(filterTxt) ||
-                ((IEFSIMediaTrack)x).Album.ToUpper().Contains(filterTxt)
+            (x.TypeString ?? "").ToUpper().Contains(filterTxt) ||
+                (((IEFSIMediaTrack)x).Artist ?? "").ToUpper().Contains(filterTxt) ||
+                (((IEFSIMediaTrack)x).Title ?? "").ToUpper().Contains(filterTxt) ||
+                (((IEFSIMediaTrack)x).Genre ?? "").ToUpper().Contains(filterTxt) ||
+                (((IEFSIMediaTrack)x).Album ?? "").ToUpper().Contains(filterTxt)
             select x;
 
 
 
-            // The query is deferred, so it is evaluated again each time the list enumerates its
-            // source, against the current children.
-            iEMediaDetailsControl1.iEFSIMediaTrackListView.ItemsSource = filteredChildren1;
+            // Listed once, against the current children (a list, so the columns can sort it).
+            iEMediaDetailsControl1.iEFSIMediaTrackListView.ItemsSource = filteredChildren1.ToList();
 
             UpdateMenuItemsEnabledStatus();
 

@@ -69,11 +69,10 @@ namespace iExplorer
             mediaColumns = new GridViewColumn[9];
 
             // Columns follow XAML order (iTunes, Title, Artist...), while mediaColumnHeaders has
-            // Artist at 1 and Title at 2. Toggling "Artist" therefore acts on mediaColumns[1],
-            // which is the Title column.
+            // Artist at 1 and Title at 2, so those two are taken crosswise.
             mediaColumns[0] = iEFSIMediaTrackGridView.Columns[0];
-            mediaColumns[1] = iEFSIMediaTrackGridView.Columns[1];
-            mediaColumns[2] = iEFSIMediaTrackGridView.Columns[2];
+            mediaColumns[1] = iEFSIMediaTrackGridView.Columns[2];
+            mediaColumns[2] = iEFSIMediaTrackGridView.Columns[1];
             mediaColumns[3] = iEFSIMediaTrackGridView.Columns[3];
             mediaColumns[4] = iEFSIMediaTrackGridView.Columns[4];
             mediaColumns[5] = iEFSIMediaTrackGridView.Columns[5];
@@ -129,8 +128,7 @@ namespace iExplorer
         private void SortMediaColumn(object sender, RoutedEventArgs e)
         {
             GridViewColumnHeader currentHeader = sender as GridViewColumnHeader;
-            // The sort property comes from the header's Tag. These headers set only Content, so
-            // sortBy is null unless a Tag is assigned somewhere else.
+            // The sort property comes from the header's Tag (the property of the track item the column shows).
             string sortBy = currentHeader.Tag as string;
 
             // Only one sort column is kept. The old adorner and sort are removed before the new
