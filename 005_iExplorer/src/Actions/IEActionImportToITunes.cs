@@ -108,9 +108,9 @@ namespace iExplorer.Actions
                                     // But in the event that the Tracks array is empty, we could return the ringtone import result, and still
                                     // have the ringtone finish copying to the device properly.
                                     this._srcTrack.Track.iitTrack = importStatus.Tracks[1];
-                                    // The track ID is cached so the iTunes track can be found
-                                    // again later.
-                                    this._srcTrack.Track.trackIDNum = this._srcTrack.Track.iitTrack.trackID;
+                                    // The iTunes track ID is kept as the library match keeps it (the
+                                    // device ID, which the playlists list their tracks by, stays).
+                                    this._srcTrack.Track.iTunesTrackID = this._srcTrack.Track.iitTrack.trackID.ToString();
                                     this._srcTrack.Track.transferError = MPMediaTrackTransferErrorType.NoError;
                                     this.MarkiTunesImportActionCompleted(MPMediaTrackStatus.OnDeviceAndPC);
                                 }
