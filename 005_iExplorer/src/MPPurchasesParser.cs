@@ -99,7 +99,7 @@ namespace iExplorer
                                 dictPurchaseInfoRaw : (dict.ContainsKey(KEY__ITEM_NAME) ? dict : null);
                             if (dictPurchaseInfo != null && dictPurchaseInfo.ContainsKey(KEY__ITEM_NAME))
                             {
-                                newPurchasedMediaItem.name = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__ITEM_NAME, dict);
+                                newPurchasedMediaItem.name = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__ITEM_NAME, dictPurchaseInfo);
 
                                 //Artwork
                                 var artworkAssetFilename = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__ARTWORK_ASSET_FILENAME, dictPurchaseInfo);
@@ -138,62 +138,62 @@ namespace iExplorer
 
                                 if (dictPurchaseInfo.ContainsKey(KEY__ARTIST_NAME))
                                 {
-                                    newPurchasedMediaItem.artist = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__ARTIST_NAME, dict);
+                                    newPurchasedMediaItem.artist = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__ARTIST_NAME, dictPurchaseInfo);
                                 }
 
                                 if (dictPurchaseInfo.ContainsKey(KEY__BIT_RATE))
                                 {
-                                    newPurchasedMediaItem.bitRate = Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__BIT_RATE, dict));
+                                    newPurchasedMediaItem.bitRate = Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__BIT_RATE, dictPurchaseInfo));
                                 }
 
                                 if (dictPurchaseInfo.ContainsKey(KEY__DISC_COUNT))
                                 {
-                                    newPurchasedMediaItem.discCount = Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__DISC_COUNT, dict));
+                                    newPurchasedMediaItem.discCount = Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__DISC_COUNT, dictPurchaseInfo));
                                 }
 
                                 if (dictPurchaseInfo.ContainsKey(KEY__DISC_NUMBER))
                                 {
-                                    newPurchasedMediaItem.discNumber = Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__DISC_NUMBER, dict));
+                                    newPurchasedMediaItem.discNumber = Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__DISC_NUMBER, dictPurchaseInfo));
                                 }
 
                                 if (dictPurchaseInfo.ContainsKey(KEY__DURATION))
                                 {
-                                    newPurchasedMediaItem.duration = Convert.ToDouble(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__DURATION, dict));
+                                    newPurchasedMediaItem.duration = Convert.ToDouble(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__DURATION, dictPurchaseInfo));
                                 }
 
                                 if (dictPurchaseInfo.ContainsKey(KEY__GENRE))
                                 {
-                                    newPurchasedMediaItem.genre = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__GENRE, dict);
+                                    newPurchasedMediaItem.genre = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__GENRE, dictPurchaseInfo);
                                 }
 
                                 if (dictPurchaseInfo.ContainsKey(KEY__KIND))
                                 {
-                                    newPurchasedMediaItem.fileType = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__KIND, dict);
+                                    newPurchasedMediaItem.fileType = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__KIND, dictPurchaseInfo);
                                 }
 
                                 if (dictPurchaseInfo.ContainsKey(KEY__SAMPLE_RATE))
                                 {
-                                    newPurchasedMediaItem.sampleRate = Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__SAMPLE_RATE, dict));
+                                    newPurchasedMediaItem.sampleRate = Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__SAMPLE_RATE, dictPurchaseInfo));
                                 }
 
                                 if (dictPurchaseInfo.ContainsKey(KEY__TRACK_COUNT))
                                 {
-                                    newPurchasedMediaItem.totalTracksInAlbum = Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__TRACK_COUNT, dict));
+                                    newPurchasedMediaItem.totalTracksInAlbum = Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__TRACK_COUNT, dictPurchaseInfo));
                                 }
 
                                 if (dictPurchaseInfo.ContainsKey(KEY__TRACK_NUMBER))
                                 {
-                                    newPurchasedMediaItem.trackNumberInAlbum = Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__TRACK_NUMBER, dict));
+                                    newPurchasedMediaItem.trackNumberInAlbum = Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__TRACK_NUMBER, dictPurchaseInfo));
                                 }
 
                                 if (dictPurchaseInfo.ContainsKey(KEY__PLAYLIST_NAME))
                                 {
-                                    newPurchasedMediaItem.album = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__PLAYLIST_NAME, dict);
+                                    newPurchasedMediaItem.album = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__PLAYLIST_NAME, dictPurchaseInfo);
                                 }
 
                                 if (dictPurchaseInfo.ContainsKey(KEY__YEAR))
                                 {
-                                    newPurchasedMediaItem.year = Convert.ToUInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__YEAR, dict));
+                                    newPurchasedMediaItem.year = Convert.ToUInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__YEAR, dictPurchaseInfo));
                                 }
 
                                 //Media Type
