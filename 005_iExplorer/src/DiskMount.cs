@@ -452,7 +452,7 @@ namespace iExplorer
             public virtual IETask MountTask
             {
                     // Cached under a fixed key in the per-instance Cache, so every caller gets the
-                    // same IETask until Unmount or CbFsUnmount clears the cache.
+                    // same IETask until Unmount, CbFsUnmount or a failed mount clears the cache.
                     get
                     {
                             var key = $"iExplorer.{nameof(DiskMount)}.{nameof(MountTask)}";
@@ -467,6 +467,10 @@ namespace iExplorer
                                     rtn.Task.ContinueWith(t2 =>
                                     {
                                             Status = MountStatus.Error;
+                                            // A mount may be tried again from Error: the next one
+                                            // gets a new task and storage.
+                                            Cache.Clear();
+                                            Cbfs.DeleteStorage(true);
                                             // t2.Exception is the AggregateException wrapping the
                                             // failure, so the message shown is the aggregate's.
                                             Snack.QueueMessage(t2.Exception.Message);

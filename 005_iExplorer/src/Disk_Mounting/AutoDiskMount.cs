@@ -102,12 +102,14 @@ namespace iExplorer.Disk_Mounting
         }
 
         /// <summary>
-        /// Runs for each connected device. Entries with fewer than two fields are skipped. With
+        /// Runs for each connected device. Entries with fewer than two fields are skipped, and
+        /// none is mounted while automounting is off in the Disk Mounting preferences. With
         /// AutoMountForAnyDevice set, every entry's path is mounted on every device. Command-line
         /// paths are always mounted on every device.
         /// </summary>
         public static void LoadAutoMountItems(IEDeviceRootFSI drFSI)
         {
+            if (Settings.Default.DoAutomounting)
             AutoMountItemStrings.ForEach(x =>
             {
                 var components = x.Split('\t').ToList();
