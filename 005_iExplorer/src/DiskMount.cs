@@ -380,11 +380,13 @@ namespace iExplorer
 
             /// <summary>
             /// Returns null, meaning "do not ask", when auto-mount is already configured for the
-            /// item or the item belongs to a backup.
+            /// item, the item belongs to a backup or it is on no device (a backup's photos: no
+            /// entry can name it, and a null entry broke the auto-mount list).
             /// </summary>
             private static Task<Alert.Result> PromptUserForAlwaysAutomounting(FileSystemItem fsi)
             {
-                    if (AutoDiskMount.AutoMountItemStrings.Contains(fsi.AutoMountSettingsString)) return null;
+                    if (fsi.AutoMountSettingsString == null ||
+                        AutoDiskMount.AutoMountItemStrings.Contains(fsi.AutoMountSettingsString)) return null;
 
                     if (fsi.FSIType.In(FSItemType.DeviceBackupRoot, FSItemType.DeviceBackupExplorer,
                             FSItemType.DeviceBackupPath))
