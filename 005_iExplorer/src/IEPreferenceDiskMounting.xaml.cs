@@ -10,6 +10,8 @@ namespace iExplorer
         {
             InitializeComponent();
             UpdateSourceList();
+            // The page stays for the window's life: an item set to auto-mount later is listed too.
+            Disk_Mounting.AutoDiskMount.AutoMountItemObjsChanged += (s, e) => Dispatcher.BeginInvoke(new System.Action(UpdateSourceList));
         }
 
         public void SavePreferences()
@@ -61,8 +63,10 @@ namespace iExplorer
 
         private void UpdateSourceList()
         {
-            mountDeviceItems.ItemsSource = IEAutoMountItem.GetAllItems();
-            // Refresh forces a redraw because a list from GetAllItems may not raise change
+            // Read from the setting each time (the older list kept the entries it first read, so
+            // an item set to auto-mount later was not listed, and a removal wrote the old list back).
+            mountDeviceItems.ItemsSource = Disk_Mounting.AutoDiskMount.AutoMountItemObjs;
+            // Refresh forces a redraw because a list from AutoMountItemObjs may not raise change
             // notifications.
             mountDeviceItems.Items.Refresh();
         }
@@ -102,12 +106,12 @@ namespace iExplorer
 
         private void mi_Remove_Click(object sender, RoutedEventArgs e)
         {
-            IEAutoMountItem item = mountDeviceItems.SelectedItem as IEAutoMountItem;
+            var item = mountDeviceItems.SelectedItem as Disk_Mounting.AutoDiskMount;
             // Nothing happens when no row is selected. The list is reloaded after removal so it
             // shows the stored items.
             if (item != null)
             {
-                IEAutoMountItem.RemoveItem(item);
+                item.RemoveAutomount();
                 UpdateSourceList();
             }
         }

@@ -43,20 +43,33 @@ namespace iExplorer.Tests
         }
 
         [Fact]
-        public void AutoMountEntryRemovedInPreferencesIsNoLongerMountedOnConnect()
+        public void DiskMountingPageListsTheStoredAutoMountItemsAndRemovesOne()
         {
             var before = Settings.Default.AutoMountItems;
             try
             {
-                Settings.Default.AutoMountItems = new StringCollection { "dev-1\t\\Media\\DCIM", "dev-2\t\\Media\\Books" };
+                Settings.Default.AutoMountItems = new StringCollection { "dev-1\t\\Media\\DCIM" };
+                Assert.Equal(new[] { "dev-1" }, AutoDiskMount.AutoMountItemObjs.Select(x => x.DeviceID));
 
-                // The Disk Mounting page lists and removes through IEAutoMountItem; a device that
-                // connects mounts what AutoDiskMount reads from the same setting.
-                var items = IEAutoMountItem.GetAllItems().ToList();
-                Assert.Equal(new[] { "dev-1", "dev-2" }, items.Select(x => x.DeviceID));
+                // Mount as Disk's "Enable auto mounting" stores an entry while the page is up: the
+                // page is told and lists it (the older list kept what it read first).
+                int changes = 0;
+                System.EventHandler onChange = (s, e) => changes++;
+                AutoDiskMount.AutoMountItemObjsChanged += onChange;
+                try
+                {
+                    AutoDiskMount.AutoMountItemStrings = AutoDiskMount.AutoMountItemStrings.Concat(new[] { "dev-2\t\\Media\\Books" }).ToList();
+                }
+                finally
+                {
+                    AutoDiskMount.AutoMountItemObjsChanged -= onChange;
+                }
+                Assert.Equal(1, changes);
+                var items = AutoDiskMount.AutoMountItemObjs;
                 Assert.Equal(new[] { "\\Media\\DCIM", "\\Media\\Books" }, items.Select(x => x.Path));
 
-                IEAutoMountItem.RemoveItem(items[0]);
+                // Remove in the page; a device that connects mounts what is left in the setting.
+                items[0].RemoveAutomount();
                 Assert.Equal(new[] { "dev-2\t\\Media\\Books" }, AutoDiskMount.AutoMountItemStrings);
             }
             finally
