@@ -380,11 +380,13 @@ namespace iExplorer
 
             /// <summary>
             /// Returns null, meaning "do not ask", when auto-mount is already configured for the
-            /// item or the item belongs to a backup.
+            /// item, the item belongs to a backup or it is on no device (a backup's photos: no
+            /// entry can name it, and a null entry broke the auto-mount list).
             /// </summary>
             private static Task<Alert.Result> PromptUserForAlwaysAutomounting(FileSystemItem fsi)
             {
-                    if (AutoDiskMount.AutoMountItemStrings.Contains(fsi.AutoMountSettingsString)) return null;
+                    if (fsi.AutoMountSettingsString == null ||
+                        AutoDiskMount.AutoMountItemStrings.Contains(fsi.AutoMountSettingsString)) return null;
 
                     if (fsi.FSIType.In(FSItemType.DeviceBackupRoot, FSItemType.DeviceBackupExplorer,
                             FSItemType.DeviceBackupPath))
@@ -452,7 +454,7 @@ namespace iExplorer
             public virtual IETask MountTask
             {
                     // Cached under a fixed key in the per-instance Cache, so every caller gets the
-                    // same IETask until Unmount or CbFsUnmount clears the cache.
+                    // same IETask until Unmount, CbFsUnmount or a failed mount clears the cache.
                     get
                     {
                             var key = $"iExplorer.{nameof(DiskMount)}.{nameof(MountTask)}";
@@ -467,6 +469,10 @@ namespace iExplorer
                                     rtn.Task.ContinueWith(t2 =>
                                     {
                                             Status = MountStatus.Error;
+                                            // A mount may be tried again from Error: the next one
+                                            // gets a new task and storage.
+                                            Cache.Clear();
+                                            Cbfs.DeleteStorage(true);
                                             // t2.Exception is the AggregateException wrapping the
                                             // failure, so the message shown is the aggregate's.
                                             Snack.QueueMessage(t2.Exception.Message);
