@@ -114,13 +114,13 @@ namespace iExplorer
 
         /// <summary>
         /// "Back Up Now": the device is backed up again where its backup is (a new one goes to the
-        /// default backup folder), and the backup is listed anew when the run ends.
+        /// folder for new backups, else the backup tool's own), and the backup is listed anew when the run ends.
         /// </summary>
         private void RefreshBackup()
         {
             var fsiBackup = (IEBackupFSI)currentFSIs[0];
             var location = fsiBackup.Backup?.Location;
-            fsiBackup.Backup?.BackupAndParseAsync(location != null ? System.IO.Path.GetDirectoryName(location) : null, fsiBackup.fsi_BackupExplorer);
+            fsiBackup.Backup?.BackupAndParseAsync(fsiBackup.Backup.BackupExists ? System.IO.Path.GetDirectoryName(location) : null, fsiBackup.fsi_BackupExplorer);
         }
 
         private void mi_ViewInExplorer_Click(object sender, RoutedEventArgs e)

@@ -829,12 +829,14 @@ namespace iExplorer
         }
 
         /// <summary>
-        /// The newest backup found for a device in the search paths, or null.
+        /// The newest backup found for a device in the search paths, else the device's backup (not
+        /// made yet) in the folder new backups are created in, which offers backup creation.
         /// </summary>
         public static MPDeviceBackup GetBackup(string deviceID)
         {
             LoadBackupsInBackupSearchPaths();
-            return AvailableBackups.Values.Where(x => x.DeviceID == deviceID).OrderBy(x => x.StatusDate).LastOrDefault();
+            return AvailableBackups.Values.Where(x => x.DeviceID == deviceID).OrderBy(x => x.StatusDate).LastOrDefault()
+                ?? new MPDeviceBackup(deviceID, Path.Combine(DeviceBackupUtils.SharedInstance.CreateNewBackupRootDirectory ?? DeviceBackupUtils.DefaultBackupDirectory, deviceID));
         }
 
         /// <summary>

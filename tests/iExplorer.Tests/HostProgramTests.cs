@@ -42,6 +42,27 @@ namespace iExplorer.Tests
         }
 
         [Fact]
+        public void DeviceWithoutBackupIsOfferedOneMadeWhereNewBackupsGo()
+        {
+            const string id = "fedcba9876543210fedcba9876543210fedcba98";
+            var temp = TempFolder();
+            Directory.CreateDirectory(Path.Combine(temp, "devices", id, "Media"));
+            Environment.SetEnvironmentVariable("IDEVICE_DEVICES_DIR", Path.Combine(temp, "devices"));
+            var root = Directory.CreateDirectory(Path.Combine(temp, "backups")).FullName;
+            Properties.Settings.Default.CreateNewBackupRootDirectory = root;
+            try
+            {
+                // The device's backup item (IEBackupFSI) takes this; the Create Backup button starts it.
+                var backup = MPDeviceBackup.GetBackup(id);
+                Assert.Equal(BackupOverlayMode.CreateBackup, backup.OverlayMode);
+                backup.StartNewPerformBackupTask(null).Wait();
+                Assert.Equal(Path.Combine(root, id), backup.Location);
+                Assert.True(backup.BackupIsReady);
+            }
+            finally { Properties.Settings.Default.CreateNewBackupRootDirectory = ""; }
+        }
+
+        [Fact]
         public void DriverInstallerMarksTheDriverInstalled()
         {
             Environment.SetEnvironmentVariable("CALLBACKFS_STATE_DIR", TempFolder());
