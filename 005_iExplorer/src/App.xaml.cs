@@ -148,6 +148,9 @@ namespace iExplorer
 
             IENotifyIconHandler.SetupIcon();
 
+            // The low disk space check runs from the start (its timer began only with a copy or backup).
+            iExplorer.Lib.LowDiskSpaceMonitor.SharedInstance.UpdateAvailableDiskSpace();
+
 
 
             SetAddRemoveProgramsIcon();
