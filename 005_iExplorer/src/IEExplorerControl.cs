@@ -116,8 +116,9 @@ namespace iExplorer
 			filterTxt = filterTxt.ToUpper();
 
 			// Where is lazy, so the list re-evaluates against the live Children on each
-			// enumeration. Fails if no parent item is set.
-			IEnumerable<IEFileSystemItem> filteredCollection = _currentParentFSI.Children.Where(x => x.DisplayName.ToUpper().Contains(filterTxt) || x.TypeString.ToUpper().Contains(filterTxt)); 
+			// enumeration. Fails if no parent item is set. A file without an extension has no
+			// type and is matched by its name alone.
+			IEnumerable<IEFileSystemItem> filteredCollection = _currentParentFSI.Children.Where(x => x.DisplayName.ToUpper().Contains(filterTxt) || x.TypeString?.ToUpper().Contains(filterTxt) == true); 
 			this.iEExplorerDetailsControl1.iEFileSystemItemListView.ItemsSource = filteredCollection;
 	}
 
