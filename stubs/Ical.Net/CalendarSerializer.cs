@@ -31,7 +31,10 @@ namespace Ical.Net.Serialization.iCalendar.Serializers
                 lines.Add("BEGIN:VEVENT");
                 lines.Add("DTSTAMP:" + stamp);
                 if (e.DtStart != null) lines.Add("DTSTART" + DateValue(e.DtStart, e.IsAllDay));
-                if (e.DtEnd != null) lines.Add("DTEND" + DateValue(e.DtEnd, e.IsAllDay));
+                // An all-day event that ends on its start's date ends the next day (the end date is
+                // exclusive), as the library moves it when the event is made all-day.
+                var end = e.IsAllDay && e.DtStart != null && e.DtEnd?.Value.Date == e.DtStart.Value.Date ? new CalDateTime(e.DtEnd.Value.AddDays(1), e.DtEnd.TzId) : e.DtEnd;
+                if (end != null) lines.Add("DTEND" + DateValue(end, e.IsAllDay));
                 Common(e, lines);
                 lines.Add("END:VEVENT");
             }

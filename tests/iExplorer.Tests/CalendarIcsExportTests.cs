@@ -32,7 +32,8 @@ namespace iExplorer.Tests
                 "CREATE TABLE Calendar (ROWID INTEGER PRIMARY KEY, title TEXT, display_order INTEGER);" +
                 "CREATE TABLE CalendarItem (ROWID INTEGER PRIMARY KEY, summary TEXT, description TEXT, start_date REAL, end_date REAL, all_day INTEGER, calendar_id INTEGER, entity_type INTEGER, has_recurrences INTEGER, url TEXT);" +
                 "INSERT INTO Calendar VALUES (1, 'Work v1.2', 0), (2, 'Unused', 1);" +
-                "INSERT INTO CalendarItem VALUES (1, 'Dentist', NULL, 600000000, 600003600, 0, 1, 2, 0, NULL), (2, 'File taxes', NULL, 600086400, NULL, 0, 1, 3, 0, NULL);");
+                "INSERT INTO CalendarItem VALUES (1, 'Dentist', NULL, 600000000, 600003600, 0, 1, 2, 0, NULL), (2, 'File taxes', NULL, 600086400, NULL, 0, 1, 3, 0, NULL)," +
+                " (3, 'Holiday', NULL, 600048000, 600134399, 1, 1, 2, 0, NULL);");
 
             // A calendar without items is dropped.
             var work = Assert.Single(reader.CalendarGroups);
@@ -53,6 +54,8 @@ namespace iExplorer.Tests
             Assert.Contains("DTSTART:20200106T104000Z", ics);
             Assert.Contains("BEGIN:VTODO", ics);
             Assert.Contains("SUMMARY:File taxes", ics);
+            // An all-day event ending on its day's last second ends (exclusively) the next day.
+            Assert.Contains("DTSTART;VALUE=DATE:20200107\r\nDTEND;VALUE=DATE:20200108", ics);
         }
 
         [Fact]
