@@ -266,13 +266,14 @@ namespace iExplorer
                     DataManager.CalendarGroups.SelectMany(g => g.Calendars).Where(c => c.IsVisible == true)));
             
             // An activity without its own DataItem takes its root activity's DataItem. Cast throws
-            // if a data item isn't a CalendarItem.
-            SelectedCalendarItems = query.Activities.Select(a => a.DataItem ?? a.RootActivity.DataItem).Cast<CalendarItem>().ToList();
+            // if a data item isn't a CalendarItem. A series is taken once, however many of its
+            // occurrences fall in the range.
+            SelectedCalendarItems = query.Activities.Select(a => a.DataItem ?? a.RootActivity.DataItem).Cast<CalendarItem>().Distinct().ToList();
         }
 
         private void ocvCalendar_SelectedActivitiesChanged(object sender, SelectedActivitiesChangedEventArgs e)
         {
-            SelectedCalendarItems = ocvCalendar.SelectedActivities.Select(a => a.DataItem ?? a.RootActivity.DataItem).Cast<CalendarItem>().ToList();
+            SelectedCalendarItems = ocvCalendar.SelectedActivities.Select(a => a.DataItem ?? a.RootActivity.DataItem).Cast<CalendarItem>().Distinct().ToList();
         }
         
         /// <summary>

@@ -2,7 +2,7 @@
 // resources, calendars, activities and their queries), a commercial library that can't be had here.
 // The connector reads the caller's items through the default mappings: a property of the item
 // that bears the field's own name (Id, Start, End, Subject, OwningCalendarId, OwningResourceId,
-// Recurrence, IsVisible, Name).
+// Recurrence, IsVisible, Name, IsTimeZoneNeutral).
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -145,19 +145,23 @@ namespace Infragistics.Controls.Schedules
             if (AppointmentItemsSource == null) yield break;
             foreach (object item in AppointmentItemsSource)
             {
+                // Start and End are UTC, shown in local time, unless the item is time-zone neutral.
+                bool utc = DefaultMapping.Read(item, "IsTimeZoneNeutral") as bool? != true;
                 yield return new Appointment
                 {
                     DataItem = item,
                     Id = DefaultMapping.ReadString(item, "Id"),
                     Subject = DefaultMapping.ReadString(item, "Subject"),
-                    Start = (DateTime)(DefaultMapping.Read(item, "Start") ?? DateTime.MinValue),
-                    End = (DateTime)(DefaultMapping.Read(item, "End") ?? DefaultMapping.Read(item, "Start") ?? DateTime.MinValue),
+                    Start = Shown((DateTime)(DefaultMapping.Read(item, "Start") ?? DateTime.MinValue), utc),
+                    End = Shown((DateTime)(DefaultMapping.Read(item, "End") ?? DefaultMapping.Read(item, "Start") ?? DateTime.MinValue), utc),
                     OwningCalendarId = DefaultMapping.ReadString(item, "OwningCalendarId"),
                     OwningResourceId = DefaultMapping.ReadString(item, "OwningResourceId"),
                     Recurrence = DefaultMapping.Read(item, "Recurrence") as RecurrenceBase
                 };
             }
         }
+
+        private static DateTime Shown(DateTime value, bool utc) => utc ? DateTime.SpecifyKind(value, DateTimeKind.Utc).ToLocalTime() : value;
     }
 
     /// <summary>Keeps the connector, the current user and the calendar groups, and answers activity queries.</summary>
