@@ -72,6 +72,8 @@ namespace iExplorer.Tests
             Assert.Equal(new[] { "Page A", "Page B" }, history.Select(h => h.Name));
             Assert.Equal(DateTime.Today.AddHours(12), history[0].DateVisited);
             Assert.Equal("3", history[0].VisitsString);
+            // The search box finds a history entry by the URL the list shows.
+            Assert.Equal(new[] { "Page B" }, history.Where(h => h.MatchesFilterText("ORG/B")).Select(h => h.Name));
         }
 
         [Fact]

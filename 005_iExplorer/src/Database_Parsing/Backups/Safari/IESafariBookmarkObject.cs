@@ -127,10 +127,10 @@ namespace iExplorer.Database_Parsing.Backups.Safari {
         }
 
         /// <summary>
-        /// A blank filter matches everything. The search is case-insensitive and looks only at Name
-        /// and Url, not at the history URL.
+        /// A blank filter matches everything. The search is case-insensitive and looks at Name and
+        /// at URL, the history entry's or the bookmark's, as the list shows it.
         /// </summary>
-        public virtual bool MatchesFilterText(string filterText) => string.IsNullOrWhiteSpace(filterText) || Name?.Contains(filterText, StringComparison.OrdinalIgnoreCase) == true || Url?.Contains(filterText, StringComparison.OrdinalIgnoreCase) == true;
+        public virtual bool MatchesFilterText(string filterText) => string.IsNullOrWhiteSpace(filterText) || Name?.Contains(filterText, StringComparison.OrdinalIgnoreCase) == true || URL?.Contains(filterText, StringComparison.OrdinalIgnoreCase) == true;
 
         private bool _isSelectedInNavbar;
         public bool IsSelectedInNavbar { get => _isSelectedInNavbar; set { if (_isSelectedInNavbar == value) return; _isSelectedInNavbar = value; OnPropertyChanged("IsSelectedInNavbar"); } }
