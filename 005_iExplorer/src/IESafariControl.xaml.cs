@@ -188,6 +188,8 @@ namespace iExplorer
         {
             // Any parent that is not an IEFSISafariRoot yields null, which clears the Safari view.
             this.SafariFSI = this.CurrentParentFSI as IEFSISafariRoot;
+            // The Export All caption counts the items once the database's load ends.
+            this.SafariFSI?.SafariDatabase.LoadDatabaseTask.Task.ContinueWith(t => this.OnPropertyChanged(nameof(ExportAllText)));
         }
 
         #endregion
@@ -231,7 +233,8 @@ namespace iExplorer
 
         private void ExportBookmarks_Click(object sender, RoutedEventArgs e)
         {
-            UserActionExportSafari.ExportBookmarks(this.SafariFSI.SafariDatabase.Bookmarks);
+            // The reader's History node (history entries, which have no bookmark URL) is not a bookmark folder.
+            UserActionExportSafari.ExportBookmarks(this.SafariFSI.SafariDatabase.Bookmarks.Where(b => b.Name != "History").ToList());
         }
 
         #endregion

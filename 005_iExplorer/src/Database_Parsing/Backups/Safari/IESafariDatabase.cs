@@ -27,7 +27,8 @@ namespace iExplorer.Database_Parsing.Backups.Safari {
             // history store is read.
             var historyDBPath_iOS7 = BackupRootFSI.GetCachedBackupFile("HomeDomain", "Library/Safari/History.db") ?? historyDBPath_iOS8;
 
-            var historyPlistPath = BackupRootFSI.GetCachedBackupFile("AppDomain-com.apple.mobilesafari", "Library/Safari/History.plist");
+            // Older systems keep the history plist in HomeDomain, others in the browser's app domain.
+            var historyPlistPath = BackupRootFSI.GetCachedBackupFile("HomeDomain", "Library/Safari/History.plist") ?? BackupRootFSI.GetCachedBackupFile("AppDomain-com.apple.mobilesafari", "Library/Safari/History.plist");
 
             var bookmarks = bookmarksDBPath != null ? loadSafariBookmarks(bookmarksDBPath) : null;
             // Plist history comes first, and the SQLite rows are appended after it.
