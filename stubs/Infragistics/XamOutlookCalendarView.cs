@@ -5,6 +5,7 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.ComponentModel;
 using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
@@ -118,9 +119,20 @@ namespace Infragistics.Controls.Schedules
         {
             DateRange range = RangeFor((_datePicker.SelectedDate ?? DateTime.Today).Date);
             var manager = DataManager;
+            // A calendar shown or hidden through its item lists its activities anew.
+            foreach (var item in manager?.CalendarGroups.SelectMany(g => g.Calendars).Select(c => c.DataItem).OfType<INotifyPropertyChanged>() ?? Enumerable.Empty<INotifyPropertyChanged>())
+            {
+                item.PropertyChanged -= CalendarItem_PropertyChanged;
+                item.PropertyChanged += CalendarItem_PropertyChanged;
+            }
             _activityList.ItemsSource = manager == null ? null : manager.GetActivities(new ActivityQuery(ActivityTypes.All, range,
                 manager.CalendarGroups.SelectMany(g => g.Calendars).Where(c => c.IsVisible == true))).Activities.OrderBy(a => a.Start).ToList();
             SelectedTimeRange = range;
+        }
+
+        private void CalendarItem_PropertyChanged(object sender, PropertyChangedEventArgs e)
+        {
+            if (e.PropertyName == nameof(ResourceCalendar.IsVisible)) Refresh();
         }
 
         private void ActivityList_SelectionChanged(object sender, SelectionChangedEventArgs e)
