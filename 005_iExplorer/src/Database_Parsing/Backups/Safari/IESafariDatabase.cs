@@ -154,7 +154,8 @@ namespace iExplorer.Database_Parsing.Backups.Safari {
                     else itemNode.title = itemNode.url;
 
                     if (lastVisitDateIndex >= 0) {
-                        var dateDouble = Convert.ToDouble(item.Items[lastVisitDateIndex]);
+                        // The plist writes the seconds as text with a '.' whatever the machine's culture.
+                        var dateDouble = Convert.ToDouble(item.Items[lastVisitDateIndex], System.Globalization.CultureInfo.InvariantCulture);
                         itemNode.lastVisitedDate = ParserUtilities.PolishSQLDate(dateDouble);
                     }
 
