@@ -119,8 +119,8 @@ namespace iExplorer
         private void RefreshBackup()
         {
             var fsiBackup = (IEBackupFSI)currentFSIs[0];
-            var location = fsiBackup.Backup?.Location;
-            fsiBackup.Backup?.BackupAndParseAsync(fsiBackup.Backup.BackupExists ? System.IO.Path.GetDirectoryName(location) : null, fsiBackup.fsi_BackupExplorer);
+            var backup = fsiBackup.Backup;
+            backup?.BackupAndParseAsync(backup.BackupExists ? System.IO.Path.GetDirectoryName(backup.Location) : null, fsiBackup.fsi_BackupExplorer);
         }
 
         private void mi_ViewInExplorer_Click(object sender, RoutedEventArgs e)

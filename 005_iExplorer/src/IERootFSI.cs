@@ -103,8 +103,7 @@ namespace iExplorer
                 {
                     IsExpandedInNavbar = true
                 };
-                // The item does not list itself in its parent: the root takes it here.
-                Children = new ConcurrentBag<FileSystemItem>(Children.Append(dev_fsi));
+                AddChildNode(dev_fsi);
                 // Children are loaded fully inside this background task before the directory is
                 // activated.
                 dev_fsi.LoadChildrenTask.StartAndWait();
@@ -120,8 +119,7 @@ namespace iExplorer
                 {
                     IsExpandedInNavbar = true
                 };
-                // The item does not list itself in its parent: the root takes it here.
-                Children = new ConcurrentBag<FileSystemItem>(Children.Append(dev_fsi));
+                AddChildNode(dev_fsi);
                 dev_fsi.LoadChildrenTask.StartAndWait();
                 dev_fsi.ActivateDirectory();
                 // Auto-mount items are restored only after the device's children have loaded, and
@@ -149,6 +147,14 @@ namespace iExplorer
                 return false;
             }
         }
+        /// <summary>
+        /// A connected device: the item does not list itself in its parent, so the root takes it here.
+        /// </summary>
+        public override void AddChildNode(FileSystemItem thisChild)
+        {
+            Children = new ConcurrentBag<FileSystemItem>(Children.Append(thisChild));
+        }
+
         // Display paths begin with the root crumb's name ("/iExplorer/<device>/Media/..."), as
         // the path control and the lookups by display path read them (the name "/" alone
         // made no part of the path).
