@@ -12,7 +12,6 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Globalization;
-using System.Xml;
 
 namespace iTunesLib
 {
@@ -194,28 +193,17 @@ namespace iTunesLib
             return new StandInOperationStatus(new List<StandInTrack> { track });
         }
 
-        /// <summary>Reads the tracks of the library file (a plist whose "Tracks" dict holds a dict per track, with
-        /// its "Persistent ID" as 16 hex digits and its "Location" as a file URL, file://localhost/C:/… on Windows).</summary>
+        /// <summary>Reads the tracks of the library file, a plist read as the program reads it (MPiTunesLibrary): its
+        /// "Tracks" dict holds a dict per track, with its "Persistent ID" as 16 hex digits and its "Location" as a file
+        /// URL, file://localhost/C:/… on Windows. A missing or damaged file gives an empty library.</summary>
         public void LoadLibraryFile(string xmlPath)
         {
-            if (xmlPath == null || !File.Exists(xmlPath))
+            if (!(iExplorer.MPiTunesLibrary.LoadiTunesLibrary(xmlPath) is Dictionary<string, object> top)
+                || !(top.TryGetValue("Tracks", out var all) && all is Dictionary<string, object> entries))
                 return;
-            var doc = new XmlDocument();
-            try
+            foreach (var values in entries.Values.OfType<Dictionary<string, object>>())
             {
-                using (var reader = XmlReader.Create(xmlPath, new XmlReaderSettings { DtdProcessing = DtdProcessing.Ignore, XmlResolver = null }))
-                    doc.Load(reader);
-            }
-            catch (XmlException)
-            {
-                return; // a damaged library file: iTunes starts with an empty library
-            }
-            if (!(doc.SelectSingleNode("/plist/dict") is XmlElement top) || !Pairs(top).TryGetValue("Tracks", out var all))
-                return;
-            foreach (var entry in Pairs(all).Values)
-            {
-                var values = Pairs(entry);
-                string Text(string key) => values.TryGetValue(key, out var e) ? e.InnerText : null;
+                string Text(string key) => values.TryGetValue(key, out var v) ? v as string : null;
                 int Number(string key) => int.TryParse(Text(key), out var n) ? n : 0;
                 string persistentID = Text("Persistent ID") ?? "";
                 if (persistentID.Length < 16
@@ -232,16 +220,6 @@ namespace iTunesLib
                 tracks.Add(track);
                 lastTrackID = Math.Max(lastTrackID, track.trackID);
             }
-        }
-
-        /// <summary>A plist dict's entries: each key element and the element after it.</summary>
-        static Dictionary<string, XmlElement> Pairs(XmlElement dict)
-        {
-            var items = dict.ChildNodes.OfType<XmlElement>().ToList();
-            var pairs = new Dictionary<string, XmlElement>();
-            for (int i = 0; i + 1 < items.Count; i += 2)
-                pairs[items[i].InnerText] = items[i + 1];
-            return pairs;
         }
     }
 
