@@ -32,11 +32,13 @@ namespace iExplorer
 
         /// <summary>
         /// Children, refresh time, drop and read-only rules all come from the target, so the
-        /// bookmark mirrors the folder instead of holding its own copy.
+        /// bookmark mirrors the folder instead of holding its own copy. Loading the bookmark loads
+        /// the target's bag and then raises the bookmark's own change.
         /// </summary>
         internal override List<FileSystemItem> _RefreshChildren()
         {
-            return _targetFSI._RefreshChildren();
+            _targetFSI.RefreshChildren();
+            return null;
         }
 
         public override DateTime? LastRefreshChildrenDate => _targetFSI.LastRefreshChildrenDate;

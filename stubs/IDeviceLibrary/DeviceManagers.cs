@@ -32,8 +32,6 @@ namespace IDeviceLibrary
         internal string DeviceHandle { get; }
     }
 
-    public delegate void ConnectEventHandler(object sender, ConnectEventArgs args);
-
     public class DeviceArgs : EventArgs
     {
         internal DeviceArgs(MobileDevice mobileDev) { MobileDev = mobileDev; }
@@ -91,19 +89,6 @@ namespace IDeviceLibrary
             {
                 Monitor.Exit(scanLock);
             }
-        }
-    }
-
-    /// <summary>Fires connected and disconnected with the device's handle; the caller connects an IDIDevice with it.</summary>
-    public class IDIDeviceManager
-    {
-        readonly DeviceFolderWatcher watcher;
-
-        public IDIDeviceManager(ConnectEventHandler connected, ConnectEventHandler disconnected)
-        {
-            watcher = new DeviceFolderWatcher(
-                folder => connected?.Invoke(this, new ConnectEventArgs(folder)),
-                folder => disconnected?.Invoke(this, new ConnectEventArgs(folder)));
         }
     }
 

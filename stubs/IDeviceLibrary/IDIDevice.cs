@@ -366,16 +366,6 @@ namespace IDeviceLibrary
                 OpenLocal(local, false, FileRefKey + local).Position = offset;
         }
 
-        /// <summary>The bytes of a file from offset on, at most count of them (fewer at its end).</summary>
-        public byte[] copyBytesFromDevice(string path, long offset, uint count, string service)
-        {
-            var buffer = new byte[count];
-            int read = ReadBytesFromFile(path, service, offset, (int)count, buffer, false);
-            if (read < buffer.Length)
-                Array.Resize(ref buffer, read);
-            return buffer;
-        }
-
         /// <summary>Writes length bytes of data at offset (a file that is not there is made); returns the bytes
         /// written. The file stays open for the next write unless autoClose.</summary>
         public long WriteBytesToFile(string path, string service, long offset, int length, byte[] data, bool autoClose)

@@ -62,12 +62,6 @@ namespace IDeviceLibrary
             return dot > 0 ? name.Substring(dot) : null;
         }
 
-        public static string UnixGetPathWithoutExtension(string path)
-        {
-            string extension = UnixGetPathExtension(path);
-            return extension == null ? path : path.Substring(0, path.Length - extension.Length);
-        }
-
         public static string UnixPathCombine(string path1, string path2)
         {
             if (string.IsNullOrEmpty(path1))

@@ -1,14 +1,13 @@
 using System;
 using System.IO;
 using System.Linq;
-using iExplorer.Disk_Mounting;
 using Xunit;
 
 namespace iExplorer.Tests
 {
     /// <summary>
-    /// The host programs the C# program starts (the backup tool and the driver installer), run through the
-    /// program's own calls: their stand-ins are copied beside the program by its build.
+    /// The host program the C# program starts to make a backup (the backup tool), run through the program's
+    /// own calls: its stand-in is copied beside the program by its build.
     /// </summary>
     public class HostProgramTests
     {
@@ -60,15 +59,6 @@ namespace iExplorer.Tests
                 Assert.True(backup.BackupIsReady);
             }
             finally { Properties.Settings.Default.CreateNewBackupRootDirectory = ""; }
-        }
-
-        [Fact]
-        public void DriverInstallerMarksTheDriverInstalled()
-        {
-            Environment.SetEnvironmentVariable("CALLBACKFS_STATE_DIR", TempFolder());
-            Assert.False(DiskMount.IsCBFSInstalled());
-            CBFSInstaller.Install();
-            Assert.True(DiskMount.IsCBFSInstalled());
         }
     }
 }

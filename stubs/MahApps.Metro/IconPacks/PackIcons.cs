@@ -7,41 +7,20 @@ namespace MahApps.Metro.IconPacks
 {
     public enum PackIconFontAwesomeKind
     {
-        BookmarkRegular,
-        CalendarAltSolid,
         CheckCircleSolid,
         CircleO,
         CloudUploadAltSolid,
-        CogsSolid,
-        CompassSolid,
         ExclamationTriangleSolid,
         GripLinesVertical,
-        ImagesSolid,
-        LevelUpAltSolid,
-        MicrophoneAltSolid,
-        MusicSolid,
-        PhoneSolid,
         QuestionCircleSolid,
-        SdCardSolid,
         SearchSolid,
-        StickyNoteSolid,
         TimesCircleSolid,
-        VoicemailSolid,
         iCloudUploadSolid,
     }
 
     public enum PackIconMaterialKind
     {
-        AccountBook,
-        Apps,
-        FileDocument,
-        Folder,
-        History,
-        Message,
         Microphone,
-        VoiceChat,
-        Voicemail,
-        ZipBoxOutline,
     }
 
     public enum PackIconPhosphorIconsKind

@@ -33,6 +33,13 @@ namespace iExplorer
 
 		public override void OnCurrentParentFSIChanged() => OnPropertyChanged(nameof(Chats));
 
+		// The load that parses the messages database ends here: the chats read from it are read again.
+		protected override void FileSystemItem_ActiveFSIChildrenChanged(object sender, System.EventArgs e)
+		{
+			base.FileSystemItem_ActiveFSIChildrenChanged(sender, e);
+			OnPropertyChanged(nameof(Chats));
+		}
+
 		Chat SelectedChat => lb_Chats.SelectedItem as Chat;
 
 		// In the conversation's order, whatever the order they were picked in.
