@@ -58,13 +58,16 @@ Public Class ExplorerTests
     Public Sub CopyToPC_MarkerDroppedInFolderCopiesListedFilesThere()
         Dim drop As String = Path.Combine(fx.Root, "drop")
         File.WriteAllText(Path.Combine(drop, "song.mp3"), "an older copy")
-        File.WriteAllText(Path.Combine(drop, "list." + Form1.FSMExtension), "Phone/Media/Music/song.mp3" & vbLf & "Phone/Media/DCIM/100APPLE/IMG_0001.JPG" & vbLf)
-        ExplorerFixture.WaitForFile(Path.Combine(drop, "IMG_0001.JPG"))
-        ExplorerFixture.WaitForFile(Path.Combine(drop, "song 1.mp3"))
+        Dim marker As String = Path.Combine(drop, "list." + Form1.FSMExtension)
+        File.WriteAllText(marker, "Phone/Media/Music/song.mp3" & vbLf & "Phone/Media/DCIM/100APPLE/IMG_0001.JPG" & vbLf)
+        ' The program takes the marker (reads and deletes it) and copies while it holds the form's lock:
+        ' once the marker is gone, the lock is free again when the copy has ended.
+        fx.WaitFor(Function() Not File.Exists(marker), "marker taken")
+        SyncLock fx.Form
+        End SyncLock
         Assert.Equal(File.ReadAllBytes(fx.OnPhone("DCIM/100APPLE/IMG_0001.JPG")), File.ReadAllBytes(Path.Combine(drop, "IMG_0001.JPG")))
         Assert.Equal(3000, New FileInfo(Path.Combine(drop, "song 1.mp3")).Length)
         Assert.Equal("an older copy", File.ReadAllText(Path.Combine(drop, "song.mp3")))
-        Assert.False(File.Exists(Path.Combine(drop, "list." + Form1.FSMExtension)))
     End Sub
 
     <Fact>
