@@ -1,6 +1,6 @@
 namespace iExplorer
 {
-	// The track the HUD shows (the media list's Track Info), as the older HUD filled it.
+	// The track the HUD shows (the media list's Track Info): moved here from the older HUD (IEMediaTrackInfoHUD.2.xaml.cs).
 	public partial class IEMediaTrackInfoHUD
 	{
 		public void UpdateInfo(IEFSIMediaTrack trackFSI, string deviceName)
@@ -55,6 +55,8 @@ namespace iExplorer
 			if (!string.IsNullOrEmpty(thisMediaTrack.composer))
 				lbl_Composer.Content = thisMediaTrack.composer;
 
+			// existsIniTunes is compared with true so that a false or null value leaves the
+			// default "No".
 			if (thisMediaTrack.existsIniTunes == true)
 				lbl_iTunesStatus.Content = "Yes";
 

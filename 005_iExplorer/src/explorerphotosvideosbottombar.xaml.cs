@@ -87,9 +87,10 @@ namespace iExplorer
             }
             else //get all of the children of the root | albums/photos
             {
-                foreach (IEFileSystemItem fsi in _currentFSI.NearestAncestorOfType(FSItemType.PhotosRoot).Children)
+                var photosRoot = _currentFSI.NearestAncestorOfType(FSItemType.PhotosRoot);
+                foreach (IEFileSystemItem fsi in photosRoot.Children)
                     loosePhotos.Add(fsi);
-                foreach (IEFileSystemItem album in _currentFSI.NearestAncestorOfType(FSItemType.PhotosRoot).NavbarChildren)
+                foreach (IEFileSystemItem album in photosRoot.NavbarChildren)
                     albums.Add(album);
             }
 

@@ -53,28 +53,6 @@ namespace iExplorer.Main_Window.Special_Views.Media.Post_Auto_Transfer
             stackPanel_Name.Children.Add(labelItemName);
         }
 
-        /// <summary>
-        /// Clears first, so calling this again replaces the rows instead of appending to them.
-        /// </summary>
-        public void UpdateDisplayResults(iTunesRecoverResults results)
-        {
-            stackPanel_Count.Children.Clear();
-            stackPanel_Name.Children.Clear();
-
-            // The casts truncate the counts to int.
-            AddResultData((int)results.transferredSongs, "Song");
-            AddResultData((int)results.transferredMovies, "Movie");
-            AddResultData((int)results.transferredTvShows, "TV Show");
-            // The labels and fields are not paired one-to-one: music videos are listed both as
-            // "Song" and as "Music Video", and the song count also fills "iTunes U".
-            AddResultData((int)results.transferredMusicVideos, "Song");
-            AddResultData((int)results.transferredPodcasts, "Podcast");
-            AddResultData((int)results.transferredRingtones, "Ringtone");
-            AddResultData((int)results.transferredVoiceMemos, "Voice Memo");
-            AddResultData((int)results.transferredMusicVideos, "Music Video");
-            AddResultData((int)results.transferredSongs, "iTunes U");
-        }
-
         private void btn_RateAndReview_Click(object sender, RoutedEventArgs e)
         {
             _parentWindow.ShowReviewScreen();
