@@ -285,7 +285,8 @@ namespace TorriVo
             {
                 rs.Write(buffer, 0, bytesRead);
             }
-            rs.Write(start, 0, start.Length);
+            byte[] trailer = System.Text.Encoding.ASCII.GetBytes(String.Format("\r\n--{0}--\r\n", boundary));
+            rs.Write(trailer, 0, trailer.Length);
             fileStream.Close();
             
             // This must be set before GetRequestStream; afterwards the request no longer accepts a
