@@ -75,7 +75,7 @@ namespace BriviTor_WPF
 
         private String downloadURL(String targetURL)
         {
-            String[] urlComponenets = targetURL.Split('/');
+            String[] urlComponenets = targetURL.Split('?')[0].Split('/');
             String filename = urlComponenets[urlComponenets.Length - 1];
 
             String targetPath = pathInTempFolder(filename);
@@ -92,20 +92,22 @@ namespace BriviTor_WPF
                 }
             }
 
+            FileStream fileWriteStream = null;
+            bool completed = false;
             try
             {
                 WebRequest webRequest = WebRequest.Create(targetURL);
                 webRequest.Timeout = 2000;
 
                 HttpWebResponse webResponse = (HttpWebResponse)webRequest.GetResponse();
-                totalFileSize = (ulong)webResponse.ContentLength;
+                totalFileSize = webResponse.ContentLength > 0 ? (ulong)webResponse.ContentLength : 0;
 
                 Stream responseStream = webResponse.GetResponseStream();
                 Stream networkStream = webResponse.GetResponseStream();
 
                 totalBytesDownloaded = 0;
 
-                FileStream fileWriteStream = new FileStream(targetPath, FileMode.CreateNew);
+                fileWriteStream = new FileStream(targetPath, FileMode.CreateNew);
 
                 byte[] fileBuffer = new byte[4097];
                 int bytesRead = responseStream.Read(fileBuffer, 0, 4096);
@@ -123,12 +125,18 @@ namespace BriviTor_WPF
 
                 fileWriteStream.Close();
                 responseStream.Close();
+                completed = true;
             }
             catch (Exception error) 
             { 
                 MessageBox.Show(LocalizedResources.txtErrorSavingUpdatedVersion + "\r\n\r\nError code = " + error.ToString()); 
             }
 
+            if (!completed)
+            {
+                if (fileWriteStream != null) { try { fileWriteStream.Close(); File.Delete(targetPath); } catch { } }
+                return null;
+            }
             if (!File.Exists(targetPath)) { targetPath = null; }
             return targetPath;
         }
@@ -161,6 +169,7 @@ namespace BriviTor_WPF
                         s.Close();
                         break;
                     }
+                    Directory.CreateDirectory(Path.GetDirectoryName(exeFilename));
                     FileStream streamWriter = File.Create(exeFilename);
 
                     byte[] data = new byte[2048 + 1];
