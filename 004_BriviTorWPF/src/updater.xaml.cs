@@ -111,7 +111,12 @@ namespace BriviTor_WPF
 
         private void threadStart_checkUrlForUpdateWithCallbackDelegate(String upgradeURL, UpdaterCallback callbackDel)
         {
-           checkUrlForUpdate(upgradeURL);
+           UpdateCheckResult r = checkUrlForUpdate(upgradeURL);
+           if (r == UpdateCheckResult.UpdateIsAvailable)
+           {
+               this.Dispatcher.Invoke((Action)(() => { this.Closed += (s, e) => callbackDel.finishedCheckingForUpdate(this.shouldCloseProgram); }));
+               return;
+           }
            
            callbackDel.finishedCheckingForUpdate(this.shouldCloseProgram);
         }
