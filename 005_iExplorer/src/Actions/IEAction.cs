@@ -70,7 +70,7 @@ namespace iExplorer.Actions
             // thumbnail requests, goes to the operation queue.
             if (act.Type == IEActionType.iTunesTrackImport || act.Type == IEActionType.iTunesTrackApplyMetaData || act.Type == IEActionType.iTunesPlaylistImport)
             {
-                ITunesImportQueue.Enqueue(act);
+                lock (ITunesImportQueue) ITunesImportQueue.Enqueue(act);
 
                 if (updateDetailsNow == true)
                 {
@@ -84,7 +84,7 @@ namespace iExplorer.Actions
             }
             else
             {
-                OperationQueue.Enqueue(act);
+                lock (OperationQueue) OperationQueue.Enqueue(act);
 
                 if (updateDetailsNow == true)
                 {
@@ -118,11 +118,19 @@ namespace iExplorer.Actions
         {
             try
             {
-                // The check and the set of the running flag are not one atomic step, so two tasks
-                // started together can both pass it.
-                if (b_runITunesQueueIsRunning == false)
+                // The check and the set of the running flag are one atomic step under the queue
+                // lock, so only one task started together can pass it.
+                bool startConsumer = false;
+                lock (ITunesImportQueue)
                 {
-                    b_runITunesQueueIsRunning = true;
+                    if (b_runITunesQueueIsRunning == false)
+                    {
+                        b_runITunesQueueIsRunning = true;
+                        startConsumer = true;
+                    }
+                }
+                if (startConsumer)
+                {
 
                     // (the bottom bar has no cancel button: queued work is cancelled from its task)
                 
@@ -132,14 +140,17 @@ namespace iExplorer.Actions
                     {
                         IEAction act = null;
 
-                        if (ITunesImportQueue.Count > 0 && _cancelAllPressed == false)
+                        lock (ITunesImportQueue)
                         {
-                            act = ITunesImportQueue.Dequeue();
-                            ActionHistory.Add(act);
-                        }
-                        else
-                        {
-                            b_runITunesQueueIsRunning = false;
+                            if (ITunesImportQueue.Count > 0 && _cancelAllPressed == false)
+                            {
+                                act = ITunesImportQueue.Dequeue();
+                                ActionHistory.Add(act);
+                            }
+                            else
+                            {
+                                b_runITunesQueueIsRunning = false;
+                            }
                         }
 
                         if (act != null)
@@ -172,6 +183,7 @@ namespace iExplorer.Actions
             catch (Exception ex)
             {
                 TorriVo.LogViewer.LogEvent(0, "Caught exception in the RunITunesQueue Task: " + ex.ToString());
+                b_runITunesQueueIsRunning = false;
             }
         }
 
@@ -184,9 +196,17 @@ namespace iExplorer.Actions
             try
             {
 
-                if (b_runQueueIsRunning == false)
+                bool startConsumer = false;
+                lock (OperationQueue)
                 {
-                    b_runQueueIsRunning = true;
+                    if (b_runQueueIsRunning == false)
+                    {
+                        b_runQueueIsRunning = true;
+                        startConsumer = true;
+                    }
+                }
+                if (startConsumer)
+                {
                     // The media-transfer count is reset only when a new drain begins, so the limit
                     // applies per run of the queue, not per session.
                     _currentMediaTrackTransfers = 0;
@@ -197,18 +217,21 @@ namespace iExplorer.Actions
                     {
                         IEAction act = null;
 
-                        if (OperationQueue.Count > 0 && _cancelAllPressed == false)
+                        lock (OperationQueue)
                         {
-                            act = OperationQueue.Dequeue();
-                            ActionHistory.Add(act);
-                        }
-                        else if (ThumbnailQueue.Count > 0) // no longer used -- now the thumbnailer gets its own dedicated operation queue loading thing
-                        {
-                            act = ThumbnailQueue.Dequeue();
-                        }
-                        else
-                        {
-                            b_runQueueIsRunning = false;
+                            if (OperationQueue.Count > 0 && _cancelAllPressed == false)
+                            {
+                                act = OperationQueue.Dequeue();
+                                ActionHistory.Add(act);
+                            }
+                            else if (ThumbnailQueue.Count > 0) // no longer used -- now the thumbnailer gets its own dedicated operation queue loading thing
+                            {
+                                act = ThumbnailQueue.Dequeue();
+                            }
+                            else
+                            {
+                                b_runQueueIsRunning = false;
+                            }
                         }
 
                         if (act != null)
@@ -290,6 +313,7 @@ namespace iExplorer.Actions
             catch (Exception ex)
             {
                 TorriVo.LogViewer.LogEvent(0, "Caught exception in the RunQueue Task: " + ex.ToString());
+                b_runQueueIsRunning = false;
             }
         }
 
@@ -570,8 +594,8 @@ namespace iExplorer.Actions
         public static void cancelAll()
         {
             _cancelAllPressed = true;
-            OperationQueue.Clear();
-            ITunesImportQueue.Clear();
+            lock (OperationQueue) OperationQueue.Clear();
+            lock (ITunesImportQueue) ITunesImportQueue.Clear();
 
             if (_activeIEAction != null)
             {
