@@ -86,19 +86,19 @@ namespace iExplorer.Actions
                                 // After 20 seconds the track is marked as failed.
                                 Thread.Sleep(100);
                                 waitCounter++;
-                                // Reaching 200 marks the track failed, but the loop keeps polling
-                                // until InProgress turns false, so a success can overwrite the
-                                // failure later.
+                                // Reaching 200 marks the track failed and stops polling, so the
+                                // result is recorded only once.
                                 if (waitCounter == 200)
                                 {
                                     _srcTrack.Track.transferError = MPMediaTrackTransferErrorType.iTunesImportError;
                                     this.MarkiTunesImportActionCompleted(MPMediaTrackStatus.FailediTunesImport);
+                                    break;
                                 }
                             }
 
                             // If iTunes reports tracks but the count is zero, no status is set
                             // here and the track keeps the importing status.
-                            if (importStatus.Tracks != null)
+                            if (waitCounter < 200 && importStatus.Tracks != null)
                             {
 
                                 if (importStatus.Tracks.Count > 0)
@@ -116,7 +116,7 @@ namespace iExplorer.Actions
                                 }
 
                             }
-                            else if (_srcTrack.Track.TrackType == MPMediaTrackType.Ringtone)
+                            else if (waitCounter < 200 && _srcTrack.Track.TrackType == MPMediaTrackType.Ringtone)
                             {
                                 this._srcTrack.Track.transferError = MPMediaTrackTransferErrorType.NoError;
                                 this.MarkiTunesImportActionCompleted (MPMediaTrackStatus.OnDeviceAndPC);
