@@ -122,6 +122,10 @@ namespace iExplorer.Backup_Management.Encryption
             var persistantKey = key.Skip(4).Take(key.Length - 4).ToArray();
 
             Byte[] classKey = UnwrapClassKey(protectionClass, persistantKey);
+            if (classKey == null)
+            {
+                throw new ArgumentNullException("key", "Could not unwrap the class key for the item.");
+            }
 
             using (FileStream inputStream = File.Open(sourcePath, FileMode.Open, FileAccess.Read))
             {
