@@ -534,7 +534,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
                     // Child entries are attached only when the multivalue's own value is empty. A
                     // multivalue with a value therefore has null multiEntries.
-                    if (String.IsNullOrEmpty(multiValue.value.ToString()))
+                    if (multiValue.value == null || String.IsNullOrEmpty(multiValue.value.ToString()))
                     {
                         multiValue.multiEntries = getMultiEntriesForUID(ref multiValue.UID, ref multiValueEntries);
                     }
