@@ -139,14 +139,12 @@ namespace iExplorer.Database_Parsing.Backups.Calendar
 
                 RecurrenceRules.Where(r => r is DayOfWeekRecurrenceRule).Cast<DayOfWeekRecurrenceRule>().ForEach(dayRule =>
                 {
-                    rule.ByDay = new List<Ical.Net.Interfaces.DataTypes.IWeekDay>()
+                    if (rule.ByDay == null) rule.ByDay = new List<Ical.Net.Interfaces.DataTypes.IWeekDay>();
+                    rule.ByDay.Add(new WeekDay()
                     {
-                        new WeekDay()
-                        {
-                            DayOfWeek = dayRule.Day,
-                            Offset = dayRule.RelativePosition
-                        }
-                    };
+                        DayOfWeek = dayRule.Day,
+                        Offset = dayRule.RelativePosition
+                    });
                 });
 
                 RecurrenceRules.Where(r => r is MonthOfYearRecurrenceRule).Cast<MonthOfYearRecurrenceRule>().ForEach(monthRule =>
