@@ -282,8 +282,8 @@ namespace iExplorer.Database_Parsing.Backups.Calendar
             {
                 if (IsAllDay)
                 {
-                    // For all-day items this returns the end date, the same as DateAndTimeEndStr.
-                    return DateEnd?.ToShortDateString() ?? "";
+                    // For all-day items this returns only the start date.
+                    return DateStart?.ToShortDateString() ?? "";
                 }
                 else
                 {
