@@ -154,11 +154,10 @@ namespace iExplorer.Database_Parsing.Backups.Calendar
 		{
 			get
 			{
-				// For all-day events this shows the end date, not the start date, so start and end
-				// strings are identical.
+				// For all-day events this shows the start date only, with no time.
 				if (_isAllDayEvent)
 				{
-					DateTime dateAndTimeStart = _dateEnd.ToLocalTime();
+					DateTime dateAndTimeStart = _dateStart.ToLocalTime();
 					return dateAndTimeStart.ToShortDateString();
 				}
 				else if (!_dateStart.Equals(DateTime.MinValue))
@@ -272,7 +271,7 @@ namespace iExplorer.Database_Parsing.Backups.Calendar
 		#region ICS export methods
 		/// <summary>
 		/// Backslash must be escaped first; otherwise the backslashes added for ':' and ',' would
-		/// be doubled again. Semicolons and newlines pass through unchanged.
+		/// be doubled again. Semicolons are escaped and newlines become a literal "\n".
 		/// </summary>
 		public static String SanitizeForICS(String str)
 		{
@@ -284,6 +283,11 @@ namespace iExplorer.Database_Parsing.Backups.Calendar
 
 			if (str.Contains(","))
 				str = str.Replace(",", "\\,");
+
+			if (str.Contains(";"))
+				str = str.Replace(";", "\\;");
+
+			str = str.Replace("\r\n", "\\n").Replace("\n", "\\n").Replace("\r", "\\n");
 
 			return str;
 		}
