@@ -19,7 +19,7 @@ namespace iExplorer.Database_Parsing.Backups.Notes.Account
         /// <summary>
         /// Only ZACCOUNTTYPE 1 is Local. Any other value, or NULL, is Remote.
         /// </summary>
-        public override Type AccountType => (int?) DBRow.ValueOrDefault("ZACCOUNTTYPE") == 1 ? Type.Local : Type.Remote;
+        public override Type AccountType => (long?) DBRow.ValueOrDefault("ZACCOUNTTYPE") == 1 ? Type.Local : Type.Remote;
         public override string DisplayName => (string) DBRow.ValueOrDefault("ZNAME");
         public override string SortName => (string) DBRow.ValueOrDefault("ZACCOUNTNAMEFORACCOUNTLISTSORTING");
     }
