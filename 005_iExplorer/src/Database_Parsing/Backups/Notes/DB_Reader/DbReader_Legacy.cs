@@ -23,6 +23,7 @@ namespace iExplorer.Database_Parsing.Backups.Notes.DB_Reader
         /// query both depend on this key.
         /// </summary>
         private Dictionary<long, NoteAccount> AccountsByStoreId { get; } = new Dictionary<long, NoteAccount>();
+        private Dictionary<NoteFolder, long> StoreIdsByFolder { get; } = new Dictionary<NoteFolder, long>();
 
         public IOS4DbReader(IEBackupFSI backupFSI, string dbPath, IEnumerable<NoteAccount> iOS9Accts) : base(backupFSI, dbPath)
         {
@@ -126,6 +127,7 @@ namespace iExplorer.Database_Parsing.Backups.Notes.DB_Reader
                                 ChildrenCount = Convert.ToInt32(reader["noteCount"]),
                             };
                         folders.Add(folder);
+                        StoreIdsByFolder[folder] = (long)reader["ZSTORE"];
 
                         account.AddChild(folder);
                     }
@@ -139,9 +141,11 @@ namespace iExplorer.Database_Parsing.Backups.Notes.DB_Reader
             using (var conn = new SQLiteConnection(SQLiteHelper.GetPooledROConnString(DBPath)))
             {
                 conn.Open();
-                // AccountID is the account's ZDEFAULTSTORE value, the same kind of key as
-                // ZNOTE.ZSTORE.
-                string query = $"SELECT * FROM ZNOTE WHERE ZSTORE = {folder.Parent.AccountID}";
+                // The folder's own store is used when known. Otherwise AccountID, the account's
+                // ZDEFAULTSTORE value and the same kind of key as ZNOTE.ZSTORE, is used.
+                string query = StoreIdsByFolder.ContainsKey(folder)
+                    ? $"SELECT * FROM ZNOTE WHERE ZSTORE = {StoreIdsByFolder[folder]}"
+                    : $"SELECT * FROM ZNOTE WHERE ZSTORE = {folder.Parent.AccountID}";
                 using (var command = new SQLiteCommand(query, conn))
                 using (var reader = command.ExecuteReader())
                 {
