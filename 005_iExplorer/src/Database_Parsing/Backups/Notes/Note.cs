@@ -1,6 +1,7 @@
 using System;
 using System.ComponentModel;
 using System.Drawing;
+using System.Runtime.ExceptionServices;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Windows.Documents;
@@ -33,19 +34,26 @@ namespace iExplorer.Database_Parsing.Backups.Notes {
 				return null;
 
 			string serializedNote = null;
+			ExceptionDispatchInfo buildError = null;
 			var builderTask = Task.Factory.StartNew(() => {
 				// WPF elements need an STA thread. The document is built there and passed on as a
 				// XAML string, because the objects stay bound to the thread that made them.
 				var staThread = new Thread(() => {
-					var doc = BuildNoteContent(decryptor);
-					serializedNote = XamlWriter.Save(doc);
+					try {
+						var doc = BuildNoteContent(decryptor);
+						serializedNote = XamlWriter.Save(doc);
+					} catch (Exception ex) {
+						buildError = ExceptionDispatchInfo.Capture(ex);
+					}
 				});
 
 				staThread.SetApartmentState(ApartmentState.STA);
 				staThread.Start();
 				staThread.Join();
+				buildError?.Throw();
 			}).ContinueWith(t =>
 			{
+				t.GetAwaiter().GetResult();
 				// Parsing on the captured context makes the UI thread own the document. That
 				// requires LoadNoteContent to be called from the UI thread.
 				FlowDocumentContent = (FlowDocument)XamlReader.Parse(serializedNote);
@@ -67,7 +75,13 @@ namespace iExplorer.Database_Parsing.Backups.Notes {
 		public void LoadNoteContent() {
 			if (SerializedNote != null)
 				return;
-			var staThread = new Thread(() => SerializedNote = XamlWriter.Save(BuildNoteContent()));
+			var staThread = new Thread(() => {
+				try {
+					SerializedNote = XamlWriter.Save(BuildNoteContent());
+				} catch (Exception ex) {
+					TorriVo.LogViewer.LogEvent(TorriVo.LogLevel.ERROR, "Error building note: " + ex.Message);
+				}
+			});
 			staThread.SetApartmentState(ApartmentState.STA);
 			staThread.Start();
 			staThread.Join();
