@@ -441,6 +441,11 @@ namespace iExplorer.Database_Parsing.Backups.Notes.Notes
 
             //Copy video file to the notes temp directory
             var videoPath = attachmentPaths[noteAttachment.Locator];
+            if (videoPath == null)
+            {
+                HandleMissingAttachment();
+                return;
+            }
             // Each render copies to a fresh GUID name in the notes temp folder, so earlier copies
             // are never overwritten.
             var destinationPath = Path.Combine(IENotesDatabase.NotesTempFolder, Guid.NewGuid().ToString() + ".mov");
