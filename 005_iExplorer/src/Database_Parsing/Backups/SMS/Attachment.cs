@@ -135,7 +135,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
                 : null;
         private byte[] AttributionInfoRaw => SqlData.ValueOrDefault("attribution_info") as byte[];
         
-        public string MimeType => SqlData.ValueOrDefault("mime_type").ToString();
+        public string MimeType => SqlData.ValueOrDefault("mime_type")?.ToString() ?? "";
         
         public string UTI => SqlData.ValueOrDefault("uti").ToString();
 
@@ -154,9 +154,9 @@ namespace iExplorer.Database_Parsing.Backups.SMS
         public bool IsFileType => !IsVCardType && !IsImageType;
 
         /// <summary>
-        /// Only a stored true hides the attachment; null or a missing column shows it.
+        /// Only a stored true or nonzero value hides the attachment; null or a missing column shows it.
         /// </summary>
-        public bool HideAttachment => (bool?) SqlData.ValueOrDefault("hide_attachment") == true;
+        public bool HideAttachment => Convert.ToBoolean(SqlData.ValueOrDefault("hide_attachment"));
         #endregion
         
         #region Files
