@@ -290,11 +290,11 @@ namespace iExplorer.Database_Parsing.Backups.SMS
                         {
                             foreach (string info in attInfo)
                             {
-                                // Part files are matched to a message by the row ID followed by a
-                                // dash somewhere in the path, and preview files are skipped. Only
+                                // Part files are matched to a message by a path segment starting
+                                // with the row ID and a dash, and preview files are skipped. Only
                                 // the first JPEG piece triggers the scan, because of the break
                                 // after it, so every matching file is added once per message.
-                                if (info.Contains(msg._rowID.ToString() + "-") && !(info.EndsWith("preview")))
+                                if (info.Contains("/" + msg._rowID.ToString() + "-") && !(info.EndsWith("preview")))
                                 {
                                     foundImage = true;
                                     IEBackupPathFSI fsi = _backupRootFSI.fsi_BackupExplorer.GetBackupPathFSI("MediaDomain", info);
@@ -319,6 +319,8 @@ namespace iExplorer.Database_Parsing.Backups.SMS
                             // An absolute file name is mapped into the backup by keeping the part
                             // from "/SMS/" onward under "/Library". Any other name is looked up in
                             // the camera roll folder. An absolute path without "/SMS/" is ignored.
+                            if (String.IsNullOrEmpty(att.fileName))
+                                continue;
                             if(att.fileName[0] =='/'){
                                 String structure = att.fileName;
                                 int indOfSMS = structure.IndexOf("/SMS/");
@@ -377,6 +379,10 @@ namespace iExplorer.Database_Parsing.Backups.SMS
                         IESMSMessageItem newsms = msg.Clone(_backupRootFSI, true, false, 0);
                         _smsList.Insert(ind, newsms);
                     }
+                    else
+                    {
+                        ind--;
+                    }
 
                     for (int attindex = 0; attindex < msg.AttachmentFSIs.Count; attindex++)
                     {
@@ -390,8 +396,8 @@ namespace iExplorer.Database_Parsing.Backups.SMS
                         //accommodate for if there previously was no text.
                         ind++;
                         // Each image clone goes right after the previous entry. When the message
-                        // had no text, nothing was reinserted at the old index, so the index can
-                        // move past the end of the list. Appending keeps the insert inside the
+                        // had no text, the index was stepped back first, so the first image
+                        // takes the old index. Appending keeps the insert inside the
                         // list's bounds.
                         if (ind > _smsList.Count)
                             _smsList.Add(newsms);
