@@ -1004,7 +1004,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
         /// <summary>
         /// idx must be a valid index into _attachmentFSIs when cloneAttachments is true.
         /// _attachmentGuids, _pieces and _recipients are shared with the clone, not copied. Unlike
-        /// CopyBasics, _SmsDbType, _is_from_me and _dateTimeValue are not copied.
+        /// CopyBasics, _dateTimeValue is not copied.
         /// </summary>
         public IESMSMessageItem Clone(IEBackupFSI buRootFSI, bool cloneMessage, bool cloneAttachments, int idx)
         {
@@ -1047,7 +1047,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
             else
             {
                 // cleared message but we dont want to show
-                this._msgOverride = true;
+                ret._msgOverride = true;
             }
             ret._myPhoneNumber            = this._myPhoneNumber;       
             ret._pieces                   = this._pieces;              
@@ -1055,6 +1055,9 @@ namespace iExplorer.Database_Parsing.Backups.SMS
             ret._rowID                    = this._rowID;               
             ret._textVisibility           = this._textVisibility;      
             ret._UIFlags                  = this._UIFlags;             
+            ret._SmsDbType                = this._SmsDbType;
+            ret._is_from_me               = this._is_from_me;
+            ret._useIMessageDateFormatAnyways = this._useIMessageDateFormatAnyways;
 
             return ret;
         }
@@ -1281,7 +1284,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
         /// <summary>
         /// Returns this item itself when no split is needed. Otherwise it returns new items in this
         /// order: text parts (or the whole text), then one item per attachment. Each new item is
-        /// built by CopyBasics, so flags, _pieces and _attachmentGuids are not carried over.
+        /// built by CopyBasics, so _pieces and _attachmentGuids are not carried over.
         /// </summary>
         public IESMSMessageItem[] SplitMessage()
         {
@@ -1329,9 +1332,9 @@ namespace iExplorer.Database_Parsing.Backups.SMS
         }
 
         /// <summary>
-        /// A shallow copy of the identity and date fields. _flags, _pieces, _message,
+        /// A shallow copy of the identity, flag and date fields. _pieces, _message,
         /// _attachmentGuids and the visibilities other than image are left at their defaults.
-        /// Without _flags, OwnerIsSelf on the copy can differ from this item's value for non-IOS6
+        /// Copying _flags keeps OwnerIsSelf on the copy equal to this item's value for non-IOS6
         /// rows with MadridFlags of 0.
         /// </summary>
         private IESMSMessageItem CopyBasics()
@@ -1342,6 +1345,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
                 _contactName = this._contactName,
                 _date = this._date,
                 _dateTimeValue = this._dateTimeValue,
+                _flags = this._flags,
                 _groupID = this._groupID,
                 _imageMargin = this._imageMargin,
                 _imageVisibility = this._imageVisibility,
