@@ -457,9 +457,8 @@ namespace iExplorer.Database_Parsing.Backups.Safari
 
             IESafariBookmarkObject olderGroup = new IESafariBookmarkObject("Older", true, 0);
             olderGroup._historyGroupDaysAgo = beforeDays;
-            // Older spans days -399 to -35, so visits older than roughly 400 days fall into no
-            // group.
-            olderGroup._historyGroupDuration = 365;
+            // Older spans every day before -34, reaching back to DateTime.MinValue.
+            olderGroup._historyGroupDuration = (Int32)(DateTime.Today - DateTime.MinValue).TotalDays + beforeDays + 1;
             groups.Add(olderGroup);
 
             return groups;
@@ -475,13 +474,14 @@ namespace iExplorer.Database_Parsing.Backups.Safari
 
             SQLiteConnection dbConnection = null;
             SQLiteCommand bookmarksSQLCommand = null;
-            // Rows are assumed to come back with every parent before its children, since each
-            // child is attached by looking up an already read parent.
+            // Rows whose parent has not been read yet are held back and attached after all rows
+            // are read.
             SQLiteDataReader bookmarksReader = ParserUtilities.SQLConnectCommandExecute(bookmarksDBPath, "bookmarks", ref dbConnection, ref bookmarksSQLCommand);
 
             IESafariBookmarkObject root = null;
             if (bookmarksReader != null)
             {
+                List<KeyValuePair<UInt32, IESafariBookmarkObject>> pending = new List<KeyValuePair<UInt32, IESafariBookmarkObject>>();
                 while (bookmarksReader.Read())
                 {
                     String name = ParserUtilities.ConvertSQLToString(bookmarksReader["title"]);
@@ -504,10 +504,28 @@ namespace iExplorer.Database_Parsing.Backups.Safari
                     else
                     {
                         parentID = ParserUtilities.PolishRawSQLUInt(parentIDObj);
-                        // Throws if no root has been read yet or the parent row was not seen,
-                        // because the result is used without a null check.
-                        IESafariBookmarkObject parentBookmark = IESafariBookmarkObject.bookmarkObjWithRowID(parentID, root);
-                        parentBookmark.Children.Add(bookmark);
+                        // Held back if no root has been read yet or the parent row was not seen.
+                        IESafariBookmarkObject parentBookmark = root == null ? null : IESafariBookmarkObject.bookmarkObjWithRowID(parentID, root);
+                        if (parentBookmark != null)
+                            parentBookmark.Children.Add(bookmark);
+                        else
+                            pending.Add(new KeyValuePair<UInt32, IESafariBookmarkObject>(parentID, bookmark));
+                    }
+                }
+
+                Boolean attached = true;
+                while (attached && root != null && pending.Count > 0)
+                {
+                    attached = false;
+                    for (Int32 i = pending.Count - 1; i >= 0; i--)
+                    {
+                        IESafariBookmarkObject parentBookmark = IESafariBookmarkObject.bookmarkObjWithRowID(pending[i].Key, root);
+                        if (parentBookmark != null)
+                        {
+                            parentBookmark.Children.Add(pending[i].Value);
+                            pending.RemoveAt(i);
+                            attached = true;
+                        }
                     }
                 }
             }
