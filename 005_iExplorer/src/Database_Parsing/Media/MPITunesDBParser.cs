@@ -128,10 +128,8 @@ namespace iExplorer.Database_Parsing.Media
                 // A header under 212 bytes gives a negative count, which the BinaryReader rejects.
                 skipthis = readBoundedBytes((int)header_length - 212);
 
-                // With zero children the unsigned "mhodChildren - 1" wraps to uint.MaxValue, so
-                // this loop runs until the stream ends. Records with no children need this in
-                // mind.
-                for (int mhodRun = 0; mhodRun <= (mhodChildren - 1); mhodRun++)
+                // A record with zero children runs no iterations here.
+                for (int mhodRun = 0; mhodRun < mhodChildren; mhodRun++)
                 {
                     br.ReadChars(4);
                     uint mhodheader_length = br.ReadUInt32();
@@ -193,9 +191,8 @@ namespace iExplorer.Database_Parsing.Media
                         skipthis = readBoundedBytes((int)mhodtotal_length - 16);
                     }
                 }
-                // Throws NullReferenceException if the track had no type 6 record, and that aborts
-                // the whole parse.
-                fsiMediaTrack.isProtected = fsiMediaTrack.fileType.Contains("Protected");
+                // A track with no type 6 record (such as one with no children) is not protected.
+                fsiMediaTrack.isProtected = fsiMediaTrack.fileType != null && fsiMediaTrack.fileType.Contains("Protected");
 
                 muslib.Add(fsiMediaTrack);
             }
