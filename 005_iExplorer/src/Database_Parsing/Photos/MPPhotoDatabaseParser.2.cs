@@ -42,11 +42,12 @@ namespace iExplorer.Database_Parsing.Photos {
        */
 		private void ParserThreadStart() {
 			try {
-				// The stream is never closed here, so the file stays open after parsing.
-				FileStream fs = new FileStream(_databaseLocalPath, FileMode.Open);
-				_br = new BinaryReader(fs, Encoding.UTF8);
+				// The stream is closed once parsing finishes.
+				using(FileStream fs = new FileStream(_databaseLocalPath, FileMode.Open)) {
+					_br = new BinaryReader(fs, Encoding.UTF8);
 
-				StartReadingDatabase();
+					StartReadingDatabase();
+				}
 
 				_deviceRootFSI.DeviceDatabaseManager.PhotosDBStatus = IEDeviceDatabaseManager.DatabaseStatus.Loaded;
 			} catch (Exception ex) {
@@ -67,8 +68,7 @@ namespace iExplorer.Database_Parsing.Photos {
       * assumes that the PhotoDatabase has already been loaded into the local path set by StartParsing.
       */
 		private void StartReadingDatabase() {
-			// Parse errors are swallowed here, so the caller still marks the database as Loaded
-			// even though nothing was stored.
+			// Parse errors are logged and passed on, so the caller marks the database as failed.
 			try {
 				// create the new classic database object
 				IEClassicPhotosDatabase cpd = new IEClassicPhotosDatabase();
@@ -104,6 +104,7 @@ namespace iExplorer.Database_Parsing.Photos {
 			}
 			catch(Exception ex) {
 				Console.WriteLine(ex.ToString());
+				throw;
 			}
 		}
 
