@@ -93,6 +93,7 @@ namespace iExplorer.Database_Parsing.Photos
             catch (Exception e)
             {
                 Console.WriteLine(e.ToString());
+                throw;
             }
         }
 
@@ -137,7 +138,7 @@ namespace iExplorer.Database_Parsing.Photos
 
             _br.ReadBytes((int)headerLen - 12);
 
-            PodImageData[] images = new PodImageData[numImages + 1];
+            PodImageData[] images = new PodImageData[numImages];
 
             for (int picNum = 0; picNum < numImages; picNum++)
             {
