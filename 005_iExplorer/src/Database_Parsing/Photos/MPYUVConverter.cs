@@ -48,19 +48,19 @@ namespace iExplorer.Database_Parsing.Photos
         }
 
         /// <summary>
-        /// For IDs 1067 and 1019 the output is always 720x480, whatever was passed in. This must
+        /// For ID 1067 the output is always 720x480, whatever was passed in. This must
         /// stay in step with YV12toRGP. Yuy2toRgb itself uses the dimensions it is given.
         /// </summary>
         public static int outputHeight(uint corID, uint h)
         {
-            if (corID == 1067 || corID == 1019)
+            if (corID == 1067)
                 return 480;
             return (int)h;
         }
 
         public static int outputWidth(uint corID, uint w)
         {
-            if (corID == 1067 || corID == 1019)
+            if (corID == 1067)
                 return 720;
             return (int)w;
         }
