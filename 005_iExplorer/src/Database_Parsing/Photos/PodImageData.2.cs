@@ -137,12 +137,14 @@ namespace iExplorer.Database_Parsing.Photos
 
         public System.Drawing.Bitmap getImageForImageData(bool getLargeImage)
         {
-            // A large request goes straight to the full-resolution file when the database says one
+            // A large request tries the full-resolution file first when the database says one
             // exists; this throws if ClassicPhotosDatabase is null.
             if (getLargeImage && _deviceRootFSI.DeviceDatabaseManager.ClassicPhotosDatabase.imageFormat.fullResAvailable) {
-                return getFullResolutionImage();
+                System.Drawing.Bitmap fullResImage = getFullResolutionImage();
+                if (fullResImage != null)
+                    return fullResImage;
             }
-            else {
+            {
 
                 IEPodSubImageData subImgData = null;
                 if (getLargeImage) {
