@@ -147,7 +147,7 @@ namespace iExplorer.Database_Parsing.Photos
 
         public Bitmap getImageForImageData(bool getLargeImage)
         {
-            if (getLargeImage && this._deviceRootFSI.DeviceDatabaseManager.ClassicPhotosDatabase.imageFormat.fullResAvailable)
+            if (getLargeImage && this._deviceRootFSI.DeviceDatabaseManager.ClassicPhotosDatabase != null && this._deviceRootFSI.DeviceDatabaseManager.ClassicPhotosDatabase.imageFormat.fullResAvailable)
             {
                 return this.getFullResolutionImage();
             }
