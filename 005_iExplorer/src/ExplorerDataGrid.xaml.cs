@@ -615,7 +615,7 @@ namespace iExplorer
         }
 
         // Reveal
-        private void Reveal_Click(object sender, RoutedEventArgs e) => MPUtilities.RevealInExplorer(SelectedItems?.Select(x=>x.LocalPath).ToList());
+        private void Reveal_Click(object sender, RoutedEventArgs e) => MPUtilities.RevealInExplorer(RevealTarget?.Select(x=>x.LocalPath).ToList());
 
         // Bookmark
         private void ToggleBookmark_Click(object sender, RoutedEventArgs e) => SelectedItemOrParent?.Action_ToggleBookmark();
