@@ -447,7 +447,7 @@ namespace iExplorer.File_System_Item.Photos.FSIs {
                 : FirstAsset?.SpecialImage ?? base.SpecialImage;
 
         public override void CreateThumbnail() {
-            if(AlbumType != PhotoAlbumType.Person) base.CreateThumbnail();
+            if(AlbumType != PhotoAlbumType.Person) { base.CreateThumbnail(); return; }
 
             // Crops the key face's asset to the face rectangle. If the face, its asset or the
             // asset's file reference is null, the status becomes NotAvailable.
