@@ -199,7 +199,7 @@ namespace iExplorer.File_System_Item.Photos {
         }
       }
 
-      public Dictionary<string, object> ReverseLocationData => PlistCS.Plist.readPlist(ZREVERSELOCATIONDATA) as Dictionary<string, object>;
+      public Dictionary<string, object> ReverseLocationData => ZREVERSELOCATIONDATA != null ? PlistCS.Plist.readPlist(ZREVERSELOCATIONDATA) as Dictionary<string, object> : null;
     }
 
     /// <summary>
@@ -452,7 +452,7 @@ namespace iExplorer.File_System_Item.Photos {
       string RawTable.TableName => TableName;
       List<string> RawTable.ActiveColumns => ActiveColumns;
 
-      public static string TableName => "ZPERSON";
+      public static string TableName => "ZDETECTEDFACE";
       public static List<string> ActiveColumns => new List<string> { "Z_PK", "Z_ENT", "Z_OPT", "ZASSETVISIBLE", "ZCLOUDLOCALSTATE", "ZCLUSTERSEQUENCENUMBER", "ZCONFIRMEDFACECROPGENERATIONSTATE", "ZEXPRESSIONTYPE1", "ZEXPRESSIONTYPE2", "ZEXPRESSIONTYPE3", "ZFACEALGORITHMVERSION", "ZHASSMILE", "ZHIDDEN", "ZISINTRASH", "ZISLEFTEYECLOSED", "ZISRIGHTEYECLOSED", "ZMANUAL", "ZNAMESOURCE", "ZQUALITYMEASURE", "ZSOURCEHEIGHT", "ZSOURCEWIDTH", "ZASSET", "Z27_ASSET", "ZFACECROP", "ZFACEGROUP", "ZFACEGROUPBEINGKEYFACE", "ZFACEPRINT", "ZPERSON", "ZPERSONBEINGKEYFACE", "ZADJUSTMENTVERSION", "ZBLURSCORE", "ZCENTERX", "ZCENTERY", "ZEXPRESSIONCONFIDENCE", "ZEXPRESSIONSCORE1", "ZEXPRESSIONSCORE2", "ZEXPRESSIONSCORE3", "ZLEFTEYEX", "ZLEFTEYEY", "ZMOUTHX", "ZMOUTHY", "ZPOSEPITCH", "ZPOSEROLL", "ZPOSEYAW", "ZRIGHTEYEX", "ZRIGHTEYEY", "ZSIZE", "ZMASTERIDENTIFIER", "ZUUID" };
 
       public long? Z_PK { get; set; }
