@@ -124,6 +124,17 @@ namespace iExplorer
         }
 
 
+        private ABPerson GetPersonAtPoint(Point p)
+        {
+            HitTestResult res = VisualTreeHelper.HitTest(this.personsDataGrid, p);
+            DependencyObject dep = res != null ? res.VisualHit : null;
+            while ((dep != null) && !(dep is DataGridRow))
+            {
+                dep = VisualTreeHelper.GetParent(dep);
+            }
+            return dep != null ? ((DataGridRow)dep).Item as ABPerson : null;
+        }
+
         private void personsDataGrid_PreviewMouseMove(object sender, MouseEventArgs e)
         {
             if (e.LeftButton == MouseButtonState.Pressed)
@@ -133,9 +144,10 @@ namespace iExplorer
 
                 // Dragging from an unselected row first makes that row the selection, so the drag
                 // carries what is under the pointer.
-                if (!selectedItems.Contains(fsi))
+                ABPerson person = GetPersonAtPoint(e.GetPosition(personsDataGrid));
+                if (!this.personsDataGrid.SelectedItems.Contains(person))
                 {
-                    this.personsDataGrid.SelectedItem = fsi;
+                    this.personsDataGrid.SelectedItem = person;
                     List<IEFileSystemItem> newSelectedItems = SelectedItems;
 
                     // When not registered, the drag is capped at the first five selected items;
