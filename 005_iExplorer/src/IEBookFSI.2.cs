@@ -19,8 +19,8 @@ namespace iExplorer
     {
         /// <summary>
         /// Set from the catalogue's "Path" entry; stays null when the folder has no child with that
-        /// path. Only ReadBytes, CachedFilePath and CachedFilePathIsLoaded check for null, so every
-        /// other forwarding member throws in that case.
+        /// path. Only ReadBytes, CachedFilePath, CachedFilePathIsLoaded and the date, size, image
+        /// and type members check for null, so every other forwarding member throws in that case.
         /// </summary>
         private IEDevicePathFSI _targetFSI;
 
@@ -72,10 +72,14 @@ namespace iExplorer
 
             if (extension != null)
             {
-                // This appends the device file's extension, or replaces any text after the last
-                // dot in the name. For example "Twain - Tom Sawyer" with extension "epub" becomes
+                // This appends the device file's extension unless the name already ends with it.
+                // For example "Twain - Tom Sawyer" with extension "epub" becomes
                 // "Twain - Tom Sawyer.epub".
-                displayName = Path.ChangeExtension(displayName, extension);
+                string suffix = "." + extension.TrimStart('.');
+                if (displayName != null && !displayName.EndsWith(suffix, StringComparison.OrdinalIgnoreCase))
+                {
+                    displayName += suffix;
+                }
             }
 
             _displayName = displayName;
@@ -101,12 +105,12 @@ namespace iExplorer
 
         public override DateTime? DateModified
         {
-            get { return _targetFSI.DateModified; }
+            get { return _targetFSI != null ? _targetFSI.DateModified : null; }
         }
 
         public override ulong? FileLength
         {
-            get { return _targetFSI.FileLength; }
+            get { return _targetFSI != null ? _targetFSI.FileLength : null; }
         }
 
         public override IECenterAreaViewMode CenterAreaViewMode
@@ -153,7 +157,7 @@ namespace iExplorer
 
         public override ImageSource DisplayImage
         {
-            get { return _targetFSI.DisplayImage; }
+            get { return _targetFSI != null ? _targetFSI.DisplayImage : null; }
             // The image always comes from the target file, so any assigned value is dropped.
             set { ; }
         }
@@ -185,7 +189,7 @@ namespace iExplorer
 
         public override string TypeString
         {
-            get { return _targetFSI.TypeString; }
+            get { return _targetFSI != null ? _targetFSI.TypeString : null; }
         }
 
         public override void CreateThumbnail()
