@@ -13,7 +13,7 @@ namespace iExplorer
 	/// <summary>
 	/// Interaction logic for IEBottomBarControl.xaml
 	/// </summary>
-	internal partial class IEBottomBarControl : UserControl
+	public partial class IEBottomBarControl : UserControl
 	{
 		// MainWindow accessor
 		public IEMainWindow MainWindow;
