@@ -56,8 +56,8 @@ namespace iExplorer
         /// Rebuilds every appointment from scratch and adds each shown date to the event's
         /// frequencyDates. An event is shown if it has a summary or its start is DateTime.MinValue.
         /// Its colour comes from the first group other than "(All)" that contains it. If no such
-        /// group exists, cal keeps the value from an earlier event, or stays null for the first
-        /// one.
+        /// group exists, cal keeps the value from an earlier event, or for the first one uses the
+        /// group that contains it, such as "(All)".
         /// </summary>
         private void AddEventsToCalendar()
         {
@@ -73,6 +73,10 @@ namespace iExplorer
 						{
 							cal = c;
 							break;
+						}
+						if (cal == null && c._children.Contains(e))
+						{
+							cal = c;
 						}
 					}
                 	
