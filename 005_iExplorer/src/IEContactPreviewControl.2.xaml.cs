@@ -61,7 +61,7 @@ namespace iExplorer
 
         /// <summary>
         /// The separator is drawn first, at the current right Y position. An empty address leaves
-        /// the URI text empty, and new Uri then throws.
+        /// the URI text empty, and the link then has no target.
         /// </summary>
         public void CreateGoogleMapsHyperlink(string rightHyperlink)
         {
@@ -85,7 +85,11 @@ namespace iExplorer
             tb.Foreground = Brushes.White;
 
             // Then we create our new hyperlink
-            Hyperlink link = new Hyperlink { NavigateUri = new Uri(hyperlink) };
+            Hyperlink link = new Hyperlink();
+            if (!String.IsNullOrEmpty(hyperlink))
+            {
+                link.NavigateUri = new Uri(hyperlink);
+            }
             link.Foreground = new SolidColorBrush(Color.FromRgb(43, 145, 175));
             link.Inlines.Add(rightHyperlink);
             link.RequestNavigate += new RequestNavigateEventHandler(Hyperlink_RequestNavigate);
