@@ -77,7 +77,7 @@ namespace iExplorer
 			txB.TextTrimming = TextTrimming.CharacterEllipsis;
 			txB.Foreground = Brushes.White;
 
-			var hlink = new Hyperlink() { NavigateUri = new Uri(url) };
+			var hlink = new Hyperlink() { NavigateUri = String.IsNullOrEmpty(url) ? null : new Uri(url) };
 			hlink.Foreground = new SolidColorBrush(Color.FromRgb(43, 145, 175));
 			hlink.Inlines.Add(rightHyperlink);
 			hlink.RequestNavigate += Hyperlink_RequestNavigate;
