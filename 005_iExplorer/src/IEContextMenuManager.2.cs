@@ -26,6 +26,19 @@ namespace iExplorer
         /// </summary>
         private List<IEFileSystemItem> _currentFSIs;
         private IEFileSystemItem _currentDirectoryFSI;
+        /// <summary>
+        /// The item's own menu whose entries are currently shown in the shared menu, or null.
+        /// </summary>
+        private ContextMenu _itemsOwnerMenu;
+
+        private void ReturnBorrowedMenuItems()
+        {
+            if (_itemsOwnerMenu == null) return;
+            List<object> items = _sharedFSIContextMenu.Items.Cast<object>().ToList();
+            _sharedFSIContextMenu.Items.Clear();
+            foreach (object item in items) _itemsOwnerMenu.Items.Add(item);
+            _itemsOwnerMenu = null;
+        }
 
         // Standard menu items
         private readonly MenuItem mi_Open = new MenuItem() { Header = "Open" };
@@ -484,6 +497,7 @@ namespace iExplorer
 
             _currentFSIs = selectedFSIs;
             _currentDirectoryFSI = currentDirectoryFSI;
+            ReturnBorrowedMenuItems();
             _sharedFSIContextMenu.Items.Clear();
 
             if (selectedFSIs.Count == 1)
@@ -495,7 +509,10 @@ namespace iExplorer
                 {
                     if (fsi.ContextMenu != null)
                     {
-                        foreach (MenuItem mi in fsi.ContextMenu.Items)
+                        List<object> ownItems = fsi.ContextMenu.Items.Cast<object>().ToList();
+                        fsi.ContextMenu.Items.Clear();
+                        _itemsOwnerMenu = fsi.ContextMenu;
+                        foreach (object mi in ownItems)
                             {                                
                                 _sharedFSIContextMenu.Items.Add(mi);
                             }
@@ -567,6 +584,7 @@ namespace iExplorer
                 mi_AddFiles.IsEnabled = false;
                 mi_ExportToDestination.IsEnabled = exportEnabled;
                 mi_ViewInExplorer.IsEnabled = viewEnabled;
+                mi_ScanContents.IsEnabled = false;
                 mi_Refresh.IsEnabled = true;
 
                 // If we're multi-selecting, the user might be viewing this context menu on empty space in the tree.
