@@ -31,12 +31,13 @@ namespace iExplorer
         {
             get
             {
-                return whyBT;
+                return (ByteSize)GetValue(TotalCapacityProperty);
             }
             set
             {
-                if (EqualityComparer<ByteSize>.Default.Equals(whyBT, value)) return;
+                if (EqualityComparer<ByteSize>.Default.Equals(TotalCapacity, value)) return;
                 whyBT = value;
+                SetValue(TotalCapacityProperty, value);
                 OnPropertyChanged("UsedCapacity");
                 OnPropertyChanged("PercentUsed");
                 OnPropertyChanged("PercentUsedString");
@@ -56,12 +57,13 @@ namespace iExplorer
         {
             get
             {
-                return freeCap;
+                return (ByteSize)GetValue(FreeCapacityProperty);
             }
             set
             {
-                if (EqualityComparer<ByteSize>.Default.Equals(freeCap, value)) return;
+                if (EqualityComparer<ByteSize>.Default.Equals(FreeCapacity, value)) return;
                 freeCap = value;
+                SetValue(FreeCapacityProperty, value);
                 OnPropertyChanged("UsedCapacity");
                 OnPropertyChanged("PercentUsed");
                 OnPropertyChanged("PercentUsedString");
