@@ -586,7 +586,7 @@ namespace iExplorer
             // After the last piece the node found or created is returned; otherwise the rest of
             // the path is walked from that child. If the folder could not be created, child is
             // null here.
-            if (pathComps.Count == 1)
+            if (pathComps.Count == 1 || child == null)
             {
                 return child;
             }
