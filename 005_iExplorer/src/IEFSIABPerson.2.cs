@@ -53,7 +53,7 @@ namespace iExplorer
                 string rawName = MPUtilities.RemoveInvalidFileSystemCharactersFromFileName(_abperson.DisplayName);
 
                 // Now make sure the name has a vcf extension.
-                string fileName = System.IO.Path.ChangeExtension(rawName, ".vcf");
+                string fileName = rawName + ".vcf";
                 return fileName;
             }
             set
