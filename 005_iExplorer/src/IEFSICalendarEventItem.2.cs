@@ -209,8 +209,8 @@ namespace iExplorer
                         win.RightButtonFocus();
                         win.DontShowText = null;
                         win.Display();
-                        // Declining leaves both flags false, so the loading indicator is shown and
-                        // nothing clears it here.
+                        // Declining leaves both flags false, so no loading indicator is shown and
+                        // the children are marked loaded below.
                         performParse = performBackup = (win.Result == MPMessageBox.UserResponse.LeftButton);
                     }
                 }
@@ -278,7 +278,7 @@ namespace iExplorer
                 
                 // The indicator is shown before the async work starts. OnBackupCompleted and
                 // OnBackupError hide it.
-                if (IETabItemControl.GlobalActiveTabItemControl != null)
+                if ((performBackup || performParse) && IETabItemControl.GlobalActiveTabItemControl != null)
                 {
                     IETabItemControl.GlobalActiveTabItemControl.ShowLoadingUIElement(
                         true, "Performing backup, please wait...");
@@ -292,6 +292,14 @@ namespace iExplorer
                 {
                     backup.ParseAsync(MPDeviceBackup.DefaultBasePath, this);
                 }
+                else
+                {
+                    if (_children == null)
+                    {
+                        _children = new ObservableCollection<IEFileSystemItem>();
+                    }
+                    _childrenAreLoaded = IEFSIChildrenLoadingStatus.Loaded;
+                }
                 
                 // Set even when no backup or parse was started.
                 _lastRefreshChildrenDate = DateTime.Now;
@@ -300,8 +308,8 @@ namespace iExplorer
 
         public override void RefreshChildren()
         {
-            // Runs only once: the status moves to Loading and stays there until a backup callback
-            // sets Loaded.
+            // Runs only once: the status moves to Loading and stays there until a backup callback,
+            // or a declined backup, sets Loaded.
             if (_childrenAreLoaded == IEFSIChildrenLoadingStatus.NotLoaded)
             {
                 // Add field so we don't run this again if we come
