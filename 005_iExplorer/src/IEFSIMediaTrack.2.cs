@@ -532,6 +532,10 @@ namespace iExplorer
         public override ReadableIStream OpenIStreamForRead()
         {
             //Use existing file system level file paths instead for all that works here!
+            if (this.FSIRef == null)
+            {
+                return null;
+            }
             if (this.FSIRef.FSIType == FSItemType.DevicePath)
             {
                 return new DevicePathIStream(this.FSIRef as IEDevicePathFSI);
