@@ -99,6 +99,8 @@ namespace iExplorer
                 else return "Image";// ios < 4
 
                 // This turns ".jpg" into "JPG". An empty extension stays empty.
+                if (extension == null)
+                    extension = "";
                 extension = extension.ToUpper().TrimStart(new char[]{'.'});
                 return extension;
             }
@@ -115,7 +117,7 @@ namespace iExplorer
         }
 
         /// <summary>
-        /// Compares raw _displayName fields, not DisplayName, so checking siblings does not trigger
+        /// Compares raw _cachedDisplayName fields, not DisplayName, so checking siblings does not trigger
         /// their lazy name computation and recursion.
         /// </summary>
         private bool ParentHasChildWithName(string name)
@@ -125,7 +127,7 @@ namespace iExplorer
                 if (fsi != this && fsi.FSIType == FSItemType.Photo)
                 {
                     IEFSIPhoto photo = (IEFSIPhoto)fsi;  
-                    if (photo._displayName == name)
+                    if (photo._cachedDisplayName == name)
                         return true;
                 }
             }
@@ -168,7 +170,8 @@ namespace iExplorer
                     if (this.IsIOS5Photo)
                     {
                         //get the display filename from the filepath because apple lies to us.
-                        _cachedDisplayName = Path.GetFileName(this._photo._pathOnDevice.Replace(":","\\").Replace("/","\\"));
+                        if (this._photo._pathOnDevice != null)
+                            _cachedDisplayName = Path.GetFileName(this._photo._pathOnDevice.Replace(":","\\").Replace("/","\\"));
 
                         //if that fails we get it from the database
                         if (this._cachedDisplayName == null || this._cachedDisplayName.Length == 0)
