@@ -303,7 +303,7 @@ namespace iExplorer
             {
                 // Example: 4032 wide and 3024 high gives "4032 x 3024"; a zero or negative
                 // dimension gives null.
-                return Photo._height > 0 && Photo._width > 0 ? $"{Photo._width} x {Photo._height}" : null;
+                return IsIOS5Photo && Photo._height > 0 && Photo._width > 0 ? $"{Photo._width} x {Photo._height}" : null;
             }
         }
 
@@ -311,7 +311,7 @@ namespace iExplorer
         {
             get
             {
-                if (Photo.IsCloudAsset && Photo.FSIRef == null)
+                if (IsIOS5Photo && Photo.IsCloudAsset && Photo.FSIRef == null)
                     return "iCloud (photo not on device)";
                 else
                     return "Photos";
@@ -431,7 +431,7 @@ namespace iExplorer
             {
                 // With a thumbnail file there is no overlay; otherwise cloud assets get a cloud
                 // badge and videos a video icon.
-                if (Photo.ThumbnailFSIRef != null) return null;
+                if (!IsIOS5Photo || Photo.ThumbnailFSIRef != null) return null;
 
                 if (Photo.IsCloudAsset)
                     return Properties.Resources.cloud_photo;
