@@ -95,7 +95,7 @@ namespace iExplorer
         public IEFSIPhoto GetPhotoFSIWithClassicID(uint id)
         {
             // First throws when no child has this id.
-            return Children.First(x => ((x as IEFSIPhoto)._podImageData.idNum == id)) as IEFSIPhoto;
+            return Children.First(x => ((x as IEFSIPhoto)?._podImageData.idNum == id)) as IEFSIPhoto;
         }
 
         public override Bitmap SpecialIcon => Resources.Photos256;
