@@ -93,7 +93,7 @@ namespace iExplorer
                 return null;
             }
             
-            if (FSIRef.CachedFilePath == null)
+            if (FSIRef?.CachedFilePath == null)
             {
                 return null;
             }
