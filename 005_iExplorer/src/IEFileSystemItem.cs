@@ -876,7 +876,7 @@ namespace iExplorer
             string path = "";
             for (; node != this && node != null; node = node.ParentNode)
             {
-                path = "\\" + DisplayPath + path;
+                path = "\\" + node.DisplayName + path;
             }
             return path;
         }
@@ -891,7 +891,7 @@ namespace iExplorer
             string path = "";
             for (; node != this && node != null; node = node.ParentNode)
             {
-                path = "\\" + MountedRelativePath + path;
+                path = "\\" + node.MountedRelativePath + path;
             }
             return path;
         }
