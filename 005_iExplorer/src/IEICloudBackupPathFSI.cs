@@ -164,8 +164,8 @@ namespace iExplorer
         {
             get
             {
-                // The root path "/" is mounted under the domain name.
-                if (this.RelativePath == "/")
+                // The root path, "/" or empty, is mounted under the domain name.
+                if (this.RelativePath == "/" || string.IsNullOrEmpty(this.RelativePath))
                     return _domainName;
 
                 return this.RelativePath;
