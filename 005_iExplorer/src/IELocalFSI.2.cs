@@ -138,13 +138,15 @@ namespace iExplorer
                             _cannotAccess = true;
                         }
 
+                        children = children.ConvertAll(c => Path.GetFileName(c));
+
                         List<String> missingChildren = new List<string>();
                         List<IEFileSystemItem> unnecessaryChildren = new List<IEFileSystemItem>();
                         List<String> currentChildren = new List<string>();
                         foreach (IEFileSystemItem localChild in _children)
                         {
-                            // The listing holds full paths while children are compared by
-                            // DisplayName. Entries found missing are re-added using their file
+                            // The listing is reduced to file names, and children are compared by
+                            // DisplayName. Entries found missing are added using their file
                             // name only.
                             if (!children.Contains(localChild.DisplayName))
                             {
@@ -664,7 +666,7 @@ namespace iExplorer
             {
                 try
                 {
-                    System.IO.FileStream input = new FileStream(this.FullPath, FileMode.Open);
+                    System.IO.FileStream input = new FileStream(this.FullPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
                     BinaryReader reader = new BinaryReader(input);
                     reader.BaseStream.Seek(offset, SeekOrigin.Begin);
                     byte[] buffer = reader.ReadBytes(length);
