@@ -80,11 +80,17 @@ namespace iExplorer
 			childNames.AddRange(Directory.GetDirectories(FullLocalPath));
 			childNames.AddRange(Directory.GetFiles(FullLocalPath));
 
-			var origNameList = Children.Select(x => x.RelativePath);
+			var origNameList = Children.Select(x => x.FullPath);
 
 			var childrenNameDidntExist = childNames.Where(x => !origNameList.Contains(x)); //ex: childname does not exist for ".iTunes Artwork" relativePath
 
-			var fsisInCollection = Children.Where(x => childNames.Contains(x.DisplayName)).ToList(); //Macintosh HD now exists and childname matches relativeName
+			var fsisInCollection = Children.Where(x => childNames.Contains(x.FullPath)).ToList(); //Macintosh HD now exists and childname matches relativeName
+			// Kept children read their date and size from disk again (each is cached at its first read).
+			foreach (var kept in fsisInCollection.OfType<IELocalFSI>())
+			{
+				kept.Cache.Remove("iExplorer.IELocalFSI.DateModified");
+				kept.Cache.Remove("iExplorer.IELocalFSI.FileLength");
+			}
 
 			// Entries are re-checked on disk because the constructor throws for a path that has
 			// gone away. New children inherit this node's hash-table opt-out.
@@ -256,6 +262,7 @@ namespace iExplorer
 				{
 					case FileExistsBehavior.replace:
 						File.Delete(destFile);
+						Children = new System.Collections.Concurrent.ConcurrentBag<FileSystemItem>(Children.Where(x => !string.Equals(x.FullPath, destFile, StringComparison.OrdinalIgnoreCase)));
 						break;
 					case FileExistsBehavior.skip:
 						return ChildWithPath(destFile);
