@@ -189,9 +189,15 @@ namespace iExplorer
             // Shrinks the window to fit short screens. A working area 680 high gives a height of
             // 680 instead of 710.
             var screen = System.Windows.Forms.Screen.FromHandle(new System.Windows.Interop.WindowInteropHelper(this).Handle);
-            if (screen.WorkingArea.Height < MinWindowHeight)
+            double dpiScale;
+            using (var g = System.Drawing.Graphics.FromHwnd(IntPtr.Zero))
             {
-                this.Height = screen.WorkingArea.Height;
+                dpiScale = g.DpiY / 96.0;
+            }
+            var workingHeight = screen.WorkingArea.Height / dpiScale;
+            if (workingHeight < MinWindowHeight)
+            {
+                this.Height = workingHeight;
             }
         }
 
