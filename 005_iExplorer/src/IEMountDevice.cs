@@ -1384,8 +1384,8 @@ namespace iExplorer
 
                 if (_currentIndex < _parentFSI.MountedChildren.Count())
                 {
-                    // When the loop runs out of children, the last child is returned even if it
-                    // does not match the mask, because the loop exits on the index test alone.
+                    // When the loop runs out of children, the last child is checked against the
+                    // mask again after the loop and dropped if it does not match.
                     do
                     {
                         fsi = _parentFSI.MountedChildren.ElementAt(_currentIndex);
@@ -1393,6 +1393,8 @@ namespace iExplorer
                     }
                     while (_mask != null && _mask.Length > 0 && _mask != "*" && !MPUtilities.CompareWildcard(fsi.MountedRelativePath.ToLower(), _mask) && _currentIndex < _parentFSI.MountedChildren.Count());
 
+                    if (_mask != null && _mask.Length > 0 && _mask != "*" && !MPUtilities.CompareWildcard(fsi.MountedRelativePath.ToLower(), _mask))
+                        fsi = null;
                     if (fsi == null)
                     {
                         Console.WriteLine("Could not find item");
