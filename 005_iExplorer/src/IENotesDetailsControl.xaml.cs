@@ -57,10 +57,10 @@ namespace iExplorer
 			// A modification time in the future gives a negative span and so a negative day count.
 			TimeSpan elapsedTime = currentTime.Subtract(_currentNote.dateModified);
 			double totalDaysAgo = elapsedTime.TotalDays;
-			// Convert.ToInt16 rounds to the nearest whole day, with halves going to the even
-			// number, so 1.5 days shows as 2 and 2.5 days also shows as 2. A span beyond Int16
-			// range, about 89 years, throws.
-			int daysModified = Convert.ToInt16(totalDaysAgo);
+			// Convert.ToInt32 rounds to the nearest whole day, with halves going to the even
+			// number, so 1.5 days shows as 2 and 2.5 days also shows as 2. Any DateTime span fits
+			// in Int32 range.
+			int daysModified = Convert.ToInt32(totalDaysAgo);
 
 			// Only exactly 1 takes the singular form; 0 and negative counts read "Days Ago".
 			if (daysModified == 1)
