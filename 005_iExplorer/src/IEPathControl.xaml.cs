@@ -24,6 +24,7 @@ namespace iExplorer
         #region Member varialbes and constructor
         private static List<IEPathControl> _allInstances = new List<IEPathControl>();
         private static bool hasAddedLocalRoot = false;
+        private static IELocalRootFSI _localRootFSI = null;
 
         public IEPathControl()
         {
@@ -34,6 +35,17 @@ namespace iExplorer
             lock (IEPathControl._allInstances)
             {
                 IEPathControl._allInstances.Add(this);
+                if (IEPathControl.hasAddedLocalRoot)
+                {
+                    IELocalRootFSI root = IEPathControl._localRootFSI;
+                    Dispatcher.BeginInvoke(new Action(delegate
+                    {
+                        if (!bar.RootItem.Items.Contains(root))
+                        {
+                            bar.RootItem.Items.Add(root);
+                        }
+                    }));
+                }
             }
         }
         #endregion //member variables and constructor
@@ -106,7 +118,7 @@ namespace iExplorer
                 // Edit text is turned back into a display path under \iExplorer: local drives go
                 // under Computer, and UNC paths go under Network with the slashes flipped. Any
                 // other text is left as it is.
-                if (e.EditPath.StartsWith(@"c:", StringComparison.OrdinalIgnoreCase))
+                if (e.EditPath.Length >= 2 && e.EditPath[1] == ':' && char.IsLetter(e.EditPath[0]))
                 {
                     e.DisplayPath = @"\iExplorer\Computer\" + e.EditPath;
                 }
@@ -180,19 +192,19 @@ namespace iExplorer
         }
 
         /// <summary>
-        /// One static flag is shared by all bars, so only the first bar whose dispatcher runs gets
-        /// the local root, and later bars never get it.
+        /// Each bar gets the local root once; bars created later get it when they are constructed.
         /// </summary>
         public static void AddLocalRootFSI(IELocalRootFSI localRootFSI)
         {
+            IEPathControl._localRootFSI = localRootFSI;
+            IEPathControl.hasAddedLocalRoot = true;
             foreach (IEPathControl pc in IEPathControl._allInstances)
             {
                 // Queued on each control's own dispatcher, since callers may be on other threads.
                 pc.Dispatcher.BeginInvoke(new Action(delegate
                 {
-                    if (IEPathControl.hasAddedLocalRoot == false)
+                    if (!pc.bar.RootItem.Items.Contains(localRootFSI))
                     {
-                        IEPathControl.hasAddedLocalRoot = true;
                         pc.bar.RootItem.Items.Add(localRootFSI);
                     }
                 }));
