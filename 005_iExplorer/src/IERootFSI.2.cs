@@ -108,7 +108,10 @@ namespace iExplorer
                                                              new IEDeviceRootFSI(di);
                                                          // Inserted at index 0 so the newest device appears
                                                          // first, above the backups and local nodes.
-                                                         SharedInstance._children.Insert(0, fsiDevice);
+                                                         lock (SharedInstance.Children)
+                                                         {
+                                                             SharedInstance._children.Insert(0, fsiDevice);
+                                                         }
                                                          IENavbar.RefreshAllInstances();
                                                      });
 
