@@ -254,7 +254,7 @@ namespace iExplorer
 
                         // The click handlers check SelectedItem for null before calling this, so
                         // the cast and the Children access depend on that check.
-                        if (selectedItem.Children.Count > 0)
+                        if (selectedItem.Children != null && selectedItem.Children.Count > 0)
                         {
                             // The "History" root holds day containers rather than entries, so its
                             // grandchildren are exported. Any other selection exports only its
@@ -361,9 +361,9 @@ namespace iExplorer
                                 {
                                     // Each row is written in UTF-16 (Encoding.Unicode) and ends
                                     // with "\n" only, unlike the TXT export, which uses
-                                    // Environment.NewLine. Fields are joined with plain commas and
-                                    // no quoting.
-                                    rowText = thisBookmark.Name + "," + thisBookmark.URL + "," + thisBookmark.Visits + "," + thisBookmark.DateVisited + "\n";
+                                    // Environment.NewLine. Fields are joined with commas and are
+                                    // quoted when they contain a comma, quote or line break.
+                                    rowText = CsvField(thisBookmark.Name) + "," + CsvField(thisBookmark.URL) + "," + CsvField(thisBookmark.Visits) + "," + CsvField(thisBookmark.DateVisited) + "\n";
                                     // Each row is appended straight away, so the temporary file
                                     // grows one bookmark at a time and nothing for the whole
                                     // export is kept in memory.
@@ -520,6 +520,15 @@ namespace iExplorer
             msgBox.Display();
         }
 
+        private static string CsvField(string value)
+        {
+            if (value == null)
+                return "";
+            if (value.IndexOfAny(new char[] { ',', '"', '\n', '\r' }) < 0)
+                return value;
+            return "\"" + value.Replace("\"", "\"\"") + "\"";
+        }
+
         public override void FilterTextChanged(string filterTxt)
         {
             if (IESafariDetailsControl1.thisBookmark != null)
@@ -550,8 +559,8 @@ namespace iExplorer
                     {
                         //obj is of type IESafariBookmarkObject
                         //Put the filtered object into the list
-                        _thisBookmark.AddRange(obj.Children.Where(x => x.Name.ToUpper().Contains(filterTxt) ||
-                            x.URL.ToUpper().Contains(filterTxt) || x.Visits.ToUpper().Contains(filterTxt) || x.DateVisited.ToUpper().Contains(filterTxt)));
+                        _thisBookmark.AddRange(obj.Children.Where(x => (x.Name ?? "").ToUpper().Contains(filterTxt) ||
+                            (x.URL ?? "").ToUpper().Contains(filterTxt) || (x.Visits ?? "").ToUpper().Contains(filterTxt) || (x.DateVisited ?? "").ToUpper().Contains(filterTxt)));
                     }
 
                     //Set the Grids source
@@ -561,8 +570,8 @@ namespace iExplorer
                 {
                     if (IESafariDetailsControl1.thisBookmark.Children != null)
                     {
-                        _thisBookmark.AddRange(IESafariDetailsControl1.thisBookmark.Children.Where(x => x.Name.ToUpper().Contains(filterTxt) ||
-                            x.URL.ToUpper().Contains(filterTxt) || x.Visits.ToUpper().Contains(filterTxt) || x.DateVisited.ToUpper().Contains(filterTxt)));
+                        _thisBookmark.AddRange(IESafariDetailsControl1.thisBookmark.Children.Where(x => (x.Name ?? "").ToUpper().Contains(filterTxt) ||
+                            (x.URL ?? "").ToUpper().Contains(filterTxt) || (x.Visits ?? "").ToUpper().Contains(filterTxt) || (x.DateVisited ?? "").ToUpper().Contains(filterTxt)));
                     }
                     else
                     {
