@@ -119,15 +119,15 @@ namespace iExplorer
         }
 
         /// <summary>
-        /// Flattens the whole bookmark tree on every read, and expects SafariFSI to be set.
+        /// Flattens the whole bookmark tree on every read, and is empty while SafariFSI is null.
         /// ExportAllText and ExportAll_Click each rebuild it.
         /// </summary>
         public List<IESafariBookmarkObject> AllItems =>
 
-            SafariFSI.SafariDatabase.Bookmarks.SelectMany(
+            SafariFSI?.SafariDatabase.Bookmarks.SelectMany(
                 b =>
 
-                b.ChildBookmarksRecursive).ToList();
+                b.ChildBookmarksRecursive).ToList() ?? new List<IESafariBookmarkObject>();
 
         #region Export Text
 
