@@ -156,9 +156,18 @@ namespace iExplorer
                     fsi.SpecialIconStatus = IESpecialIconStatus.NotAvailable;
                 }
 
-                // The pause flag is checked without a lock, so two callers at the same moment
-                // could each start a thread.
-                if (b_isPaused == true)
+                // The pause flag is checked and cleared under the queue lock, so only one caller
+                // starts a thread.
+                bool startThread = false;
+                lock (queue)
+                {
+                    if (b_isPaused == true)
+                    {
+                        b_isPaused = false;
+                        startThread = true;
+                    }
+                }
+                if (startThread)
                 {
                     Thread queueThread = new Thread(processQueue);
                     queueThread.Name = "ThumbnailCacheManagerThread";
