@@ -45,7 +45,7 @@ namespace iExplorer.Lib
 
 		public bool FilterInProgress
 		{
-			// True from when a pass creates its token source until the next pass clears it.
+			// True from when a pass creates its token source until that pass ends or the next pass clears it.
 			get => CancelTokenSrc != null;
 		}
 
@@ -123,13 +123,14 @@ namespace iExplorer.Lib
 				this.FilteredItems = null;
 				return;
 			}
-			// The token source is created on the worker, so FilterInProgress turns true only once
-			// the task runs.
+			// The token source is created before the worker starts, so a later pass can cancel it.
+			var cts = new CancellationTokenSource();
+			this.CancelTokenSrc = cts;
 			new Task(() => 
 			{
-				var cts = new CancellationTokenSource();
-				this.CancelTokenSrc = cts;
 				Filter(items, cts.Token);
+				if (this.CancelTokenSrc == cts)
+					this.CancelTokenSrc = null;
 			}).Start();
 		}
 
@@ -157,6 +158,7 @@ namespace iExplorer.Lib
 			try
 			{
 				task.Wait();
+				ct.ThrowIfCancellationRequested();
 				// Set on the worker thread, so PropertyChanged fires there.
 				this.FilteredItems = filtered;
 			}
