@@ -554,6 +554,15 @@ namespace iExplorer
         private bool _ParseAtBasePath(string basePath)
         {
             BackupDecryptor decryptor = null;
+            string backupPath = this._fullPath != null
+                ? System.IO.Path.Combine(basePath, System.IO.Path.GetFileName(this._fullPath))
+                : System.IO.Path.Combine(basePath, _deviceID);
+            if (this._savedParsedShortDisplayName == null) {
+                string savedFullPath = this._fullPath;
+                this._fullPath = backupPath;
+                ParseBasicManifestInfo();
+                this._fullPath = savedFullPath;
+            }
             // Encrypted backups need a valid keybag password before any node is built. If the user
             // cancels or enters a wrong password, parsing stops and the tree built earlier is
             // kept.
@@ -563,7 +572,6 @@ namespace iExplorer
                     return false;
                 }
             }
-            string backupPath = System.IO.Path.Combine(basePath, _deviceID);
             // A null result means the file database could not be read, and the tree built earlier
             // is kept.
             mbdbdump.mbdb.MBFileRecord[] items = mbdbdump.mbdb.ReadBackup(backupPath, false, false);
@@ -673,9 +681,8 @@ namespace iExplorer
                     this._lastBackupDate = DateTime.Parse(backupDate);
                 }
             }
-            // _fullPath is reset to basePath joined with the device ID. This can differ from the
-            // path given to GetBackupWithPath when the folder name had extra text after the
-            // 40-character ID.
+            // _fullPath is reset to basePath joined with the backup folder name. This keeps any
+            // extra text after the 40-character ID in the folder name.
             this._fullPath = backupPath;
             this._domainRoots = domainRoots;
             this._finishedParse = true;
@@ -776,9 +783,11 @@ namespace iExplorer
 				_backupProcess.ErrorDataReceived += new DataReceivedEventHandler(ErrorReceivedEventHandler);
 				_backupProcess.OutputDataReceived += new DataReceivedEventHandler(DataReceivedEventHandler);
 				_backupProcess.Exited += new EventHandler(ExitEventHandler);
+				_backupProcess.BeginOutputReadLine();
+				_backupProcess.BeginErrorReadLine();
 				
 				// The timer ticks every 2.5 seconds and polls the Snapshot folder for changes,
-				// since the tool's output is not read.
+				// since the tool's output carries no progress.
 				_fileModTimer = new System.Timers.Timer(2500.0);
                 _fileModTimer.Elapsed += new System.Timers.ElapsedEventHandler(TimerUpdateFile);
                 _fileModTimer.Start();
@@ -796,8 +805,8 @@ namespace iExplorer
             catch (Exception e) {
 				TorriVo.LogViewer.LogEvent("Backup error -- " + e.ToString());
                 // The original exception is logged and then replaced with a generic one. Callers
-                // get no return value of false on failure, so _BackgroundBackupAndParse never
-                // reaches its error branch for this case.
+                // get no return value of false on failure; _BackgroundBackupAndParse catches the
+                // exception and reports it through its error branch.
                 throw new Exception("Device backup failed.");
 			}
 		}
@@ -978,7 +987,13 @@ namespace iExplorer
 		{
 			string status = "Loading backup data.  Please wait.";
 			MPStatusManager.SimpleStatusBlock(status, delegate() {
-				bool backedup = this._DoBackupAtBasePath(this._basePath);
+				bool backedup;
+				try {
+					backedup = this._DoBackupAtBasePath(this._basePath);
+				}
+				catch (Exception) {
+					backedup = false;
+				}
 				// If no backup is taken, parsed stays true. This way a failure is reported as a
 				// backup error and not as a parse error.
 				bool parsed = true;
