@@ -107,13 +107,11 @@ namespace iExplorer
                                 // Now, assign its properties (based on the contents of the dictionary)
                                 Dictionary<string, object> dlDict = plistDict[KEY__DOWNLOAD_INFO] as Dictionary<string, object>;
 
-                                // Presence is checked in dlDict, but most values below are read
-                                // from the plist root dictionary. A key that exists only in dlDict
-                                // therefore gives whatever SafelyGetValue returns for a missing
-                                // key.
+                                // Presence is checked in dlDict, and the values below are read
+                                // from dlDict as well.
                                 if (dlDict != null && dlDict.ContainsKey(KEY__ITEM_NAME))
                                 {
-                                    track.name = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__ITEM_NAME, plistDict);
+                                    track.name = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__ITEM_NAME, dlDict);
 
                                     string artworkFilename = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__ARTWORK_ASSET_FILENAME, dlDict);
                                     if (!String.IsNullOrEmpty(artworkFilename))
@@ -153,62 +151,62 @@ namespace iExplorer
 
                                     if (dlDict.ContainsKey(KEY__ARTIST_NAME))
                                     {
-                                        track.artist = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__ARTIST_NAME, plistDict);
+                                        track.artist = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__ARTIST_NAME, dlDict);
                                     }
 
                                     if (dlDict.ContainsKey(KEY__BIT_RATE))
                                     {
-                                        track.bitRate = System.Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__BIT_RATE, plistDict));
+                                        track.bitRate = System.Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__BIT_RATE, dlDict));
                                     }
 
                                     if (dlDict.ContainsKey(KEY__DISC_COUNT))
                                     {
-                                        track.discCount = System.Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__DISC_COUNT, plistDict));
+                                        track.discCount = System.Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__DISC_COUNT, dlDict));
                                     }
 
                                     if (dlDict.ContainsKey(KEY__DISC_NUMBER))
                                     {
-                                        track.discNumber = System.Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__DISC_NUMBER, plistDict));
+                                        track.discNumber = System.Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__DISC_NUMBER, dlDict));
                                     }
 
                                     if (dlDict.ContainsKey(KEY__DURATION))
                                     {
-                                        track.duration = System.Convert.ToDouble(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__DURATION, plistDict));
+                                        track.duration = System.Convert.ToDouble(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__DURATION, dlDict));
                                     }
 
                                     if (dlDict.ContainsKey(KEY__GENRE))
                                     {
-                                        track.genre = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__GENRE, plistDict);
+                                        track.genre = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__GENRE, dlDict);
                                     }
 
                                     if (dlDict.ContainsKey(KEY__KIND))
                                     {
-                                        track.fileType = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__KIND, plistDict);
+                                        track.fileType = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__KIND, dlDict);
                                     }
 
                                     if (dlDict.ContainsKey(KEY__SAMPLE_RATE))
                                     {
-                                        track.sampleRate = System.Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__SAMPLE_RATE, plistDict));
+                                        track.sampleRate = System.Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__SAMPLE_RATE, dlDict));
                                     }
 
                                     if (dlDict.ContainsKey(KEY__TRACK_COUNT))
                                     {
-                                        track.totalTracksInAlbum = System.Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__TRACK_COUNT, plistDict));
+                                        track.totalTracksInAlbum = System.Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__TRACK_COUNT, dlDict));
                                     }
 
                                     if (dlDict.ContainsKey(KEY__TRACK_NUMBER))
                                     {
-                                        track.trackNumberInAlbum = System.Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__TRACK_NUMBER, plistDict));
+                                        track.trackNumberInAlbum = System.Convert.ToInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__TRACK_NUMBER, dlDict));
                                     }
 
                                     if (dlDict.ContainsKey(KEY__PLAYLIST_NAME))
                                     {
-                                        track.album = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__PLAYLIST_NAME, plistDict);
+                                        track.album = ParserUtilities.SafelyGetValueFromDictionaryKeyAsString(KEY__PLAYLIST_NAME, dlDict);
                                     }
 
                                     if (dlDict.ContainsKey(KEY__YEAR))
                                     {
-                                        track.year = System.Convert.ToUInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__YEAR, plistDict));
+                                        track.year = System.Convert.ToUInt32(ParserUtilities.SafelyGetValueFromDictionaryKey(KEY__YEAR, dlDict));
                                     }
 
                                     // Set up the media type
