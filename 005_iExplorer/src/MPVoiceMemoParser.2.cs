@@ -256,7 +256,7 @@ namespace iExplorer
             //this collection is all about getting the filenames and names from the plist file located
             //on the device.
            IEFileSystemItem memoPlistFSI = _parentDDM.DeviceRootFSI.FSIMedia.FindGrandchildWithPath("/Recordings/AssetManifest.plist");
-           string memoPlistCachedPath = memoPlistFSI.CachedFilePath;
+           string memoPlistCachedPath = memoPlistFSI != null ? memoPlistFSI.CachedFilePath : null;
            if (memoPlistCachedPath == null) return;
 
            try
