@@ -30,7 +30,8 @@ namespace iExplorer.Main_Window.Special_Views.Backup.SMS {
 		public MessagesPaginator(IEnumerable<MessagePart> messageParts) {
 			MessagePartsEnumerator = messageParts.GetEnumerator();
 			// Positions on the first part, because GetNextPage reads Current before advancing.
-			MessagePartsEnumerator.MoveNext();
+			if (!MessagePartsEnumerator.MoveNext())
+				NoMoreMessageParts = true;
 			HasHeader = Settings.Default.MessagesPDFIncludeHeader;
 		}
 
