@@ -351,7 +351,7 @@ namespace Selmelin
             lock (g_statusItems)
             {
                 // With alertFromUI false the items are dropped without any cancel callback, and
-                // StatusUpdated is not raised in either case.
+                // StatusUpdated is raised in either case.
                 if (alertFromUI)
                 {
                     foreach (MPStatusItem item in g_statusItems)
@@ -365,6 +365,11 @@ namespace Selmelin
             // Call each cancel (if there was a method passed to it in the .UIDidCancel event)
             foreach (MPStatusItem item in items)
                 item.AlertCancelFromUI();
+
+            // Tell any listener that the status changed
+            Action handler = StatusUpdated;
+            if (handler != null)
+                handler();
         }
 
 
