@@ -155,14 +155,14 @@ namespace iExplorer.Tasks
 
             if ( s.iTunesMetadataStartTime || isVideoMedia )
             {
-                // Start and finish times are in milliseconds. The long values are cast to int.
+                // Start and finish times are in milliseconds and iTunes takes seconds. The long values are cast to int.
                 if ( IsValidInt(t.startTimeInMillis) )
-                    itTrack.Start = (int)t.startTimeInMillis;
+                    itTrack.Start = (int)(t.startTimeInMillis / 1000);
             }
             if ( s.iTunesMetadataStopTime || isVideoMedia )
             {
                 if ( IsValidInt(t.stopTimeInMillis) )
-                    itTrack.Finish = (int)t.stopTimeInMillis;
+                    itTrack.Finish = (int)(t.stopTimeInMillis / 1000);
             }
         }
     }
