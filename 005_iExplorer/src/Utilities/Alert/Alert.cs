@@ -100,6 +100,14 @@ namespace iExplorer.Utilities.Alert
         public Result GetDialogResult()
         {
             Show();
+            var dispatcher = System.Windows.Application.Current?.Dispatcher;
+            if ( dispatcher != null && dispatcher.CheckAccess() && !ResultTask.IsCompleted )
+            {
+                // On the UI thread, keep processing queued work so the dialog can show and respond.
+                var frame = new System.Windows.Threading.DispatcherFrame();
+                ResultTask.ContinueWith( t => frame.Continue = false, TaskScheduler.Default );
+                System.Windows.Threading.Dispatcher.PushFrame( frame );
+            }
             ResultTask.Wait();
             return ResultTask.Result;
         }
