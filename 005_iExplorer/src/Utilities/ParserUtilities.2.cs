@@ -413,6 +413,7 @@ namespace iExplorer.Utilities
             try
             {
                 SQLiteDataReader sqlReader = sqlCommand.ExecuteReader();
+                sqlReader.Read();
                 var rowCount = int.Parse(sqlReader[0].ToString());
                 sqlReader.Close();
                 return rowCount;
