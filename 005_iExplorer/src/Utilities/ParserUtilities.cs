@@ -496,6 +496,10 @@ namespace iExplorer.Utilities
                 // gives 0.
                 return -1;
             }
+            finally
+            {
+                SQLDisposeClose(sqlConnect, sqlCommand);
+            }
         }
 
 
