@@ -28,12 +28,13 @@ namespace iExplorer.Utilities {
 
         private void btnOK_Click(object sender, RoutedEventArgs e) {
             // The verifier runs as a task. The continuation is scheduled on the UI context because
-            // it touches controls and sets DialogResult. task.Result rethrows if the verifier
-            // threw.
-            Task.Factory.StartNew(() => _verifier(Encoding.UTF8.GetBytes(pbPassword.Password)))
+            // it touches controls and sets DialogResult. A verifier that threw is treated as a
+            // rejected password.
+            var password = Encoding.UTF8.GetBytes(pbPassword.Password);
+            Task.Factory.StartNew(() => _verifier(password))
                 .ContinueWith(task =>
                 {
-                    if (!task.Result) {
+                    if (task.Exception != null || !task.Result) {
                         tbInvalidPassword.Visibility = Visibility.Visible;
                         pbPassword.SelectAll();
                         pbPassword.Focus();
