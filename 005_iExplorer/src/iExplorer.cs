@@ -755,12 +755,12 @@ namespace iExplorer
                                         case 4:
                                             Get(out float floatValue);
                                             sacb("real");
-                                            iacb(floatValue.ToString());
+                                            iacb(floatValue.ToString(CultureInfo.InvariantCulture));
                                             break;
                                         case 8:
                                             Get(out double doubleValue);
                                             sacb("real");
-                                            iacb(doubleValue.ToString());
+                                            iacb(doubleValue.ToString(CultureInfo.InvariantCulture));
                                             break;
                                         default:
                                             throw new Exception("real length unsupported");
@@ -772,12 +772,12 @@ namespace iExplorer
                                 {
                                     if (1 << info == 8)
                                     {
-                                        Get(out ulong dateValue);
-                                        DateTime dateTime = DateTime.FromBinary((long)dateValue);
+                                        Get(out double dateValue);
+                                        DateTime dateTime = new DateTime(2001, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddSeconds(dateValue);
                                         sacb("date");
-                                        // The date is written from the DateTime fields without
-                                        // zero padding, so single-digit parts stay single-digit.
-                                        iacb($"{dateTime.Year}-{dateTime.Month}-{dateTime.Day}T{dateTime.Hour}:{dateTime.Minute}:{dateTime.Second}Z");
+                                        // The date is written from the DateTime fields with
+                                        // zero padding.
+                                        iacb(dateTime.ToString("yyyy'-'MM'-'dd'T'HH':'mm':'ss'Z'", CultureInfo.InvariantCulture));
                                         break;
                                     }
                                     throw new Exception("date length unsupported");
