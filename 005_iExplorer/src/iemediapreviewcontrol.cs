@@ -128,6 +128,9 @@ namespace iExplorer
 			RoutedPropertyChangedEventArgs<double> args)
 		{
 
+			if (qtCtrl.Movie != null)
+				qtCtrl.Movie.Time = (int)(args.NewValue / 1000 * qtCtrl.Movie.TimeScale);
+
 			qtCtrl.Width = (int)grid_MediaViewArea.Width;
 			qtCtrl.Height = (int)grid_MediaViewArea.Height;
 		}

@@ -1,5 +1,5 @@
 // Stand-in for the rest of QuickTime's ActiveX control library that 005's C# previews call:
-// the control's sizing, border and scale, the movie's pause, rate, mute and size, the
+// the control's sizing, border and scale, the movie's pause, rate, mute, size and position, the
 // control class whose creation tells whether QuickTime is there, and the event object.
 // The stand-in decodes no media: a movie's Width and Height are 0 (its size is unknown).
 namespace AxQTOControlLib
@@ -20,6 +20,9 @@ namespace AxQTOControlLib
         public bool AudioMute { get; set; }
         public int Width { get { return 0; } }
         public int Height { get { return 0; } }
+        /// <summary>Position in TimeScale units per second; the stand-in only keeps it.</summary>
+        public int Time { get; set; }
+        public int TimeScale { get { return 600; } }
     }
 }
 
