@@ -14,6 +14,7 @@ namespace BriviTor {
         public bool b_updateAvailable = false;
         private string downloadURL;
         private string newVersionNumStr;
+        private bool updateCheckFailed = false;
         private System.ComponentModel.IContainer components = null;
         internal System.Windows.Forms.CheckBox CheckBox1;
         internal System.Windows.Forms.PictureBox PictureBox1;
@@ -50,7 +51,11 @@ namespace BriviTor {
             Properties.Settings.Default.Save();
             b_updateAvailable = false;
             checkUrlForUpdate(upgradeURL);
-            if (!b_updateAvailable)
+            if (updateCheckFailed)
+            {
+                System.Windows.Forms.MessageBox.Show(LocalizedResources.txtErrorDownloadingFileUpdate);
+            }
+            else if (!b_updateAvailable)
             {
                 System.Windows.Forms.MessageBox.Show(string.Format(LocalizedResources.txtVersionIsUpToDate, Application.ProductVersion.ToString(), Application.ProductName));
             }
@@ -116,6 +121,7 @@ namespace BriviTor {
             Thread.CurrentThread.CurrentCulture = Application.CurrentCulture;
             Thread.CurrentThread.CurrentUICulture = Application.CurrentCulture;
             bool updateAvailable = false;
+            updateCheckFailed = false;
             // Read update file and find version information to verify
             try
             {
@@ -146,6 +152,7 @@ namespace BriviTor {
             }
             catch (Exception exp)
             {
+                updateCheckFailed = true;
                 Console.WriteLine("{0} Exception caught.", exp);
             }
         }
