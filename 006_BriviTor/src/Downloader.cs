@@ -45,7 +45,7 @@ namespace BriviTor {
         /// <returns>the path of the downloaded file in the temp folder, null on failure</returns>
         private string downloadURL(string targetURL)
         {
-            string[] urlComponents = targetURL.Split('/');
+            string[] urlComponents = targetURL.Split('?')[0].Split('/');
             string targetPath = pathInTempFolder(urlComponents[urlComponents.Length - 1]);
             if (targetPath == null)
                 return null;
@@ -63,6 +63,8 @@ namespace BriviTor {
             catch (Exception error)
             {
                 MessageBox.Show(LocalizedResources.txtErrorSavingUpdatedVersion + "\r\n\r\nError code = " + error.ToString());
+                try { File.Delete(targetPath); } catch { }
+                return null;
             }
             return File.Exists(targetPath) ? targetPath : null;
         }
@@ -83,8 +85,11 @@ namespace BriviTor {
                         continue;
                     exeFilename = pathInTempFolder(zipEntry.Name);
                     if (exeFilename != null)
+                    {
+                        Directory.CreateDirectory(Path.GetDirectoryName(exeFilename));
                         using (FileStream streamWriter = File.Create(exeFilename))
                             copyWithProgress(s, streamWriter, zipEntry.Size);
+                    }
                     break;
                 }
             }
