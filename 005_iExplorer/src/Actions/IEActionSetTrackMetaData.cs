@@ -188,12 +188,12 @@ namespace iExplorer.Actions
                 //Set Media-Start Time
                 if (iExplorer.Properties.Settings.Default.iTunesMetadataStartTime || isVideo)
                     if (IsValidInt((long)track.startTimeInMillis))
-                        internaliTunesTrack.Start = (int)track.startTimeInMillis;
+                        internaliTunesTrack.Start = (int)(track.startTimeInMillis / 1000);
 
                 //Set Media-Stop Time
                 if (iExplorer.Properties.Settings.Default.iTunesMetadataStopTime || isVideo)
                     if (IsValidInt((long)track.stopTimeInMillis))
-                        internaliTunesTrack.Finish = (int)track.stopTimeInMillis;
+                        internaliTunesTrack.Finish = (int)(track.stopTimeInMillis / 1000);
 
                 SetMetadataAlbumArt();
 
