@@ -94,6 +94,18 @@ namespace Dialogs.Tests
         }
 
         [Fact]
+        public void Send_EndsTheBodyWithTheClosingBoundary()
+        {
+            var dialog = new CrashReporter(Thrown());
+            Modal.ClickWhenShown(dialog, Find<Button>(dialog, "buttonSend"));
+
+            Modal.Run(() => dialog.ShowDialog());
+
+            string boundary = server.PostContentType.Substring("multipart/form-data; boundary=".Length);
+            Assert.EndsWith("\r\n--" + boundary + "--\r\n", server.Posts.Single());
+        }
+
+        [Fact]
         public void Send_ServerFails_SaysItWasNotSent_AndLogsWhy()
         {
             server.PostStatus = 500;
