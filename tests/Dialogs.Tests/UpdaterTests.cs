@@ -94,6 +94,14 @@ namespace Dialogs.Tests
         }
 
         [Fact]
+        public void ManualCheck_FileCannotBeRead_SaysTheCheckFailed()
+        {
+            var messages = Modal.Run(() => Assert.False(Updater.New().manualUpdateCheck(server.Url + "missing.txt")));
+
+            Assert.Equal(new[] { "Failed downloading update file.Check internet connection!" }, messages);
+        }
+
+        [Fact]
         public void NewerVersionIsAvailable_ComparesWithThisVersion_FalseWhenTheFileCannotBeRead()
         {
             Assert.True(Updater.newerVersionIsAvailable(UpdateFile("1.0.0.10")));
