@@ -497,11 +497,11 @@ namespace iExplorer
                         double v;
                         DateTime date;
                         Get(out v);
-                        // Dates are seconds from 2001-01-01 UTC; the parts are written without
-                        // zero padding, so 0 seconds prints as 2001-1-1T0:0:0Z.
+                        // Dates are seconds from 2001-01-01 UTC; the parts are zero padded, so 0
+                        // seconds prints as 2001-01-01T00:00:00Z.
                         date = new DateTime(2001, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddSeconds(v);
                         sacb("date");
-                        iacb(String.Format("{0}-{1}-{2}T{3}:{4}:{5}Z", date.Year, date.Month, date.Day, date.Hour, date.Minute, date.Second));
+                        iacb(String.Format("{0:D4}-{1:D2}-{2:D2}T{3:D2}:{4:D2}:{5:D2}Z", date.Year, date.Month, date.Day, date.Hour, date.Minute, date.Second));
                     }
                     else
                     {
