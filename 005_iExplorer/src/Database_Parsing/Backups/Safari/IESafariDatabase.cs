@@ -245,8 +245,8 @@ namespace iExplorer.Database_Parsing.Backups.Safari {
 
             var itemGroupNodeOlder = new IESafariBookmarkObject("Older", true, 0);
             itemGroupNodeOlder.HistoryGroupDaysAgo = prevDaysCutoff;
-            // "Older" covers (Today-399, Today-34). Visits before that fall into no group.
-            itemGroupNodeOlder.HistoryGroupDuration = 365;
+            // "Older" covers (DateTime.MinValue, Today-34).
+            itemGroupNodeOlder.HistoryGroupDuration = (int)(DateTime.Today - DateTime.MinValue).TotalDays + prevDaysCutoff + 1;
             groupsList.Add(itemGroupNodeOlder);
 
             return groupsList;
