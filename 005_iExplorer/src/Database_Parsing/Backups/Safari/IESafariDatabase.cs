@@ -265,8 +265,10 @@ namespace iExplorer.Database_Parsing.Backups.Safari {
             IESafariBookmarkObject root = null;
 
             if (dataReader != null) {
-                // Rows must arrive parent before child. Each child is attached by searching the
-                // tree built so far, and the row with a null parent becomes the root.
+                // Each child is attached by searching the tree built so far, and the row with a
+                // null parent becomes the root. A row whose parent was not read yet waits in
+                // pending until after the last row.
+                var pending = new List<KeyValuePair<uint, IESafariBookmarkObject>>();
                 while (dataReader.Read()) {
                     var title = ParserUtilities.ConvertSQLToString(dataReader["title"]);
                     var isFolder = ParserUtilities.PolishSQLBool(dataReader["type"]);
@@ -281,8 +283,20 @@ namespace iExplorer.Database_Parsing.Backups.Safari {
                         // The root is always shown as "Bookmarks", whatever its stored title.
                         root.Name = "Bookmarks";
                     } else {
-                        var parentNode = IESafariBookmarkObject.bookmarkObjWithRowID(ParserUtilities.PolishRawSQLUInt(rowId), root);
-                        parentNode.Children.Add(_bookmarkObj);
+                        var parentNode = root == null ? null : IESafariBookmarkObject.bookmarkObjWithRowID(ParserUtilities.PolishRawSQLUInt(rowId), root);
+                        if (parentNode != null) parentNode.Children.Add(_bookmarkObj);
+                        else pending.Add(new KeyValuePair<uint, IESafariBookmarkObject>(ParserUtilities.PolishRawSQLUInt(rowId), _bookmarkObj));
+                    }
+                }
+
+                for (var attached = true; attached && root != null;) {
+                    attached = false;
+                    foreach (var item in pending.ToList()) {
+                        var parentNode = IESafariBookmarkObject.bookmarkObjWithRowID(item.Key, root);
+                        if (parentNode == null) continue;
+                        parentNode.Children.Add(item.Value);
+                        pending.Remove(item);
+                        attached = true;
                     }
                 }
             }
