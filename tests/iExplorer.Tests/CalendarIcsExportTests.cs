@@ -59,6 +59,26 @@ namespace iExplorer.Tests
         }
 
         [Fact]
+        public void WeeklyEventOnTwoDaysExportsBothDays()
+        {
+            var reader = Read(
+                "CREATE TABLE Calendar (ROWID INTEGER PRIMARY KEY, title TEXT, display_order INTEGER);" +
+                "CREATE TABLE CalendarItem (ROWID INTEGER PRIMARY KEY, summary TEXT, description TEXT, start_date REAL, end_date REAL, all_day INTEGER, calendar_id INTEGER, entity_type INTEGER, has_recurrences INTEGER, url TEXT);" +
+                "CREATE TABLE Recurrence (ROWID INTEGER PRIMARY KEY, owner_id INTEGER, frequency INTEGER, interval INTEGER, end_date REAL, count INTEGER, specifier TEXT, week_start INTEGER);" +
+                "INSERT INTO Calendar VALUES (1, 'Gym', 0);" +
+                "INSERT INTO CalendarItem VALUES (1, 'Run', NULL, 600000000, 600003600, 0, 1, 2, 1, NULL);" +
+                "INSERT INTO Recurrence VALUES (1, 1, 2, 1, NULL, NULL, 'D=+0MO;D=+0WE', 0);");
+            var file = Path.Combine(Path.GetTempPath(), "ie-cal-" + Guid.NewGuid().ToString("N") + ".ics");
+            var task = (UserActionExportCalendar)Activator.CreateInstance(typeof(UserActionExportCalendar), true);
+            typeof(UserActionExportCalendar).GetProperty("CalendarItems").SetValue(task, new List<CalendarItem>(reader.CalendarItems));
+            typeof(UserActionExportCalendar).GetProperty("TargetFilePath").SetValue(task, file);
+            task.Start();
+            task.Wait();
+
+            Assert.Contains("RRULE:FREQ=WEEKLY;BYDAY=MO,WE", File.ReadAllText(file));
+        }
+
+        [Fact]
         public void DatabaseWithoutTablesReadsNoCalendars()
         {
             var reader = Read("CREATE TABLE _SqliteDatabaseProperties (key TEXT, value TEXT);");
