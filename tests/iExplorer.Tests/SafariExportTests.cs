@@ -77,6 +77,15 @@ namespace iExplorer.Tests
         }
 
         [Fact]
+        public void VisitOlderThanAYearIsListedUnderOlder()
+        {
+            var items = new List<IESafariHistoryObject> { new IESafariHistoryObject { title = "Long ago", lastVisitedDate = DateTime.Today.AddDays(-500) } };
+            var root = (IESafariBookmarkObject)Call(new IESafariDatabase(null), "GroupHistoryItemsByDate", items);
+
+            Assert.Equal("Older", Assert.Single(root.Children).Name);
+        }
+
+        [Fact]
         public void EmptyHistoryGivesAnEmptyHistoryNode()
         {
             var path = Database("History.db",
@@ -124,6 +133,17 @@ namespace iExplorer.Tests
             Assert.Contains("<DT><H3 FOLDED>News</H3>", html);
             Assert.Contains("<DT><A HREF=\"https://example.org/?a=1&amp;b=&quot;2&quot;\">Fish &amp; Chips</A>", html);
             Assert.Contains("<DT><A HREF=\"https://example.org/plain\">Plain</A>", html);
+        }
+
+        [Fact]
+        public void BookmarkReadBeforeItsFolderIsKeptInIt()
+        {
+            var path = Database("Bookmarks.db",
+                "CREATE TABLE bookmarks (id INTEGER PRIMARY KEY, parent INTEGER, type INTEGER, title TEXT, url TEXT);" +
+                "INSERT INTO bookmarks VALUES (0, NULL, 1, 'Root', NULL), (1, 2, 0, 'Moved', 'https://example.org/moved'), (2, 0, 1, 'New folder', NULL);");
+            var root = (IESafariBookmarkObject)Call(new IESafariDatabase(null), "loadSafariBookmarks", path);
+
+            Assert.Equal("Moved", Assert.Single(Assert.Single(root.Children).Children).Name);
         }
     }
 }
