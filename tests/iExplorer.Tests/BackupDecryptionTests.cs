@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Text;
 using iExplorer.Backup_Management;
 using iExplorer.Backup_Management.Encryption;
@@ -37,6 +38,18 @@ namespace iExplorer.Tests
             var decrypted = decryptor.GetDecryptedItem(Path.Combine(backup.Location, "ab/ab12"), fileKey, ".vcf");
             Assert.Equal(content, File.ReadAllBytes(decrypted));
             Assert.Equal(content, decryptor.ReadDecryptedItemToMemoryStream(Path.Combine(backup.Location, "ab/ab12"), fileKey).ToArray());
+        }
+
+        [Fact]
+        public void FileKeyThatDoesNotUnwrapWritesNoFile()
+        {
+            var (backup, fileKey, _) = EncryptedBackup("sesame");
+            var decryptor = new BackupDecryptor();
+            decryptor.LoadManifestKeybagData(new BackupMetadata(backup.Location).BackupKeybag, new BackupDecryptor.PasswordWithKey { Password = Encoding.UTF8.GetBytes("sesame") });
+            var target = Path.Combine(backup.Location, "out.vcf");
+
+            Assert.ThrowsAny<System.Exception>(() => decryptor.DecryptItem(Path.Combine(backup.Location, "ab/ab12"), fileKey.Take(fileKey.Length - 8).ToArray(), target));
+            Assert.False(File.Exists(target));
         }
 
         [Fact]
