@@ -277,8 +277,8 @@ namespace iExplorer.Database_Parsing.Media
         void find_playlists(uint totalPlaylists)
         {
             List<MPMediaPlaylist> playListList = new List<MPMediaPlaylist>();
-            // Zero playlists makes "totalPlaylists - 1" wrap, as in the track loop.
-            for (int mhyp = 0; mhyp <= (totalPlaylists - 1); mhyp++)
+            // A list with zero playlists runs no iterations here.
+            for (int mhyp = 0; mhyp < totalPlaylists; mhyp++)
             {
                 MPMediaPlaylist playlist = new MPMediaPlaylist(_devRootFSI.FSIMediaLibrary.DeviceDatabaseManager,MPMediaPlaylistType.User);
                 br.ReadChars(4);
