@@ -149,7 +149,8 @@ namespace iExplorer.Database_Parsing.Photos
         {
             if (getLargeImage && this._deviceRootFSI.DeviceDatabaseManager.ClassicPhotosDatabase != null && this._deviceRootFSI.DeviceDatabaseManager.ClassicPhotosDatabase.imageFormat.fullResAvailable)
             {
-                return this.getFullResolutionImage();
+                var fullResImage = this.getFullResolutionImage();
+                if (fullResImage != null) return fullResImage;
             }
 
             IEPodSubImageData subImgData = null;
