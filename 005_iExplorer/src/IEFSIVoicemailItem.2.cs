@@ -193,7 +193,7 @@ namespace iExplorer
                 }));
                 return null;
             }
-            else if (FSIRef.CachedFilePath != null)
+            else if (FSIRef != null && FSIRef.CachedFilePath != null)
             {
                 return new LocalPathIStream(FSIRef.CachedFilePath);
             }
