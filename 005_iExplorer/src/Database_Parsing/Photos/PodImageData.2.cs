@@ -138,8 +138,8 @@ namespace iExplorer.Database_Parsing.Photos
         public System.Drawing.Bitmap getImageForImageData(bool getLargeImage)
         {
             // A large request tries the full-resolution file first when the database says one
-            // exists; this throws if ClassicPhotosDatabase is null.
-            if (getLargeImage && _deviceRootFSI.DeviceDatabaseManager.ClassicPhotosDatabase.imageFormat.fullResAvailable) {
+            // exists.
+            if (getLargeImage && _deviceRootFSI.DeviceDatabaseManager.ClassicPhotosDatabase != null && _deviceRootFSI.DeviceDatabaseManager.ClassicPhotosDatabase.imageFormat.fullResAvailable) {
                 System.Drawing.Bitmap fullResImage = getFullResolutionImage();
                 if (fullResImage != null)
                     return fullResImage;
