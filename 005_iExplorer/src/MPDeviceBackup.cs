@@ -662,12 +662,15 @@ namespace iExplorer
             };
 
             var proc = Process.Start(startInfo);
+            // Both pipes are read while the tool runs: a full pipe would block it, and the wait with it.
+            proc.BeginOutputReadLine();
+            var stdErr = proc.StandardError.ReadToEnd();
             proc.WaitForExit();
 
             // Failure is detected only by an "ERROR:" line on standard error. The text after the
             // first such line becomes the exception message, which BackupError then shows through
             // the faulted task.
-            var error = new Regex("ERROR:(.*?)$", RegexOptions.Multiline).Match(proc.StandardError.ReadToEnd());
+            var error = new Regex("ERROR:(.*?)$", RegexOptions.Multiline).Match(stdErr);
             if (error.Success)
                 throw new Exception($"An error occurred while backing up: {error.Groups[1].Value}.");
 
