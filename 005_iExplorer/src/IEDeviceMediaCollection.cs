@@ -24,7 +24,7 @@ namespace iExplorer
         int referenceToCompare = t1.DeviceFileIsInICloud.CompareTo(t2.DeviceFileIsInICloud);
         if (referenceToCompare != 0)
           return referenceToCompare;
-        int num = t1.TrackType.CompareTo((object) t2.TrackType);
+        int num = t1.TrackType.CompareTo(t2.TrackType);
         if (num != 0)
           return num;
         int num2 = string.Compare(t1.artist, t2.artist, StringComparison.CurrentCulture);
@@ -65,8 +65,8 @@ namespace iExplorer
       // Both groups rely on MPMediaPlaylist's default comparison.
       mpMediaPlaylistList1.Sort();
       mpMediaPlaylistList2.Sort();
-      this.MediaPlaylists.AddRange((IEnumerable<MPMediaPlaylist>) mpMediaPlaylistList1);
-      this.MediaPlaylists.AddRange((IEnumerable<MPMediaPlaylist>) mpMediaPlaylistList2);
+      this.MediaPlaylists.AddRange(mpMediaPlaylistList1);
+      this.MediaPlaylists.AddRange(mpMediaPlaylistList2);
     }
 
     /// <summary>

@@ -74,9 +74,9 @@ namespace iExplorer
       mpPhotoAlbumList1.Sort();
       mpPhotoAlbumList2.Sort();
       mpPhotoAlbumList3.Sort();
-      this._allPhotoAlbums.AddRange((IEnumerable<MPPhotoAlbum>) mpPhotoAlbumList1);
-      this._allPhotoAlbums.AddRange((IEnumerable<MPPhotoAlbum>) mpPhotoAlbumList2);
-      this._allPhotoAlbums.AddRange((IEnumerable<MPPhotoAlbum>) mpPhotoAlbumList3);
+      this._allPhotoAlbums.AddRange(mpPhotoAlbumList1);
+      this._allPhotoAlbums.AddRange(mpPhotoAlbumList2);
+      this._allPhotoAlbums.AddRange(mpPhotoAlbumList3);
     }
   }
 }

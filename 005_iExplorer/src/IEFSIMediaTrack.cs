@@ -194,7 +194,7 @@ namespace iExplorer {
 
         public string AudioBitRate => Track.bitRate > 0 ? $"{Track.bitRate} kbps" : "";
 
-        public override ulong? FileLength => (ulong)Track.byteSize;
+        public override ulong? FileLength => Track.byteSize;
 
         public TimeSpan TimeDuration => Track.TimeDuration;
 

@@ -635,7 +635,7 @@ namespace iExplorer
                             track.name = Utilities.ParserUtilities.ConvertSQLToString(SafeSQLOrdRead(sqlReader_ItemExtra, titleOrd));
                             track.comment = Utilities.ParserUtilities.ConvertSQLToString(SafeSQLOrdRead(sqlReader_ItemExtra, commentOrd));
                             track.fileNameOnDevice = Utilities.ParserUtilities.ConvertSQLToString(SafeSQLOrdRead(sqlReader_ItemExtra, locationOrd));
-                            track.mediaType = (int)SafeSQLOrdReadInt(sqlReader_ItemExtra, mediaKindOrd);
+                            track.mediaType = SafeSQLOrdReadInt(sqlReader_ItemExtra, mediaKindOrd);
                             track.artwork_cache_id = SafeSQLOrdReadLong(sqlReader_ItemExtra, artworkCacheIdOrd);
                             track.sampleRate = Convert.ToInt32(SafeSQLOrdRead(sqlReader_ItemExtra, sampleRateOrd));
                             track.timeInMillis = Convert.ToInt64(SafeSQLOrdRead(sqlReader_ItemExtra, totalTimeMsOrd));

@@ -106,9 +106,9 @@ namespace iExplorer.Actions
                 }
 
                 //Set BPM and Volume Adjustment
-				if (IsValidInt((long)track.BPM))
+				if (IsValidInt(track.BPM))
                     internaliTunesTrack.BPM = (int)track.BPM;
-				if (IsValidInt((long)track.relativeVolume))
+				if (IsValidInt(track.relativeVolume))
                     internaliTunesTrack.VolumeAdjustment = (int)track.relativeVolume;
 
                 //Set Media-Title
@@ -138,7 +138,7 @@ namespace iExplorer.Actions
 
                 //Set Media-Play Count
                 if (iExplorer.Properties.Settings.Default.iTunesMetadataPlayCount || isVideo)
-                    if (IsValidInt((long)track.playCount))
+                    if (IsValidInt(track.playCount))
                         internaliTunesTrack.PlayedCount = (int)track.playCount;
 
                 //Set Media-Rating
@@ -182,17 +182,17 @@ namespace iExplorer.Actions
 
                 //Set Media-Year
                 if (iExplorer.Properties.Settings.Default.iTunesMetadataYear || isVideo)
-                    if (IsValidInt((long)track.year))
+                    if (IsValidInt(track.year))
                         internaliTunesTrack.Year = (int)track.year;
 
                 //Set Media-Start Time
                 if (iExplorer.Properties.Settings.Default.iTunesMetadataStartTime || isVideo)
-                    if (IsValidInt((long)track.startTimeInMillis))
+                    if (IsValidInt(track.startTimeInMillis))
                         internaliTunesTrack.Start = (int)(track.startTimeInMillis / 1000);
 
                 //Set Media-Stop Time
                 if (iExplorer.Properties.Settings.Default.iTunesMetadataStopTime || isVideo)
-                    if (IsValidInt((long)track.stopTimeInMillis))
+                    if (IsValidInt(track.stopTimeInMillis))
                         internaliTunesTrack.Finish = (int)(track.stopTimeInMillis / 1000);
 
                 SetMetadataAlbumArt();

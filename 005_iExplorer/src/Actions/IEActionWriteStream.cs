@@ -47,7 +47,7 @@ namespace iExplorer.Actions
                             IEFSIMediaTrack ifsi = _srcFSI as IEFSIMediaTrack;
                             // The FSIRef of a media track may not be a file system item. In that
                             // case fsi is null and nothing is copied.
-                            IEFileSystemItem fsi = ifsi.FSIRef as IEFileSystemItem;
+                            IEFileSystemItem fsi = ifsi.FSIRef;
 
                             if (fsi != null)
                             {

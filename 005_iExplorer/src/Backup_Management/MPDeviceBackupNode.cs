@@ -137,7 +137,7 @@ namespace iExplorer.Backup_Management
         /// For "AppDomain-com.foo-bar" the group is "AppDomain" and the subgroup "com.foo"; only
         /// the second piece is taken.
         /// </summary>
-        public string DomainSubGroup => this.DomainName.Split( '-' ).Length <= 1 ? (string)null : this.DomainName.Split( '-' )[ 1 ];
+        public string DomainSubGroup => this.DomainName.Split( '-' ).Length <= 1 ? null : this.DomainName.Split( '-' )[ 1 ];
 
         public List<MPDeviceBackupNode> Children
         {
@@ -163,7 +163,7 @@ namespace iExplorer.Backup_Management
         /// Only direct children match. For parent "Library", "Library/Preferences" is a child and
         /// "Library/Preferences/x.plist" is not, nor is the sibling "Library.old".
         /// </summary>
-        public bool IsChildNode( MPDeviceBackupNode n ) => !object.Equals( (object)n, (object)this ) && n.domain == this.domain && ( this.relativePath == "" || n.relativePath.StartsWith( this.relativePath + "/" ) ) && !n.relativePath.Substring( this.relativePath.Length + 1 ).Contains( '/' );
+        public bool IsChildNode( MPDeviceBackupNode n ) => !object.Equals( n, this ) && n.domain == this.domain && ( this.relativePath == "" || n.relativePath.StartsWith( this.relativePath + "/" ) ) && !n.relativePath.Substring( this.relativePath.Length + 1 ).Contains( '/' );
 
         public bool IsFolder { get; }
 

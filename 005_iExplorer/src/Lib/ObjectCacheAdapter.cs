@@ -32,7 +32,7 @@ namespace iExplorer.Lib
 			{
 				cacheItemPolicy = new CacheItemPolicy()
 				{
-					AbsoluteExpiration = DateTimeOffset.Now.AddMilliseconds((double)(int)parameters["Duration"])
+					AbsoluteExpiration = DateTimeOffset.Now.AddMilliseconds((int)parameters["Duration"])
 				};
 			}
 			// Add keeps an existing entry for the key and ignores the new data.

@@ -56,7 +56,7 @@ namespace iExplorer.File_System_Item.DragAndDrop
             }
             int count = this._fileStream.Read(pv, 0, cb);
             // Handlers get this call's byte count and the stream position after it.
-            this.OnDataRead(new DataReadEventArgs((long)count, this._fileStream.Position));
+            this.OnDataRead(new DataReadEventArgs(count, this._fileStream.Position));
             Marshal.WriteInt32(pcbRead, count);
         }
 

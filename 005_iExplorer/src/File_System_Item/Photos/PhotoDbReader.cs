@@ -204,7 +204,7 @@ namespace iExplorer.File_System_Item.Photos
 
                 if (GetChildWithPath("/PhotoData/Thumbnails/V2") == null)
                 {
-                    Cache.Store(cacheKey, null as string);
+                    Cache.Store(cacheKey, null);
                     return null;
                 }
 
@@ -212,7 +212,7 @@ namespace iExplorer.File_System_Item.Photos
                 var path = fsi?.CachedFilePath;
                 if (path == null)
                 {
-                    Cache.Store(cacheKey, null as string);
+                    Cache.Store(cacheKey, null);
                     return null;
                 }
 

@@ -617,7 +617,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
             using (MemoryStream ms = new MemoryStream())
             {
                 PngBitmapEncoder encoder = new PngBitmapEncoder();
-                encoder.Frames.Add(BitmapFrame.Create((BitmapSource)(img as BitmapImage)));
+                encoder.Frames.Add(BitmapFrame.Create(img as BitmapImage));
                 encoder.Save(ms);
                 bytes = ms.ToArray();
             }

@@ -23,7 +23,7 @@ namespace iExplorer.Database_Parsing.Backups.Notes
     {
       get
       {
-        return (IEnumerable<NoteAccount>)this._accounts;
+        return this._accounts;
       }
 
       private set
@@ -39,7 +39,7 @@ namespace iExplorer.Database_Parsing.Backups.Notes
     {
       get
       {
-        return (IEnumerable<NoteFolder>)this._folders;
+        return this._folders;
       }
 
       private set
@@ -73,15 +73,15 @@ namespace iExplorer.Database_Parsing.Backups.Notes
       IOS9DbReader ios9DbReader = new IOS9DbReader(BackupRootFSI, CachedFilePath_iOS9, new NoteDecryptor());
       if (ios9DbReader.DbExists)
       {
-        source.AddRange((IEnumerable<NoteAccount>)ios9DbReader.LoadAccountsAndFolders());
-        flag = source.SelectMany<NoteAccount, NoteFolder>((Func<NoteAccount, IEnumerable<NoteFolder>>)(a => a.Children)).Where<NoteFolder>((Func<NoteFolder, bool>)(f => f.ChildrenCount > 0)).Any<NoteFolder>();
+        source.AddRange(ios9DbReader.LoadAccountsAndFolders());
+        flag = source.SelectMany<NoteAccount, NoteFolder>(a => a.Children).Where<NoteFolder>(f => f.ChildrenCount > 0).Any<NoteFolder>();
       }
 
       string CachedFilePath_iOS4 = BackupRootFSI.GetCachedBackupFile("HomeDomain", "Library/Notes/notes.sqlite");
-      IOS4DbReader ios4DbReader = new IOS4DbReader(BackupRootFSI, CachedFilePath_iOS4, (IEnumerable<NoteAccount>)source);
+      IOS4DbReader ios4DbReader = new IOS4DbReader(BackupRootFSI, CachedFilePath_iOS4, source);
       // When iOS 9 notes exist, only remote accounts are taken from the iOS 4 database.
       if (ios4DbReader.DbExists)
-        source.AddRange(flag ? (IEnumerable<NoteAccount>)ios4DbReader.LoadOnlyRemoteAccountsAndFolders() : (IEnumerable<NoteAccount>)ios4DbReader.LoadAllAccountsAndFolders());
+        source.AddRange(flag ? ios4DbReader.LoadOnlyRemoteAccountsAndFolders() : ios4DbReader.LoadAllAccountsAndFolders());
       else if (!flag)
       {
         // notes.db is read only when there is no iOS 4 database and the iOS 9 store had no
@@ -89,14 +89,14 @@ namespace iExplorer.Database_Parsing.Backups.Notes
         string CachedFilePath_Legacy = BackupRootFSI.GetCachedBackupFile("HomeDomain", "Library/Notes/notes.db");
         LegacyDbReader legacyDbReader = new LegacyDbReader(BackupRootFSI, CachedFilePath_Legacy);
         if (legacyDbReader.DbExists)
-          source.AddRange((IEnumerable<NoteAccount>)legacyDbReader.LoadAccountsAndFolders());
+          source.AddRange(legacyDbReader.LoadAccountsAndFolders());
       }
 
       // string.CompareTo is culture-sensitive, and SortName must be non-null for every account.
-      source.Sort((Comparison<NoteAccount>)((a, b) => a.SortName.CompareTo(b.SortName)));
+      source.Sort((a, b) => a.SortName.CompareTo(b.SortName));
       this.Accounts = source;
       // SelectMany is deferred, so Folders re-enumerates Accounts each time it is read.
-      this.Folders = this.Accounts.SelectMany<NoteAccount, NoteFolder>((Func<NoteAccount, IEnumerable<NoteFolder>>)(a => a.Children));
+      this.Folders = this.Accounts.SelectMany<NoteAccount, NoteFolder>(a => a.Children);
     }
 
     public override FileSystemItem GetActiveFSI()
@@ -112,7 +112,7 @@ namespace iExplorer.Database_Parsing.Backups.Notes
       PropertyChangedEventHandler changedEventHandler = this.PropertyChanged;
       if (changedEventHandler == null)
         return;
-      changedEventHandler((object)this, new PropertyChangedEventArgs(propertyName));
+      changedEventHandler(this, new PropertyChangedEventArgs(propertyName));
     }
   }
 }

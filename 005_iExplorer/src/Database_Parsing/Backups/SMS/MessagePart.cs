@@ -470,7 +470,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
             {
                 // The first read of an image part starts a background load and returns null. The
                 // setter raises the change notifications once the load finishes.
-                if ((object)this._imageSource == null && Type == PartType.Image)
+                if (this._imageSource == null && Type == PartType.Image)
                     Task.Factory.StartNew(new Action(this.LoadImage));
                 return this._imageSource;
             }
@@ -495,7 +495,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
             {
                 // Size.Empty marks "not computed yet". The size is worked out once from the loaded
                 // pixel size and then kept.
-                if (this._imageDisplaySize.Equals(Size.Empty) && (object)this.ImageSource != null)
+                if (this._imageDisplaySize.Equals(Size.Empty) && this.ImageSource != null)
                     this._imageDisplaySize = this.DetermineImageSize(this.ImageSource.PixelWidth, this.ImageSource.PixelHeight, 300.0, 300.0);
                 return this._imageDisplaySize;
             }
@@ -558,7 +558,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
                             graphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias;
                             graphics.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic;
                             graphics.PixelOffsetMode = System.Drawing.Drawing2D.PixelOffsetMode.HighQuality;
-                            graphics.DrawImage((System.Drawing.Image)img, new System.Drawing.Rectangle(0, 0, width, height));
+                            graphics.DrawImage(img, new System.Drawing.Rectangle(0, 0, width, height));
                             // The name is a new GUID with no extension; the contents are JPEG.
                             string resizedPath = Path.Combine(MessagePart.ExportTempFolder, System.Guid.NewGuid().ToString());
                             bitmap.Save(resizedPath, System.Drawing.Imaging.ImageFormat.Jpeg);
@@ -584,7 +584,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
         /// otherwise; others are gray.
         /// </summary>
         public virtual System.Windows.Media.Brush TextBubbleBrush => !this.IsEmojiOnly ? (System.Windows.Media.Brush)new SolidColorBrush(this.IsSelf ? (this.IsIMessage ? MessagePart.BlueBubbleColor : MessagePart.GreenBubbleColor) : MessagePart.GrayBubbleColor) : null;
-        public virtual System.Windows.Media.Brush TextColor => this.IsSelf ? (System.Windows.Media.Brush)Brushes.White : (System.Windows.Media.Brush)Brushes.Black;
+        public virtual System.Windows.Media.Brush TextColor => this.IsSelf ? Brushes.White : Brushes.Black;
 
         public string AttachmentName => this.Attachment?.DisplayName;
 
@@ -634,7 +634,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
             {
                 case MessageExportType.txt:
                     // {0:F} is the full date and time pattern of the current culture.
-                    return string.Format("[{0:F}] {1}: {2}", (object)this.LocalDateTime, (object)this.MessageItem.SenderName, (object)str);
+                    return string.Format("[{0:F}] {1}: {2}", this.LocalDateTime, this.MessageItem.SenderName, str);
                 case MessageExportType.csv:
                     return IEBackupUtilities.JoinValuesAsCSVRow(MessageItem.SenderName, MessageItem.SenderAddress,
                         this.LocalDateTime.ToString("G"), str,
@@ -669,12 +669,12 @@ namespace iExplorer.Database_Parsing.Backups.SMS
         /// When several tapbacks overlap this part's range, the last one wins. The result is null
         /// when the message has no associated list.
         /// </summary>
-        public virtual Message TapBackMessage => this.MessageItem.AssociatedMessages?.FindAll((Predicate<Message>)(x => x.IsTapback && this.PartRange.Intersects(x.AssociatedMessageRange))).LastOrDefault<Message>();
+        public virtual Message TapBackMessage => this.MessageItem.AssociatedMessages?.FindAll(x => x.IsTapback && this.PartRange.Intersects(x.AssociatedMessageRange)).LastOrDefault<Message>();
         /// <summary>
         /// Can hold several stickers. It is null rather than empty when the message has no
         /// associated list.
         /// </summary>
-        public virtual List<Message> AssociatedStickers => this.MessageItem.AssociatedMessages?.FindAll((Predicate<Message>)(x => x.IsSticker && this.PartRange.Intersects(x.AssociatedMessageRange)));
+        public virtual List<Message> AssociatedStickers => this.MessageItem.AssociatedMessages?.FindAll(x => x.IsSticker && this.PartRange.Intersects(x.AssociatedMessageRange));
 
         #endregion
 
@@ -701,7 +701,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
             PropertyChangedEventHandler changedEventHandler = this.PropertyChanged;
             if (changedEventHandler == null)
                 return;
-            changedEventHandler((object)this, new PropertyChangedEventArgs(propertyName));
+            changedEventHandler(this, new PropertyChangedEventArgs(propertyName));
         }
 
         #endregion

@@ -70,7 +70,7 @@ namespace iExplorer.Database_Parsing.Backups.Voicemail
                         {
                             // Each row becomes a dictionary keyed by column name, so the item sees
                             // every column whatever the schema holds.
-                            Voicemails.Add(new IEFSIVoicemailItem(BackupRootFSI, keys.ToDictionary(c => c, c => (object)reader[c])));
+                            Voicemails.Add(new IEFSIVoicemailItem(BackupRootFSI, keys.ToDictionary(c => c, c => reader[c])));
                         }
                     }
                 }

@@ -96,8 +96,8 @@ namespace iExplorer.File_System_Item.Photos.FSIs
 					case PhotosCategoryType.Moments:
 					{
 						albums = conn
-							.ReadTableToList<PhotosTables.MomentList>((string)null, "ZGRANULARITYLEVEL = 20", orderByQuery: "ZREPRESENTATIVEDATE", orderByAscendingQuery: true)
-							.Select((Func<PhotosTables.MomentList, AlbumFSI>)(x => new AlbumFSI(this, x)));
+							.ReadTableToList<PhotosTables.MomentList>(null, "ZGRANULARITYLEVEL = 20", orderByQuery: "ZREPRESENTATIVEDATE", orderByAscendingQuery: true)
+							.Select(x => new AlbumFSI(this, x));
 						break;
 					}
 					case PhotosCategoryType.People:
@@ -111,7 +111,7 @@ namespace iExplorer.File_System_Item.Photos.FSIs
 						var facesById = conn.ReadTableToList<PhotosTables.DetectedFace>(null, null, FROM).ToDictionary(f => f.ZPERSON, f => f);
 						albums = conn
 							.ReadTableToList<PhotosTables.Person>(null, WHERE, orderByAscendingQuery: false, orderByQuery: "ZFACECOUNT")
-							.Select((Func<PhotosTables.Person, AlbumFSI>)(x => new AlbumFSI(this, x, facesById.ValueOrDefault(x.Z_PK))));
+							.Select(x => new AlbumFSI(this, x, facesById.ValueOrDefault(x.Z_PK)));
 						break;
 					}
 
@@ -129,14 +129,14 @@ namespace iExplorer.File_System_Item.Photos.FSIs
 						if (genericQueryString == null) return null;
 
 						albums = conn.ReadTableToList<PhotosTables.GenericAlbum>(null, "ZKIND IN (2, 1505)", orderByQuery: "ZTITLE", orderByAscendingQuery: true)
-							.Select((Func<PhotosTables.GenericAlbum, AlbumFSI>)(x => new AlbumFSI(this, x)));
+							.Select(x => new AlbumFSI(this, x));
 
 						// The lookup-table join is used only when the titled-kind query finds
 						// nothing.
 						if (albums == null || albums.Count() <= 0)
 						{
 							albums = conn.ReadTableToList<PhotosTables.GenericAlbum>(null, null, genericQueryString)
-								.Select((Func<PhotosTables.GenericAlbum, AlbumFSI>)(x => new AlbumFSI(this, x)));
+								.Select(x => new AlbumFSI(this, x));
 						}
 						break;
 					}
