@@ -21,18 +21,18 @@ namespace iExplorer
     {
       this.MediaTracks.Sort(delegate (MPMediaTrack t1, MPMediaTrack t2)
       {
-        int referenceToCompare = t1.DeviceFileIsInICloud.CompareTo(t2.DeviceFileIsInICloud);
-        if (referenceToCompare != 0)
-          return referenceToCompare;
-        int num = t1.TrackType.CompareTo(t2.TrackType);
-        if (num != 0)
-          return num;
-        int num2 = string.Compare(t1.artist, t2.artist, StringComparison.CurrentCulture);
-        if (num2 != 0)
-          return num2;
-        int num3 = string.Compare(t1.album, t2.album, StringComparison.CurrentCulture);
-        if (num3 != 0)
-          return num3;
+        int iCloudComparison = t1.DeviceFileIsInICloud.CompareTo(t2.DeviceFileIsInICloud);
+        if (iCloudComparison != 0)
+          return iCloudComparison;
+        int typeComparison = t1.TrackType.CompareTo(t2.TrackType);
+        if (typeComparison != 0)
+          return typeComparison;
+        int artistComparison = string.Compare(t1.artist, t2.artist, StringComparison.CurrentCulture);
+        if (artistComparison != 0)
+          return artistComparison;
+        int albumComparison = string.Compare(t1.album, t2.album, StringComparison.CurrentCulture);
+        if (albumComparison != 0)
+          return albumComparison;
         return t1.trackNumberInAlbum.CompareTo(t2.trackNumberInAlbum);
       });
     }
@@ -43,30 +43,30 @@ namespace iExplorer
     /// </summary>
     public void SortMediaPlaylists()
     {
-      List<MPMediaPlaylist> mpMediaPlaylistList1 = new List<MPMediaPlaylist>();
-      List<MPMediaPlaylist> mpMediaPlaylistList2 = new List<MPMediaPlaylist>();
+      List<MPMediaPlaylist> smartPlaylists = new List<MPMediaPlaylist>();
+      List<MPMediaPlaylist> noneTypePlaylists = new List<MPMediaPlaylist>();
       foreach (MPMediaPlaylist mediaPlaylist in this.MediaPlaylists)
       {
         if (mediaPlaylist.categoryPlaylistType == MPMediaPlaylistType.Smart)
-          mpMediaPlaylistList1.Add(mediaPlaylist);
+          smartPlaylists.Add(mediaPlaylist);
         else if (mediaPlaylist.categoryPlaylistType == MPMediaPlaylistType.None)
-          mpMediaPlaylistList2.Add(mediaPlaylist);
+          noneTypePlaylists.Add(mediaPlaylist);
       }
-      foreach (MPMediaPlaylist mpMediaPlaylist in mpMediaPlaylistList1)
+      foreach (MPMediaPlaylist mpMediaPlaylist in smartPlaylists)
       {
         if (this.MediaPlaylists.Contains(mpMediaPlaylist))
           this.MediaPlaylists.Remove(mpMediaPlaylist);
       }
-      foreach (MPMediaPlaylist mpMediaPlaylist in mpMediaPlaylistList2)
+      foreach (MPMediaPlaylist mpMediaPlaylist in noneTypePlaylists)
       {
         if (this.MediaPlaylists.Contains(mpMediaPlaylist))
           this.MediaPlaylists.Remove(mpMediaPlaylist);
       }
       // Both groups rely on MPMediaPlaylist's default comparison.
-      mpMediaPlaylistList1.Sort();
-      mpMediaPlaylistList2.Sort();
-      this.MediaPlaylists.AddRange(mpMediaPlaylistList1);
-      this.MediaPlaylists.AddRange(mpMediaPlaylistList2);
+      smartPlaylists.Sort();
+      noneTypePlaylists.Sort();
+      this.MediaPlaylists.AddRange(smartPlaylists);
+      this.MediaPlaylists.AddRange(noneTypePlaylists);
     }
 
     /// <summary>

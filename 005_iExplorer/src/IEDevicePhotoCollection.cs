@@ -43,40 +43,40 @@ namespace iExplorer
     /// </summary>
     public void SortPhotoAlbums()
     {
-      List<MPPhotoAlbum> mpPhotoAlbumList1 = new List<MPPhotoAlbum>();
-      List<MPPhotoAlbum> mpPhotoAlbumList2 = new List<MPPhotoAlbum>();
-      List<MPPhotoAlbum> mpPhotoAlbumList3 = new List<MPPhotoAlbum>();
+      List<MPPhotoAlbum> regularAlbums = new List<MPPhotoAlbum>();
+      List<MPPhotoAlbum> eventAlbums = new List<MPPhotoAlbum>();
+      List<MPPhotoAlbum> faceAlbums = new List<MPPhotoAlbum>();
       foreach (MPPhotoAlbum allPhotoAlbum in this._allPhotoAlbums)
       {
         if (allPhotoAlbum.albumType == MPPhotoAlbumType.Regular)
-          mpPhotoAlbumList1.Add(allPhotoAlbum);
+          regularAlbums.Add(allPhotoAlbum);
         else if (allPhotoAlbum.albumType == MPPhotoAlbumType.Event)
-          mpPhotoAlbumList2.Add(allPhotoAlbum);
+          eventAlbums.Add(allPhotoAlbum);
         else if (allPhotoAlbum.albumType == MPPhotoAlbumType.Face)
-          mpPhotoAlbumList3.Add(allPhotoAlbum);
+          faceAlbums.Add(allPhotoAlbum);
       }
       // Each album is removed before its group is appended, so it appears only once in the result.
-      foreach (MPPhotoAlbum mpPhotoAlbum in mpPhotoAlbumList1)
+      foreach (MPPhotoAlbum mpPhotoAlbum in regularAlbums)
       {
         if (this._allPhotoAlbums.Contains(mpPhotoAlbum))
           this._allPhotoAlbums.Remove(mpPhotoAlbum);
       }
-      foreach (MPPhotoAlbum mpPhotoAlbum in mpPhotoAlbumList2)
+      foreach (MPPhotoAlbum mpPhotoAlbum in eventAlbums)
       {
         if (this._allPhotoAlbums.Contains(mpPhotoAlbum))
           this._allPhotoAlbums.Remove(mpPhotoAlbum);
       }
-      foreach (MPPhotoAlbum mpPhotoAlbum in mpPhotoAlbumList3)
+      foreach (MPPhotoAlbum mpPhotoAlbum in faceAlbums)
       {
         if (this._allPhotoAlbums.Contains(mpPhotoAlbum))
           this._allPhotoAlbums.Remove(mpPhotoAlbum);
       }
-      mpPhotoAlbumList1.Sort();
-      mpPhotoAlbumList2.Sort();
-      mpPhotoAlbumList3.Sort();
-      this._allPhotoAlbums.AddRange(mpPhotoAlbumList1);
-      this._allPhotoAlbums.AddRange(mpPhotoAlbumList2);
-      this._allPhotoAlbums.AddRange(mpPhotoAlbumList3);
+      regularAlbums.Sort();
+      eventAlbums.Sort();
+      faceAlbums.Sort();
+      this._allPhotoAlbums.AddRange(regularAlbums);
+      this._allPhotoAlbums.AddRange(eventAlbums);
+      this._allPhotoAlbums.AddRange(faceAlbums);
     }
   }
 }
