@@ -454,7 +454,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
                 // WPF keeps the aspect when only DecodePixelWidth is set. Example: a 4000x3000
                 // photo decodes at 300 wide, about 300x225.
                 System.Drawing.Size imageDimensionsWithoutLoading = MPUtilities.GetImageDimensionsWithoutLoading(path);
-                bitmapImage.DecodePixelWidth = (int)this.DetermineImageSize(imageDimensionsWithoutLoading.Width, imageDimensionsWithoutLoading.Height, 300.0, 300.0).Width;
+                bitmapImage.DecodePixelWidth = (int)this.DetermineImageSize(imageDimensionsWithoutLoading.Width, imageDimensionsWithoutLoading.Height, MessagePart.MaxImageWidth, MessagePart.MaxImageHeight).Width;
             }
             bitmapImage.EndInit();
             // A frozen bitmap can be read from the UI thread even though it was built on a
@@ -496,7 +496,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
                 // Size.Empty marks "not computed yet". The size is worked out once from the loaded
                 // pixel size and then kept.
                 if (this._imageDisplaySize.Equals(Size.Empty) && this.ImageSource != null)
-                    this._imageDisplaySize = this.DetermineImageSize(this.ImageSource.PixelWidth, this.ImageSource.PixelHeight, 300.0, 300.0);
+                    this._imageDisplaySize = this.DetermineImageSize(this.ImageSource.PixelWidth, this.ImageSource.PixelHeight, MessagePart.MaxImageWidth, MessagePart.MaxImageHeight);
                 return this._imageDisplaySize;
             }
         }
