@@ -882,7 +882,7 @@ namespace iExplorer
                     // it alive between calls, and it must be freed when the listing ends or
                     // restarts, or the handle leaks.
                     GCHandle handle = GCHandle.Alloc(dirContext); // Keep the context object alive behind a handle
-                    EnumerationContext = (IntPtr)GCHandle.ToIntPtr(handle); // Convert the handle to a pointer we can pass around
+                    EnumerationContext = GCHandle.ToIntPtr(handle); // Convert the handle to a pointer we can pass around
                 }
                 else
                 {

@@ -199,7 +199,7 @@ namespace iExplorer.Database_Parsing.Photos
             BitmapData mapped = bitmap.LockBits(rectangle, ImageLockMode.ReadWrite, pixelFormat);
 
             long bufferLength = (long)Math.Abs(mapped.Stride) * Height;
-            int copyLength = (int)Math.Min((long)imageBytes.Length, bufferLength);
+            int copyLength = (int)Math.Min(imageBytes.Length, bufferLength);
 
             System.Runtime.InteropServices.Marshal.Copy(imageBytes, 0, mapped.Scan0, copyLength);
 
