@@ -229,34 +229,34 @@ namespace iExplorer.Database_Parsing.Backups.Notes.DB_Reader
         /// <summary>
         /// Backing delegate for PropertyChanged. It is excluded from serialization.
         /// </summary>
-        [field: NonSerialized]private PropertyChangedEventHandler cfn;
+        [field: NonSerialized]private PropertyChangedEventHandler propertyChangedHandlers;
         public event PropertyChangedEventHandler PropertyChanged
         {
             add
             {
-                PropertyChangedEventHandler Obj, Result;
-                var foo = this.cfn;
+                PropertyChangedEventHandler expected, updated;
+                var current = this.propertyChangedHandlers;
                 // Compare-and-swap loop: it retries until no other thread replaced the delegate
                 // between the read and the exchange, so concurrent subscribe calls are never lost.
                 do
                 {
-                    Obj = foo;
-                    Result = (PropertyChangedEventHandler)Delegate.Combine(Obj, value);
-                    foo = System.Threading.Interlocked.CompareExchange(ref this.cfn, Result, Obj);
-                } while ((object)foo != (object)Obj);
+                    expected = current;
+                    updated = (PropertyChangedEventHandler)Delegate.Combine(expected, value);
+                    current = System.Threading.Interlocked.CompareExchange(ref this.propertyChangedHandlers, updated, expected);
+                } while ((object)current != (object)expected);
             }
 
             remove
             {
-                PropertyChangedEventHandler Obj, Result;
-                var foo = this.cfn;
+                PropertyChangedEventHandler expected, updated;
+                var current = this.propertyChangedHandlers;
                 // Same loop as add, so concurrent unsubscribe calls are never lost.
                 do
                 {
-                    Obj = foo;
-                    Result = (PropertyChangedEventHandler)Delegate.Remove(Obj, value);
-                    foo = System.Threading.Interlocked.CompareExchange(ref this.cfn, Result, Obj);
-                } while ((object)foo != (object)Obj);
+                    expected = current;
+                    updated = (PropertyChangedEventHandler)Delegate.Remove(expected, value);
+                    current = System.Threading.Interlocked.CompareExchange(ref this.propertyChangedHandlers, updated, expected);
+                } while ((object)current != (object)expected);
             }
         }
 
@@ -264,7 +264,7 @@ namespace iExplorer.Database_Parsing.Backups.Notes.DB_Reader
         {
             // Copying to a local means an unsubscribe between the null check and the call cannot
             // leave a null delegate to invoke.
-            var handler = this.cfn;
+            var handler = this.propertyChangedHandlers;
             if (handler == null)
                 return;
 
