@@ -256,9 +256,9 @@ namespace iExplorer.Database_Parsing.Photos
                     var u22_1 = _br.ReadUInt32();
                     var mhodPosition2 = _br.ReadUInt32();
 
-                    string str2 = readMHODstring((int)strLength);
+                    string mhodString = readMHODstring((int)strLength);
 
-                    photoDbMhodData = new PhotoDbMhodData(str2);
+                    photoDbMhodData = new PhotoDbMhodData(mhodString);
 
                     _br.ReadBytes(paddingLength);
                     break;
