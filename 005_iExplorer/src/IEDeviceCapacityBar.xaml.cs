@@ -13,7 +13,6 @@ namespace iExplorer
     /// </summary>
     public partial class IEDeviceCapacityBar : UserControl, INotifyPropertyChanged
     {
-        ByteSize whyBT;
         /// <summary>
         /// Shows a device's capacity and free space, both in bytes.
         /// </summary>
@@ -36,7 +35,6 @@ namespace iExplorer
             set
             {
                 if (EqualityComparer<ByteSize>.Default.Equals(TotalCapacity, value)) return;
-                whyBT = value;
                 SetValue(TotalCapacityProperty, value);
                 OnPropertyChanged("UsedCapacity");
                 OnPropertyChanged("PercentUsed");
@@ -48,7 +46,6 @@ namespace iExplorer
             }
         }
 
-        ByteSize freeCap;
         /// <summary>
         /// Mirrors TotalCapacity: a change here also invalidates the used figures and both
         /// percentage strings.
@@ -62,7 +59,6 @@ namespace iExplorer
             set
             {
                 if (EqualityComparer<ByteSize>.Default.Equals(FreeCapacity, value)) return;
-                freeCap = value;
                 SetValue(FreeCapacityProperty, value);
                 OnPropertyChanged("UsedCapacity");
                 OnPropertyChanged("PercentUsed");
