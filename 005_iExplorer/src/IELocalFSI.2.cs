@@ -393,6 +393,9 @@ namespace iExplorer
 
                     ApplyDeviceTimestamp(sourceFSI, targetPath);
 
+                    // A replaced file's old node leaves, so the file is listed once.
+                    IEFileSystemItem replacedChild = System.Linq.Enumerable.FirstOrDefault(Children, x => x.FullPath == targetPath);
+                    if (replacedChild != null) RemoveChildNode_ThreadSafe(replacedChild);
                     IEFileSystemItem newLocalChild = new IELocalFSI(this, System.IO.Path.GetFileName(targetPath), false, true);
                     AddChildNode_ThreadSafe(newLocalChild);
                     newFSI = newLocalChild;
