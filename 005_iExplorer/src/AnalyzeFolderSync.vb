@@ -49,6 +49,8 @@ Public Class AnalyzeFolderSync
             Dim localfiles As String() = loadLocalFiles(folderOnComputer)
 
             syncItemsForList = comparePhoneSyncItmesWithLocal(syncItemsForList, localfiles)
+            syncItemsForTransfer = syncItemsForList
+            addSyncItemsToListView(syncItemsForList, thisiPhone, bundle)
 
             okayButtonText = "Start Sync"
             Me.OK_Button.Text = Me.okayButtonText
