@@ -9,18 +9,18 @@ Public Class DLG_EditCustomAppDir
     Public syncingEnabled As Boolean = False
 
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
+        If CheckBox1.Checked Then
+            ' The local folder is created only when syncing is on. If CreateDirectory throws, the
+            ' handler exits before DialogResult is set.
+            If Not System.IO.Directory.Exists(lbl_computerSyncPath.Text) Then
+                System.IO.Directory.CreateDirectory(lbl_computerSyncPath.Text)
+            End If
+        End If
         ' This holds only the part after the fixed "/var/mobile/Media/DCIM/" prefix shown beside
         ' the box.
         selectedDirectory = tbox_CustomDir.Text
         selectedLocalSyncPath = lbl_computerSyncPath.Text
         syncingEnabled = CheckBox1.Checked
-        If CheckBox1.Checked Then
-            ' The local folder is created only when syncing is on. If CreateDirectory throws, the
-            ' handler exits before DialogResult is set.
-            If Not System.IO.Directory.Exists(selectedLocalSyncPath) Then
-                System.IO.Directory.CreateDirectory(selectedLocalSyncPath)
-            End If
-        End If
         Me.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub
@@ -33,14 +33,15 @@ Public Class DLG_EditCustomAppDir
     Private Sub DLG_EditCustomAppDir_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
         Try
             tbox_CustomDir.Text = selectedDirectory
+            CheckBox1.Checked = syncingEnabled
             ' An empty path falls back to "...\Documents\iExplorer Sync".
             If Not selectedLocalSyncPath = "" Then
                 lbl_computerSyncPath.Text = selectedLocalSyncPath
             Else
                 lbl_computerSyncPath.Text = My.Computer.FileSystem.SpecialDirectories.MyDocuments + "\iExplorer Sync"
             End If
-            CheckBox1.Checked = syncingEnabled
         Catch ex As Exception
+            lbl_computerSyncPath.Text = selectedLocalSyncPath
         End Try
         ' This runs after the saved values are loaded, so for GoodReaderUSB it replaces any sync
         ' path the caller passed in.
