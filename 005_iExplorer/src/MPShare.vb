@@ -61,6 +61,10 @@ Public Class MPShare
     Private Sub startCountdownToEnableChkBx()
         ' Reassigning the WithEvents field moves the Tick handler to the new timer, so each share
         ' click restarts the wait.
+        If t Is Nothing = False Then
+            t.Stop()
+            t.Dispose()
+        End If
         t = New Timer()
         ' 8000 ms means the checkbox enables 8 seconds after the latest share click.
         t.Interval = 8000
