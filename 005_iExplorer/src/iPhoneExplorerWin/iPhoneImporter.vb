@@ -130,11 +130,14 @@ Public Class iPhoneImporter
 
         If thisiPhone.Exists(sourceOnPhone, bundle) Then
             thisPhoneFile = PodPhone2.iPhoneFile.OpenRead(thisiPhone, sourceOnPhone)
-            ' The offset is counted from the start of the file.
-            Dim newOffset As ULong = CULng(thisPhoneFile.Seek(thisOffset, IO.SeekOrigin.Begin))
-            thisPhoneFile.Read(returnBytes, 0, thisLength)
-            thisPhoneFile.Flush()
-            thisPhoneFile.Close()
+            Try
+                ' The offset is counted from the start of the file.
+                Dim newOffset As ULong = CULng(thisPhoneFile.Seek(thisOffset, IO.SeekOrigin.Begin))
+                thisPhoneFile.Read(returnBytes, 0, thisLength)
+                thisPhoneFile.Flush()
+            Finally
+                thisPhoneFile.Close()
+            End Try
         End If
 
         Return returnBytes
