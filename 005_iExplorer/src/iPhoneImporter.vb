@@ -104,10 +104,13 @@ Public Class iPhoneImporter
         If thisiPhone.Exists(sourceOnPhone, bundle) Then
 
             Dim thisFile As PodPhone2.iPhoneFile = PodPhone2.iPhoneFile.OpenRead(thisiPhone, sourceOnPhone)
-            Dim newPos As ULong = thisFile.Seek(thisOffset, SeekOrigin.Begin)
-            thisFile.Read(copiedBytes, 0, thisLength)
-            thisFile.Flush()
-            thisFile.Close()
+            Try
+                Dim newPos As ULong = thisFile.Seek(thisOffset, SeekOrigin.Begin)
+                thisFile.Read(copiedBytes, 0, thisLength)
+                thisFile.Flush()
+            Finally
+                thisFile.Close()
+            End Try
         End If
 
         Return copiedBytes
