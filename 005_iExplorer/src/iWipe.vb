@@ -64,6 +64,7 @@ Public Class iWipe
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = 100
         ProgressBar1.Value = 0
+        btn_Wipe.Enabled = False
         ' The wipe runs off the UI thread so the form stays responsive.
         Dim iwipeThread As New System.Threading.Thread(AddressOf beginWipe)
         iwipeThread.Start()
@@ -131,7 +132,12 @@ Public Class iWipe
             Exit Sub
         End If
         lbl_status.Text = statusStr
-        ProgressBar1.Value = currentFile / totalFilesToCreate * 100
+        If totalFilesToCreate > 0 Then
+            ProgressBar1.Value = currentFile / totalFilesToCreate * 100
+        End If
+        If statusStr = "Done!" Then
+            btn_Wipe.Enabled = True
+        End If
         lbl_status.Refresh()
         ProgressBar1.Refresh()
     End Sub
@@ -143,13 +149,18 @@ Public Class iWipe
         ' ReDim bytes(64) gives 65 bytes. The loop writes 16132 chunks, 1048580 bytes, before
         ' reaching 1 MiB.
         ReDim bytes(64)
+        Try
+            While stream.Length < (1024 * 1024)
 
-        While stream.Length < (1024 * 1024)
+                rng.NextBytes(bytes)
 
-            rng.NextBytes(bytes)
-
-            stream.Write(bytes, 0, bytes.Length)
-        End While
+                stream.Write(bytes, 0, bytes.Length)
+            End While
+        Catch
+            stream.Close()
+            File.Delete(tempFile)
+            Throw
+        End Try
         stream.Close()
         Return tempFile
     End Function
