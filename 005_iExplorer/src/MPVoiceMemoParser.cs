@@ -25,20 +25,20 @@ namespace iExplorer
             List<MPMediaTrack> rtn = new List<MPMediaTrack>();
 
             //iOS 7 and below uses an AssetManifest.plist file.
-            var list = GetAssetManifestPlist();
-            if (list != null)
+            var manifestTracks = GetAssetManifestPlist();
+            if (manifestTracks != null)
             {
-                rtn.AddRange(list);
+                rtn.AddRange(manifestTracks);
             }
 
             //iOS 8 and above use a database.
-            var list2 = GetRecordingsDB();
-            if (list2 != null)
+            var databaseTracks = GetRecordingsDB();
+            if (databaseTracks != null)
             {
                 // A database entry is skipped when a manifest entry already has the same
                 // fileSource. Both use the "/Recordings/..." form, so the same recording is not
                 // listed twice.
-                rtn.AddRange(list2.Where(a => !rtn.Select(b => b.fileSource).Contains(a.fileSource)));
+                rtn.AddRange(databaseTracks.Where(a => !rtn.Select(b => b.fileSource).Contains(a.fileSource)));
             }
 
             //Give all the voiceMemo tracks a fake id since the device doesn't really have one.  
