@@ -100,12 +100,11 @@ Public Class iPhoneImporter
         ' Buffer holds thisLength bytes, for example 4096 gives indices 0 to 4095. If the file is
         ' missing, the buffer comes back all zeros.
         Dim copiedBytes(thisLength - 1) As Byte
-        Dim didCopy As Boolean = False
         If thisiPhone.Exists(sourceOnPhone, bundle) Then
 
             Dim thisFile As PodPhone2.iPhoneFile = PodPhone2.iPhoneFile.OpenRead(thisiPhone, sourceOnPhone)
             Try
-                Dim newPos As ULong = thisFile.Seek(thisOffset, SeekOrigin.Begin)
+                thisFile.Seek(thisOffset, SeekOrigin.Begin)
                 thisFile.Read(copiedBytes, 0, thisLength)
                 thisFile.Flush()
             Finally

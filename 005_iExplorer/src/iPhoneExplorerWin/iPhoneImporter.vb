@@ -126,13 +126,12 @@ Public Class iPhoneImporter
         ' empty array. If the file is missing, or Read fills fewer, the rest stays zero.
         Dim returnBytes(thisLength - 1) As Byte
         Dim thisPhoneFile As PodPhone2.iPhoneFile
-        Dim gotBytes As Boolean = False
 
         If thisiPhone.Exists(sourceOnPhone, bundle) Then
             thisPhoneFile = PodPhone2.iPhoneFile.OpenRead(thisiPhone, sourceOnPhone)
             Try
                 ' The offset is counted from the start of the file.
-                Dim newOffset As ULong = CULng(thisPhoneFile.Seek(thisOffset, IO.SeekOrigin.Begin))
+                thisPhoneFile.Seek(thisOffset, IO.SeekOrigin.Begin)
                 thisPhoneFile.Read(returnBytes, 0, thisLength)
                 thisPhoneFile.Flush()
             Finally
