@@ -150,7 +150,7 @@ Public Class iWipe
         ' reaching 1 MiB.
         ReDim bytes(64)
         Try
-            While stream.Length < (1024 * 1024)
+            While stream.Length < MB_BYTES
 
                 rng.NextBytes(bytes)
 
