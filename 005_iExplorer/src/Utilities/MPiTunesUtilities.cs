@@ -31,8 +31,7 @@ namespace iExplorer.Utilities
         #region Accessors
 
         /// <summary>
-        /// Creation is retried until it succeeds, so this getter can block for as long as iTunes
-        /// cannot be reached.
+        /// Null when iTunes can't be created; the next read tries again.
         /// </summary>
         public static iTunesApp ITunesApplication
         {
@@ -91,9 +90,8 @@ namespace iExplorer.Utilities
         }
 
         /// <summary>
-        /// Loops on any exception until the COM object is created. Returns true only when this call
-        /// created it, and false if it already existed. ForceToForegroundOnDialog brings iTunes
-        /// dialogs to the front.
+        /// Stops at the first exception, leaving the COM object null. Returns true only when this
+        /// call created it. ForceToForegroundOnDialog brings iTunes dialogs to the front.
         /// </summary>
         private static Boolean InitializeiTunesInterfaceIfNeeded()
         {
@@ -110,7 +108,7 @@ namespace iExplorer.Utilities
                 }
                 catch (Exception)
                 {
-
+                    break;
                 }
             }
 
