@@ -98,6 +98,12 @@ namespace iExplorer.Tests
 
             Assert.Equal("History", root.Name);
             Assert.Empty(root.Children);
+
+            // A history plist with no dictionary at its root reads as no history too.
+            var plist = Path.Combine(Path.GetDirectoryName(path), "History.plist");
+            File.WriteAllBytes(plist, SyntheticBackup.BinaryPlist(new List<object> { "https://example.org/a" }));
+            items = (List<IESafariHistoryObject>)Call(reader, "loadSafariHistory", plist);
+            Assert.Empty(((IESafariBookmarkObject)Call(reader, "GroupHistoryItemsByDate", items)).Children);
         }
 
         [Theory]

@@ -90,17 +90,17 @@ namespace iExplorer.Database_Parsing.Backups.Safari {
 
             byte[] data = null;
             // Converts the binary plist to XML bytes so that xdict can parse it. If no bytes come
-            // back, null is returned.
+            // back, the history is empty.
             BinaryPlist.bplist2xml(historyPlistPath, out data, debug: false);
             if (data == null)
-                return null;
+                return new List<IESafariHistoryObject>();
 
             var retList = new List<IESafariHistoryObject>();
 
             using (var reader = new StreamReader(new MemoryStream(data))) {
                 var doc = xdict.open(reader);
                 if (doc == null)
-                    return null;
+                    return retList;
                 var root = doc.toDictionary();
 
                 var historyDates = ((array)root["WebHistoryDates"]).Items;
