@@ -1459,14 +1459,14 @@ namespace iExplorer
             return IETransferActionType.Nothing;
         }
 
-        public void CopyNodeIntoChildren(IEFileSystemItem sourceFSI, IETransferActionType transferActionType, bool incrementIfNeeded = false)
+        public FileSystemItem CopyNodeIntoChildren(IEFileSystemItem sourceFSI, IETransferActionType transferActionType, bool incrementIfNeeded = false)
         {
             if (sourceFSI.IsDirectory)
             {
                 // Folders are copied by IEAction, not here.
                 throw new Exception("This should be handled by iEActions");
             }
-            CopyFileNodeIntoChildren(sourceFSI, transferActionType, CancellationToken.None, incrementIfNeeded ? FileExistsBehavior.increment : FileExistsBehavior.replace);
+            return CopyFileNodeIntoChildren(sourceFSI, transferActionType, CancellationToken.None, incrementIfNeeded ? FileExistsBehavior.increment : FileExistsBehavior.replace);
         }
 
         public virtual void WriteStream(Stream stream)

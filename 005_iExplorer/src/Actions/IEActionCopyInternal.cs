@@ -32,18 +32,18 @@ namespace iExplorer.Actions
         }
 
         /// <summary>
-        /// The copy runs synchronously inside the status block; the result is always true, as
-        /// nothing in this method sets it false.
+        /// The copy runs synchronously inside the status block; the result is true only when it
+        /// gave the copied item (a failed, cancelled or thrown copy gives none).
         /// </summary>
         public bool Start()
         {
-            bool returnValue = true;
+            bool returnValue = false;
             this.b_isExecuting = true;
 
             MPStatusManager.SimpleStatusBlock(this.BusyStatusMessage, () =>
             {
                 _dateExecuted = DateTime.Now;
-                _targetParentFSI.CopyNodeIntoChildren(_srcFSI, IETransferActionType.Copy);
+                returnValue = _targetParentFSI.CopyNodeIntoChildren(_srcFSI, IETransferActionType.Copy) != null;
                 // do NOT refresh IE views here -- it is already done in CopyNodeIntoChildren which ~actually~ copies the files.
             });
 

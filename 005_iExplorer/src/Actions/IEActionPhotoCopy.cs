@@ -20,14 +20,14 @@ namespace iExplorer.Actions
 
         public bool Start()
         {
-            bool success = true;
+            bool success = false;
 
             b_isExecuting = true;
             // The execution time is recorded inside the block, so it marks when the copy actually
             // began.
-            Selmelin.MPStatusManager.SimpleStatusBlock(BusyStatusMessage, () => { _dateExecuted = System.DateTime.Now; _targetParentFSI.CopyNodeIntoChildren(_srcFSI, IETransferActionType.Copy, true); });
+            Selmelin.MPStatusManager.SimpleStatusBlock(BusyStatusMessage, () => { _dateExecuted = System.DateTime.Now; success = _targetParentFSI.CopyNodeIntoChildren(_srcFSI, IETransferActionType.Copy, true) != null; });
             b_isExecuting = false;
-            // Always reports success because nothing in this method checks the result of the copy.
+            // Success only when the copy gave the copied item.
             b_didFinishSuccessfully = success;
             return success;
         }
