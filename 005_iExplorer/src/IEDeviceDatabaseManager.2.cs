@@ -130,9 +130,9 @@ namespace iExplorer
                 var mediaLibraryPathDevice = MPUtilities.CombineDevicePath(_deviceRootFSI.ITunesControlDirectoryName,
                                                                            "iTunes/MediaLibrary.sqlitedb");
                 var mediaLibraryFSI = _deviceRootFSI.FSIMedia.GetChildWithPath(mediaLibraryPathDevice);
-                // Success is reported whenever MediaLibrary.sqlitedb exists, even if the parser
-                // never starts because -shm or -wal is missing. In that case the status stays
-                // Loading and the older formats are not tried.
+                // Success is reported whenever MediaLibrary.sqlitedb exists; its -shm and -wal
+                // companions are moved beside it when the device has both, and the parser starts
+                // either way (a database at rest needs neither).
                 if (mediaLibraryFSI != null) {
                     var mediaLibraryPath = mediaLibraryFSI.CachedFilePath;
                     
@@ -152,10 +152,10 @@ namespace iExplorer
                             File.Move(shmPath, mediaLibraryPath + "-shm");
                         if ( File.Exists(walPath) && !File.Exists(mediaLibraryPath + "-wal") )   
                             File.Move(walPath, mediaLibraryPath + "-wal");
-                    
-                        var newMediaLibrary = new MPMediaLibraryParseriOS5(this, mediaLibraryPath);                    
-                        newMediaLibrary.InitMediaLibraryParser();
                     }
+                    
+                    var newMediaLibrary = new MPMediaLibraryParseriOS5(this, mediaLibraryPath);                    
+                    newMediaLibrary.InitMediaLibraryParser();
                     loadSuccess = true;
                 }
                 
