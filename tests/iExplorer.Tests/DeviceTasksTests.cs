@@ -1,5 +1,6 @@
 using System;
 using System.Threading;
+using System.Threading.Tasks;
 using iExplorer.Tasks;
 using Xunit;
 
@@ -57,6 +58,20 @@ namespace iExplorer.Tests
             // The one behind it starts once it ends.
             WaitFor(() => next.HasEnded);
             WaitFor(() => stack.ActiveUserAction != action && stack.ActiveUserAction != next);
+        }
+
+        [Fact]
+        public void FaultedTaskReadsFaultedAndItsSuccessOnlyFollowUpNeverStarts()
+        {
+            var task = new IETask(() => throw new InvalidOperationException("copy failed"), "copying");
+            var followUp = task.ContinueWith(() => { }, "after copying", null, TaskContinuationOptions.OnlyOnRanToCompletion);
+            var cleanUp = task.ContinueWith(() => { }, "cleaning up");
+
+            task.Start();
+            WaitFor(() => cleanUp.HasEnded);
+
+            Assert.Equal("faulted", task.CompletionState);
+            Assert.True(followUp.NotSarted);
         }
 
         [Fact]

@@ -163,7 +163,8 @@ namespace iExplorer.Tasks
 
         /// <summary>
         /// The new task is built now, so without a queue it is on the stack before this one ends.
-        /// It is started whatever the outcome of this task, including fault or cancellation.
+        /// It is started as taskContinuationOptions allow (by default whatever the outcome of
+        /// this task, including fault or cancellation).
         /// </summary>
         public IETask ContinueWith(Action action, string description, ConcurrentQueue<IETask> q = null, TaskContinuationOptions taskContinuationOptions = TaskContinuationOptions.None)
         {
@@ -172,7 +173,7 @@ namespace iExplorer.Tasks
             Task.ContinueWith(t2 =>
             {
                 t.Start();
-            });
+            }, taskContinuationOptions);
 
             return t;
         }
@@ -264,7 +265,7 @@ namespace iExplorer.Tasks
         {
             get
             {
-                if (Task?.IsCompleted ?? false)
+                if ((Task?.IsCompleted ?? false) && !Task.IsFaulted)
                     return AlternateCompletionState ?? "completed";
 
                 if (Task?.IsFaulted ?? false)
