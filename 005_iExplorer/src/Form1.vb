@@ -465,14 +465,14 @@ Public Class Form1
         thisItem.SubItems.Add(convertBytesToReadable(fileSize))
         If fileDate <> Nothing Then
             thisItem.SubItems.Add(fileDate.ToShortDateString + " " + fileDate.ToShortTimeString)
-            ' Zero padding lets a text compare order sizes numerically while they fit in 8 digits;
-            ' 1536 becomes "00001536".
-            thisItem.SubItems.Add(Microsoft.VisualBasic.Right("00000000000" & fileSize.ToString, 8))
-            thisItem.SubItems.Add(Microsoft.VisualBasic.Right("00000000000" & fileDate.Ticks.ToString, 8))
+            ' Zero padding to 20 digits (the most a size or a date's ticks has) lets a text compare
+            ' order sizes and dates numerically; 1536 becomes "00000000000000001536".
+            thisItem.SubItems.Add(Microsoft.VisualBasic.Right("00000000000000000000" & fileSize.ToString, 20))
+            thisItem.SubItems.Add(Microsoft.VisualBasic.Right("00000000000000000000" & fileDate.Ticks.ToString, 20))
         Else
             thisItem.SubItems.Add("")
-            thisItem.SubItems.Add(Microsoft.VisualBasic.Right("00000000000" & fileSize.ToString, 8))
-            thisItem.SubItems.Add(Microsoft.VisualBasic.Right("00000000000", 8))
+            thisItem.SubItems.Add(Microsoft.VisualBasic.Right("00000000000000000000" & fileSize.ToString, 20))
+            thisItem.SubItems.Add(Microsoft.VisualBasic.Right("00000000000000000000", 20))
         End If
         Return thisItem
     End Function

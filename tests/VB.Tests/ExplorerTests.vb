@@ -43,6 +43,20 @@ Public Class ExplorerTests
         fx.Handler("ListView1_ColumnClick", fx.Form.ListView1, New ColumnClickEventArgs(2))
         Assert.Equal({"big.bin", "a.txt", ".hidden", "Inner"}, fx.Names())
 
+        ' Dates and sizes sort by their whole value, not by their last digits.
+        Directory.CreateDirectory(fx.OnPhone("Sorted"))
+        File.WriteAllText(fx.OnPhone("Sorted/new.txt"), "0123456789")
+        Using big As New FileStream(fx.OnPhone("Sorted/old.bin"), FileMode.Create)
+            big.SetLength(200000000)
+        End Using
+        File.SetLastWriteTimeUtc(fx.OnPhone("Sorted/old.bin"), New Date(2019, 1, 1, 0, 0, 9))
+        File.SetLastWriteTimeUtc(fx.OnPhone("Sorted/new.txt"), New Date(2020, 1, 1, 0, 0, 1))
+        fx.Go("Phone/Media/Sorted")
+        fx.Handler("ListView1_ColumnClick", fx.Form.ListView1, New ColumnClickEventArgs(3))
+        Assert.Equal({"old.bin", "new.txt"}, fx.Names())
+        fx.Handler("ListView1_ColumnClick", fx.Form.ListView1, New ColumnClickEventArgs(2))
+        Assert.Equal({"new.txt", "old.bin"}, fx.Names())
+
         fx.Go("JBPhone/Root Directory")
         Assert.Equal({"var"}, fx.Names())
         fx.Go("Phone/Apps/com.example.notes/Documents")
