@@ -96,6 +96,7 @@ namespace iExplorer
             c = new SQLiteConnection(SQLiteHelper.GetPooledROConnString(recordingsDBPath));
             c.Open();
 
+            using (c)
             using (var cmd2 = new SQLiteCommand("SELECT * FROM ZRECORDING", c))
             {
                 using (var reader = cmd2.ExecuteReader())
