@@ -318,8 +318,9 @@ namespace iExplorer
 								_aspectRatio = (double)this.qtCtrl.Movie.Height / (double)this.qtCtrl.Movie.Width;
 							}
 
-							// call to resize the grid, centers it as well
-							this.grid_MediaViewArea_SizeChanged(null, null);
+							// call to resize the grid, centers it as well; audio keeps its 20-pixel player
+							if (previewType == IEPreviewType.Video)
+								this.grid_MediaViewArea_SizeChanged(null, null);
 						}
 						catch (Exception ex)
 						{
