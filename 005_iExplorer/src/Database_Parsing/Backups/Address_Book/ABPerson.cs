@@ -642,7 +642,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
                 string vCardString = this.parseVCardText();
 
                 // This temp-file copy is written as UTF-16 (Encoding.Unicode), while the directory
-                // export below uses the system ANSI code page.
+                // export below uses UTF-8.
                 File.WriteAllText(filePath, vCardString, Encoding.Unicode);
                 return (filePath);
             }
@@ -672,7 +672,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
 
             try
             {
-                File.WriteAllText(filePath, vCardString, Encoding.Default);
+                File.WriteAllText(filePath, vCardString, Encoding.UTF8);
                 return true;
             }
             catch
