@@ -1179,8 +1179,8 @@ namespace iExplorer.Database_Parsing.Backups.SMS
 
             string[] newLines = new string[]{"\r\n", "\n\r", "\r", "\n"};
 
-            // Empty entries are dropped, so blank lines disappear and the joined parts carry no
-            // line breaks at all.
+            // Empty entries are dropped, so blank lines disappear; each remaining line ends with a
+            // line break in the joined parts.
             string[] sourceLines = txt.Split(newLines, StringSplitOptions.RemoveEmptyEntries);
 
             int count = 0;
@@ -1226,14 +1226,15 @@ namespace iExplorer.Database_Parsing.Backups.SMS
                     curPos = index;
                 }
 
-                // The remainder is at most 80 characters. A source line of 80 characters or fewer
-                // goes through here whole.
+                // The remainder is at most 80 characters and ends the source line. A source line of
+                // 80 characters or fewer goes through here whole.
                 if (curPos < s.Length)
-                    mipLines.Add(s.Substring(curPos, s.Length - curPos));
+                    mipLines.Add(s.Substring(curPos, s.Length - curPos) + "\n");
             }
 
             // Groups cut lines 20 at a time. For example, 45 cut lines give three parts of 20, 20
-            // and 5 lines, joined with no separator.
+            // and 5 lines; the pieces of one source line join up again, and a part's last line
+            // break is dropped.
             List<string> multiParts = new List<string>();
             for (int i = 0; i < mipLines.Count; )
             {
@@ -1246,7 +1247,7 @@ namespace iExplorer.Database_Parsing.Backups.SMS
                 foreach (string s in strings)
                     concatenatedString += s;
 
-                multiParts.Add(concatenatedString);
+                multiParts.Add(concatenatedString.TrimEnd('\n'));
 
                 i += length;
             }
