@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using iExplorer.Database_Parsing.Backups.Address_Book;
 using Xunit;
@@ -23,6 +24,16 @@ namespace iExplorer.Tests
             Assert.Equal("ann@example.com", Key(ABMultiValue.PropertyEmail, "ann@example.com"));
             Assert.Null(Key(ABMultiValue.PropertyURL, "http://example.com"));
             Assert.Null(Key(ABMultiValue.PropertyPhone, " "));
+        }
+
+        [Fact]
+        public void SingleValuePropertyIsKeyedByItsName()
+        {
+            var type = typeof(ABMultiValue).Assembly.GetType("iExplorer.Database_Parsing.Backups.Address_Book.ABSingleValueProperty");
+            var property = (ABMultiValue)Activator.CreateInstance(type, new object[] { null });
+            type.GetField("keyName").SetValue(property, "Nickname");
+
+            Assert.Equal("Nickname", property.MVKey);
         }
     }
 }

@@ -99,8 +99,7 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
         public ABSingleValueProperty(IEAddressBookDatabase parentAddressBookDatabase) : base(parentAddressBookDatabase) { }
 
         /// <summary>
-        /// keyName is never copied into the key. If keyName is null, the key becomes empty. If a
-        /// caller set keyName first, formatedKey is returned as it stands and may be null.
+        /// The key is keyName, or empty when keyName is null.
         /// </summary>
         public override String MVKey
         {
@@ -109,8 +108,8 @@ namespace iExplorer.Database_Parsing.Backups.Address_Book
                 if (keyName == null)
                 {
                     keyName = "";
-                    formatedKey = keyName;
                 }
+                formatedKey = keyName;
 
                 return formatedKey;
             }
