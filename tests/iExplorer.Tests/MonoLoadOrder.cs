@@ -1,6 +1,10 @@
 using System;
 using System.Runtime.CompilerServices;
 
+// Under Mono, two test classes that first reach one class of a library at the same time can leave
+// its methods unloadable ("Method has zero rva"), so the tests here run one at a time.
+[assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
+
 namespace iExplorer.Tests
 {
     /// <summary>
