@@ -1,8 +1,8 @@
 using System;
 using System.Runtime.CompilerServices;
 
-// Under Mono, two test classes that first reach one class of a library at the same time can leave
-// its methods unloadable ("Method has zero rva"), so the tests here run one at a time.
+// On CI under Mono, two test classes that first reached the phone number library at the same time
+// once failed there with "Method has zero rva", so the tests here run one at a time.
 [assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
 
 namespace iExplorer.Tests
